@@ -290,7 +290,6 @@ Module modDC
     ''' </summary>
     Private Const SRCCOPY As Integer = &HCC0020
     Private Const SRCPAINT As Integer = &HEE0086
-    Private Const SRCAND As Integer = &H8800C6
     Private Const SRCINVERT As Integer = &H660046
     Private Const SRCERASE As Integer = &H440328
     Private Const NOTSRCCOPY As Integer = &H330008
@@ -359,7 +358,6 @@ Module modDC
     Private Const PS_STYLE_MASK As Integer = &HF
 
     Private Const PS_ENDCAP_ROUND As Integer = &H0
-    Private Const PS_ENDCAP_SQUARE As Integer = &H100
     Private Const PS_ENDCAP_FLAT As Integer = &H200
     Private Const PS_ENDCAP_MASK As Integer = &HF00
 
@@ -433,7 +431,6 @@ Module modDC
 
     Private Const FW_DONTCARE As Integer = 0
     Private Const FW_THIN As Integer = 100
-    Private Const FW_NORMAL As Integer = 400
     Private Const FW_BOLD As Integer = 700
 
     Private Const SIZE_UDTsize As Integer = 4 * 2

@@ -1,11 +1,8 @@
 Partial Module modDC
     'Get Object
     'Win32 Constants
-    Private Const FW_THIN As Int32 = 100
-    Private Const SRCAND As Int32 = &H8800C6             ' (DWORD) dest = source AND dest
 
 
-    Private Declare Function GetCurrentObject Lib "gdi32" (ByVal hDC As IntPtr, ByVal uObjectType As Integer) As IntPtr
 
     Public Function hDC_SaveToFile(ByVal imageDC As IntPtr, ByVal imgFileName As String, Optional ByVal imageDPIx As Integer = 0, Optional ByVal imageDPIy As Integer = 0) As Boolean
         'put drawing canvas (an offscreen bitmap) onto image object

@@ -4,23 +4,16 @@ Partial Module modTIF
     ' ----------- ----------
     Private Const TIF_FieldType_NewSubFileType As Integer = 254
     ' ------------------------
-    Private Const TIF_FieldType_ImageWidth As Integer = 256
     Private Const TIF_FieldType_ImageHeight As Integer = 257
     Private Const TIF_FieldType_BitsPerSample As Integer = 258
-    Private Const TIF_FieldType_Compression As Integer = 259
     Private Const TIF_FieldType_PhotoInterpret As Integer = 262
     ' ----------- ----------
     Private Const TIF_FieldType_FillOrder As Integer = 266
     Private Const TIF_FieldType_ImageDescription As Integer = 270
-    Private Const TIF_FieldType_StripOffsets As Integer = 273
     Private Const TIF_FieldType_SamplesPerPixel As Integer = 277
-    Private Const TIF_FieldType_RowsPerStrip As Integer = 278
-    Private Const TIF_FieldType_StripByteCounts As Integer = 279
     Private Const TIF_FieldType_XResolution As Integer = 282
     Private Const TIF_FieldType_YResolution As Integer = 283
     Private Const TIF_FieldType_PlanarConfig As Integer = 284
-    Private Const TIF_FieldType_T4Options As Integer = 292
-    Private Const TIF_FieldType_T6Options As Integer = 293
     Private Const TIF_FieldType_ResolutionUnit As Integer = 296
     Private Const TIF_FieldType_PageNumber As Integer = 297
     Private Const TIF_FieldType_Predictor As Integer = 317

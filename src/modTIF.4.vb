@@ -8,22 +8,6 @@ Partial Module modTIF
     ''' TIFF tag numbers. Entries are written in ascending order of these numbers, so a new tag must
     ''' go in its numeric place.
     ''' </summary>
-    Const TIF_FieldType_ImageWidth As Integer = 256
-    Const TIF_FieldType_ImageHeight As Integer = 257
-    Const TIF_FieldType_BitsPerSample As Integer = 258
-    Const TIF_FieldType_Compression As Integer = 259
-    Const TIF_FieldType_PhotoInterpret As Integer = 262
-    Const TIF_FieldType_FillOrder As Integer = 266
-    Const TIF_FieldType_StripOffsets As Integer = 273
-    Const TIF_FieldType_SamplesPerPixel As Integer = 277
-    Const TIF_FieldType_RowsPerStrip As Integer = 278
-    Const TIF_FieldType_StripByteCounts As Integer = 279
-    Const TIF_FieldType_XResolution As Integer = 282
-    Const TIF_FieldType_YResolution As Integer = 283
-    Const TIF_FieldType_PlanarConfig As Integer = 284
-    Const TIF_FieldType_ResolutionUnit As Integer = 296
-    Const TIF_FieldType_PageNumber As Integer = 297
-    Const TIF_FieldType_Predictor As Integer = 317
     ''' <summary>
     ''' Builds the header for a CMYK image stored as one LZW-compressed strip, with the four samples
     ''' of each pixel interleaved. The image data must follow at offset 338 (210 + 128).

@@ -4,22 +4,7 @@ Partial Module modTIF
     ''' Tag numbers from the TIFF standard. The readers match them against the 2-byte tag at the
     ''' start of each directory entry.
     ''' </summary>
-    Private Const TIF_FieldType_ImageWidth As Integer = 256
-    Private Const TIF_FieldType_ImageHeight As Integer = 257
-    Private Const TIF_FieldType_BitsPerSample As Integer = 258
-    Private Const TIF_FieldType_Compression As Integer = 259
-    Private Const TIF_FieldType_PhotoInterpret As Integer = 262
-    Private Const TIF_FieldType_FillOrder As Integer = 266
-    Private Const TIF_FieldType_ImageDescription As Integer = 270
-    Private Const TIF_FieldType_StripOffsets As Integer = 273
     Private Const TIF_FieldType_Orientation As Integer = 274
-    Private Const TIF_FieldType_SamplesPerPixel As Integer = 277
-    Private Const TIF_FieldType_RowsPerStrip As Integer = 278
-    Private Const TIF_FieldType_StripByteCounts As Integer = 279
-    Private Const TIF_FieldType_XResolution As Integer = 282
-    Private Const TIF_FieldType_YResolution As Integer = 283
-    Private Const TIF_FieldType_T4Options As Integer = 292
-    Private Const TIF_FieldType_ResolutionUnit As Integer = 296
 
     'We will support the most widely used image writer/compression combinations
     '   uncompressed (1 bit per pixel and color images)

@@ -29,31 +29,15 @@ Partial Module modTIF
     ''' <summary>
     ''' TIFF tag numbers, as stored in the 16-bit tag field of each IFD entry.
     ''' </summary>
-    Private Const TIF_FieldType_NewSubFileType As Integer = &HFE
     Private Const TIF_FieldType_SubFileType As Integer = &HFF
-    Private Const TIF_FieldType_ImageWidth As Integer = &H100
-    Private Const TIF_FieldType_ImageHeight As Integer = &H101
-    Private Const TIF_FieldType_BitsPerSample As Integer = &H102
-    Private Const TIF_FieldType_Compression As Integer = &H103
-    Private Const TIF_FieldType_PhotoInterpret As Integer = &H106
     Private Const TIF_FieldType_ThreshHolding As Integer = &H107
     Private Const TIF_FieldType_CellWidth As Integer = &H108
     Private Const TIF_FieldType_CellHeight As Integer = &H109
-    Private Const TIF_FieldType_FillOrder As Integer = &H10A
     Private Const TIF_FieldType_DocumentName As Integer = &H10D
-    Private Const TIF_FieldType_ImageDescription As Integer = &H10E
     Private Const TIF_FieldType_Make As Integer = &H10F
     Private Const TIF_FieldType_Model As Integer = &H110
-    Private Const TIF_FieldType_StripOffsets As Integer = &H111
-    Private Const TIF_FieldType_Orientation As Integer = &H112
-    Private Const TIF_FieldType_SamplesPerPixel As Integer = &H115
-    Private Const TIF_FieldType_RowsPerStrip As Integer = &H116
-    Private Const TIF_FieldType_StripByteCounts As Integer = &H117
     Private Const TIF_FieldType_MinSampleValue As Integer = &H118
     Private Const TIF_FieldType_MaxSampleValue As Integer = &H119
-    Private Const TIF_FieldType_XResolution As Integer = &H11A
-    Private Const TIF_FieldType_YResolution As Integer = &H11B
-    Private Const TIF_FieldType_PlanarConfig As Integer = &H11C
     Private Const TIF_FieldType_PageName As Integer = &H11D
     Private Const TIF_FieldType_XPosition As Integer = &H11E
     Private Const TIF_FieldType_YPosition As Integer = &H11F
@@ -61,16 +45,11 @@ Partial Module modTIF
     Private Const TIF_FieldType_FreeByteCounts As Integer = &H121
     Private Const TIF_FieldType_GrayResponseUnit As Integer = &H122
     Private Const TIF_FieldType_GrayResponseCurve As Integer = &H123
-    Private Const TIF_FieldType_T4Options As Integer = &H124
-    Private Const TIF_FieldType_T6Options As Integer = &H125
-    Private Const TIF_FieldType_ResolutionUnit As Integer = &H128
-    Private Const TIF_FieldType_PageNumber As Integer = &H129
     Private Const TIF_FieldType_TransferFunction As Integer = &H12D
     Private Const TIF_FieldType_Software As Integer = &H131
     Private Const TIF_FieldType_DateTime As Integer = &H132
     Private Const TIF_FieldType_Artist As Integer = &H13B
     Private Const TIF_FieldType_HostComputer As Integer = &H13C
-    Private Const TIF_FieldType_Predictor As Integer = &H13D
     Private Const TIF_FieldType_WhitePoint As Integer = &H13E
     Private Const TIF_FieldType_PrimaryChroms As Integer = &H13F
     Private Const TIF_FieldType_ColorMap As Integer = &H140
@@ -89,7 +68,6 @@ Partial Module modTIF
     Private Const TIF_FieldType_SMinSampleValue As Integer = &H154
     Private Const TIF_FieldType_SMaxSampleValue As Integer = &H155
     Private Const TIF_FieldType_TransferRange As Integer = &H156
-    Private Const TIF_FieldType_JPGProc As Integer = &H200
     Private Const TIF_FieldType_JPGichangeFmt As Integer = &H201
     Private Const TIF_FieldType_JPGichangeFmtLen As Integer = &H202
     Private Const TIF_FieldType_JPGRestartInterval As Integer = &H203

@@ -1,0 +1,3 @@
+Public Class frmMulti
+
+End Class
