@@ -17,15 +17,48 @@ Partial Module modFileAPI
     Private Const SHFILEINFO_UDTsize As Integer = 352
     Private Const OVERLAPPED_UDTsize As Integer = 20
 
+    Private Const GENERIC_READ As Integer = &H80000000
+
+    ''' <summary>
+    ''' Wide form, so a "\\?\" name from FileAPI_GetUNCfileName opens. Failure gives
+    ''' INVALID_HANDLE_VALUE (-1), which the FileNum_Open callers reject with their "> 0" test.
+    ''' </summary>
+    Private Declare Unicode Function CreateFile_NoUDT Lib "kernel32" Alias "CreateFileW" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As IntPtr
+    ''' <summary>
+    ''' lpBuffer is pinned, so the bytes read land in the caller's array. lpOverlapped is always 0.
+    ''' </summary>
+    Private Declare Function ReadFile_NoUDT Lib "kernel32" Alias "ReadFile" (ByVal hFile As IntPtr, ByVal lpBuffer As Byte(), ByVal nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer, ByVal lpOverlapped As IntPtr) As Integer
+    Private Declare Function WriteFile_NoUDT Lib "kernel32" Alias "WriteFile" (ByVal hFile As IntPtr, ByVal lpBuffer As Byte(), ByVal nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, ByVal lpOverlapped As IntPtr) As Integer
+    ''' <summary>
+    ''' dwMoveMethod: 0 = from the start, 1 = from the current position, 2 = from the end.
+    ''' </summary>
+    Private Declare Function SetFilePointerEx Lib "kernel32" (ByVal hFile As IntPtr, ByVal liDistanceToMove As Long, ByRef lpNewFilePointer As UInt64, ByVal dwMoveMethod As Integer) As Integer
+    Private Declare Function GetFileSizeEx Lib "kernel32" (ByVal hFile As IntPtr, ByRef lpFileSize As Long) As Integer
+    ''' <summary>
+    ''' Cuts or extends the file at the current file pointer.
+    ''' </summary>
+    Private Declare Function SetEndOfFile Lib "kernel32" (ByVal hFile As IntPtr) As Integer
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
+    Private Declare Function GetDiskFreeSpace Lib "kernel32" Alias "GetDiskFreeSpaceA" (ByVal lpRootPathName As String, ByRef lpSectorsPerCluster As Integer, ByRef lpBytesPerSector As Integer, ByRef lpNumberOfFreeClusters As Integer, ByRef lpTotalNumberOfClusters As Integer) As Integer
+    ''' <summary>
+    ''' ANSI form: UDT_GetSHFILEINFO_Info reads one byte per character.
+    ''' </summary>
+    Private Declare Function SHGetFileInfo_NoUDT Lib "shell32" Alias "SHGetFileInfoA" (ByVal pszPath As String, ByVal dwFileAttributes As Integer, ByVal psfi As Byte(), ByVal cbFileInfo As Integer, ByVal uFlags As Integer) As IntPtr
+
 #End Region
 
 
 #Region " Mem File stuff "
 
     ''' <summary>
+    ''' Mem file numbers are 1 to FileAPI_MemCount - 1; slot 0 is never handed out.
+    ''' </summary>
+    Private Const FileAPI_MemCount As Integer = 64
+
+    ''' <summary>
     ''' Indexed by the mem file number returned from FileNum_OpenBINARY_ReadOnly.
     ''' </summary>
-    Private FileAPI_MemFiles As FileAPI_MemFile()
+    Private FileAPI_MemFiles(FileAPI_MemCount - 1) As FileAPI_MemFile
 
 #End Region
 
@@ -449,6 +482,69 @@ Partial Module modFileAPI
         FileAPI_DeleteFile = Not (System.IO.File.Exists(theFileName))
     End Function
 
+    Public Function File_Delete(ByVal theFileName As String) As Boolean
+        Return FileAPI_DeleteFile(theFileName)
+    End Function
+
+    ''' <summary>
+    ''' False for folders and on any error.
+    ''' </summary>
+    Public Function FileAPI_FileExists(ByVal theFileName As String) As Boolean
+        Try
+            Return System.IO.File.Exists(theFileName)
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+#End Region
+
+#Region " Folders + Temp path "
+
+    ''' <summary>
+    ''' Creates the folder and any missing parents. True when the folder exists afterwards, so a
+    ''' folder that is already there gives True.
+    ''' </summary>
+    Public Function Dir_Create(ByVal theFolderName As String) As Boolean
+        If theFolderName = "" Then Return False
+        Try
+            Directory.CreateDirectory(theFolderName)
+        Catch ex As Exception
+        End Try
+        Return Directory.Exists(theFolderName)
+    End Function
+
+    ''' <summary>
+    ''' Deletes every file and every subfolder (with its contents) in the folder, but not the folder
+    ''' itself. Errors are swallowed; True when the folder is empty afterwards.
+    ''' </summary>
+    Public Function Dir_PurgeContents(ByVal theFolderName As String) As Boolean
+        Try
+            For Each tFile As String In Directory.GetFiles(theFolderName)
+                Try
+                    File.Delete(tFile)
+                Catch ex As Exception
+                End Try
+            Next
+            For Each tDir As String In Directory.GetDirectories(theFolderName)
+                Try
+                    Directory.Delete(tDir, True)
+                Catch ex As Exception
+                End Try
+            Next
+            Return Directory.GetFileSystemEntries(theFolderName).Length = 0
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The user's temp folder, with a trailing separator.
+    ''' </summary>
+    Public Function TempFile_GetTempPath() As String
+        Return System.IO.Path.GetTempPath()
+    End Function
+
 #End Region
 
 #Region " FileAPI_GetFileSize + FileAPI_Get/SetBytes + FileAPI_Get/SetString Functions "
@@ -527,6 +623,31 @@ Partial Module modFileAPI
         Next
         retDispType = tStr
     End Sub
+
+    ''' <summary>
+    ''' Joins 4 bytes into a 32-bit value, ByteHigh first (reverseBytes makes ByteLow the high
+    ''' byte), as TIF_4BytesToINT does. NumBitsForSIGN > 0 reads the lowest NumBitsForSIGN bits as
+    ''' two's complement; e.g. with 16, 65534 gives -2. Values of 2^31 and more wrap to negative.
+    ''' </summary>
+    Private Function FileAPI_4BytesToLONG(ByVal ByteHigh As Byte, ByVal ByteMidH As Byte, ByVal ByteMidL As Byte, ByVal ByteLow As Byte, ByVal NumBitsForSIGN As Integer, ByVal reverseBytes As Boolean) As Integer
+        Dim ByteArray(3) As Byte
+        If Not reverseBytes Then
+            ByteArray(0) = ByteLow
+            ByteArray(1) = ByteMidL
+            ByteArray(2) = ByteMidH
+            ByteArray(3) = ByteHigh
+        Else
+            ByteArray(3) = ByteLow
+            ByteArray(2) = ByteMidL
+            ByteArray(1) = ByteMidH
+            ByteArray(0) = ByteHigh
+        End If
+        Dim lngVal As Long = BitConverter.ToUInt32(ByteArray, 0)
+        If NumBitsForSIGN > 0 AndAlso lngVal >= (1L << (NumBitsForSIGN - 1)) Then
+            lngVal = lngVal - (1L << NumBitsForSIGN)
+        End If
+        Return BitConverter.ToInt32(BitConverter.GetBytes(lngVal), 0)
+    End Function
 
 #End Region
 

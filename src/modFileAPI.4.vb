@@ -471,10 +471,11 @@ Partial Module modFileAPI
     ''' the same channel one pixel to the left, modulo 256.
     ''' </summary>
     Public Sub ArrayB_DeDifference_Horz(ByRef inpBytes() As Byte, ByRef outBytes() As Byte, ByVal numColumns As Integer, ByVal bitsPerPixel As Integer)
-        Dim prevByte1 As Byte = 0
-        Dim prevByte2 As Byte = 0
-        Dim prevByte3 As Byte = 0
-        Dim prevByte4 As Byte = 0
+        ' Integer, not Byte: Byte + Byte stays a Byte and overflows above 255 before the wrap below.
+        Dim prevByte1 As Integer = 0
+        Dim prevByte2 As Integer = 0
+        Dim prevByte3 As Integer = 0
+        Dim prevByte4 As Integer = 0
         Dim tempInt As Integer
         Dim pixColCnt As Integer = 0
 
@@ -553,10 +554,11 @@ Partial Module modFileAPI
     ''' 255.
     ''' </summary>
     Public Sub ArrayB_PerformDifferencing_Horz(ByRef inpBytes() As Byte, ByRef outBytes() As Byte, ByVal numColumns As Integer, ByVal bitsPerPixel As Integer)
-        Dim prevByte1 As Byte = 0
-        Dim prevByte2 As Byte = 0
-        Dim prevByte3 As Byte = 0
-        Dim prevByte4 As Byte = 0
+        ' Integer, not Byte: Byte - Byte stays a Byte and overflows below 0 before the wrap below.
+        Dim prevByte1 As Integer = 0
+        Dim prevByte2 As Integer = 0
+        Dim prevByte3 As Integer = 0
+        Dim prevByte4 As Integer = 0
         Dim tempInt As Integer
         Dim pixColCnt As Integer = 0
 
@@ -720,6 +722,139 @@ Partial Module modFileAPI
         Return True
     End Function
 
+    ''' <summary>
+    ''' PDF ASCIIHexDecode of the first encodedByteCount bytes. Whitespace is skipped, ">" ends the
+    ''' data, and an odd final digit counts as followed by 0: "48 65 7>" gives 48 65 70. A byte that
+    ''' is not a hex digit stops the decoding and returns False with the bytes decoded so far.
+    ''' </summary>
+    Public Function StreamFilter_AsciiHex_DecodeBytes(ByRef encodedBytes() As Byte, ByVal encodedByteCount As Integer, ByRef decodedBytes() As Byte, ByRef decodedByteCount As Integer) As Boolean
+        Dim inpBytes(encodedByteCount - 1) As Byte
+        Dim hexBytes() As Byte = Nothing
+        Dim retVal As Boolean = True
+        Dim hexIdx As Integer
+        Dim digitVal As Integer
+        Dim highDigit As Integer = -1
+
+        Array.Copy(encodedBytes, inpBytes, encodedByteCount)
+        ArrayB_RemovePDFwhiteSpaceBytes(inpBytes, hexBytes)
+
+        ReDim decodedBytes(hexBytes.Length \ 2)
+        decodedByteCount = 0
+        For hexIdx = 0 To hexBytes.Length - 1
+            Select Case hexBytes(hexIdx)
+                Case 48 To 57 '0-9
+                    digitVal = hexBytes(hexIdx) - 48
+                Case 65 To 70 'A-F
+                    digitVal = hexBytes(hexIdx) - 55
+                Case 97 To 102 'a-f
+                    digitVal = hexBytes(hexIdx) - 87
+                Case 62 '>  (end of data)
+                    Exit For
+                Case Else
+                    retVal = False
+                    Exit For
+            End Select
+            If highDigit < 0 Then
+                highDigit = digitVal
+            Else
+                decodedBytes(decodedByteCount) = highDigit * 16 + digitVal
+                decodedByteCount += 1
+                highDigit = -1
+            End If
+        Next
+        If highDigit > -1 Then
+            decodedBytes(decodedByteCount) = highDigit * 16
+            decodedByteCount += 1
+        End If
+
+        ReDim Preserve decodedBytes(decodedByteCount - 1)
+        Return retVal
+    End Function
+
+    ''' <summary>
+    ''' PDF ASCII85Decode of the first encodedByteCount bytes. Whitespace and a leading "<~" are
+    ''' skipped and "~>" ends the data. Each 5 characters "!".."u" are a base-85 number giving 4
+    ''' bytes, high byte first, and "z" gives 4 zero bytes. A final group of n characters is padded
+    ''' with "u" and gives n - 1 bytes: "9jqo^" gives "Man ". A byte outside that set stops the
+    ''' decoding and returns False with the bytes decoded so far.
+    ''' </summary>
+    Public Function StreamFilter_Ascii85_DecodeBytes(ByRef encodedBytes() As Byte, ByVal encodedByteCount As Integer, ByRef decodedBytes() As Byte, ByRef decodedByteCount As Integer) As Boolean
+        Dim inpBytes(encodedByteCount - 1) As Byte
+        Dim a85Bytes() As Byte = Nothing
+        Dim retVal As Boolean = True
+        Dim a85Idx As Integer = 0
+        Dim groupVal As Long = 0
+        Dim groupCount As Integer = 0
+        Dim i As Integer
+
+        Array.Copy(encodedBytes, inpBytes, encodedByteCount)
+        ArrayB_RemovePDFwhiteSpaceBytes(inpBytes, a85Bytes)
+
+        ReDim decodedBytes(a85Bytes.Length * 4 + 3)
+        decodedByteCount = 0
+        If a85Bytes.Length > 1 AndAlso a85Bytes(0) = 60 AndAlso a85Bytes(1) = 126 Then a85Idx = 2 'skip "<~"
+        Do While a85Idx < a85Bytes.Length
+            Select Case a85Bytes(a85Idx)
+                Case 33 To 117 '! - u
+                    groupVal = groupVal * 85 + (a85Bytes(a85Idx) - 33)
+                    groupCount += 1
+                    If groupCount = 5 Then
+                        For i = 3 To 0 Step -1
+                            decodedBytes(decodedByteCount + i) = groupVal And 255
+                            groupVal = groupVal \ 256
+                        Next
+                        decodedByteCount += 4
+                        groupVal = 0
+                        groupCount = 0
+                    End If
+                Case 122 'z  (4 zero bytes, only between groups)
+                    If groupCount <> 0 Then
+                        retVal = False
+                        Exit Do
+                    End If
+                    decodedByteCount += 4
+                Case 126 '~  (the "~>" end marker)
+                    Exit Do
+                Case Else
+                    retVal = False
+                    Exit Do
+            End Select
+            a85Idx += 1
+        Loop
+        ' A final partial group of 2-4 characters: pad with "u" (84) and keep groupCount - 1 bytes.
+        If groupCount > 1 Then
+            For i = groupCount To 4
+                groupVal = groupVal * 85 + 84
+            Next
+            groupVal = groupVal \ (256 ^ (5 - groupCount))
+            For i = groupCount - 2 To 0 Step -1
+                decodedBytes(decodedByteCount + i) = groupVal And 255
+                groupVal = groupVal \ 256
+            Next
+            decodedByteCount += groupCount - 1
+        End If
+
+        ReDim Preserve decodedBytes(decodedByteCount - 1)
+        Return retVal
+    End Function
+
+    ''' <summary>
+    ''' Undoes a /Predictor of /DecodeParms: 2 is the TIFF horizontal predictor, 10 to 15 the PNG
+    ''' row predictors (each row starts with its type byte). Any other value copies the bytes.
+    ''' outBytes is sized exactly to the result.
+    ''' </summary>
+    Public Sub StreamFilter_DeDifferenceBytes(ByRef inpBytes() As Byte, ByRef outBytes() As Byte, ByVal numColumns As Integer, ByVal bitsPerPixel As Integer, ByVal predictor As Integer)
+        Select Case predictor
+            Case 2
+                ArrayB_DeDifference_Horz(inpBytes, outBytes, numColumns, bitsPerPixel)
+            Case 10 To 15
+                ArrayB_DeDifference_PNG(inpBytes, outBytes, numColumns, bitsPerPixel)
+            Case Else
+                ReDim outBytes(inpBytes.Length - 1)
+                Array.Copy(inpBytes, outBytes, inpBytes.Length)
+        End Select
+    End Sub
+
     Public Function StreamFilter_RunLength_CompressBytes(ByRef decompressedBytes() As Byte, ByVal decompressedByteCount As Integer, ByRef compressedBytes() As Byte, ByRef compressedByteCount As Integer) As Boolean
         ' 2 × count + 1 slots is the working buffer's upper bound. The array is trimmed to the
         ' used length at the end.
@@ -849,7 +984,7 @@ Partial Module modFileAPI
         Return tempUInt32
     End Function
 
-    Private Sub ArrayB_FromString(ByRef inpString As String, ByRef retByteArray() As Byte, ByRef retNumBytes As Integer)
+    Public Sub ArrayB_FromString(ByRef inpString As String, ByRef retByteArray() As Byte, ByRef retNumBytes As Integer)
         ' Code page 1252 gives one byte per character, so the byte count equals the string length.
         retByteArray = Text.Encoding.GetEncoding(1252).GetBytes(inpString)
         retNumBytes = retByteArray.Length

@@ -68,6 +68,88 @@ Partial Module modFileAPI
 
     End Function
 
+    Public Function FileAPI_GetBytes(ByVal hFile As System.Int64, ByVal fileOffset As System.Int64, ByVal readNumBytes As Integer, _
+    ByRef byteArray() As Byte) As Boolean
+
+        'PURPOSE:  Given an file handle and byte offset (filePos), fill the byte array with bytes from the file.
+
+        Dim retVal As Boolean
+        Dim bytesRead As Integer = 0
+        Dim bRetVal As Integer = 0
+
+        ' A count below 1 means "as many bytes as byteArray holds", so callers presize the array.
+        ' A count larger than the array resizes it to the count.
+        If readNumBytes < 1 Then readNumBytes = UBound(byteArray) - LBound(byteArray) + 1
+        If IsNothing(byteArray) OrElse byteArray.Length < readNumBytes Then ReDim byteArray(readNumBytes - 1)
+
+        If (hFile < FileAPI_MemCount AndAlso FileAPI_MemFiles(hFile).fileName <> "") Then
+            Try
+                ' Clamps to the bytes left, as FileAPI_GetString does; the rest of the array is
+                ' left as it was.
+                If (readNumBytes > (FileAPI_MemFiles(hFile).fileLength - fileOffset)) Then readNumBytes = FileAPI_MemFiles(hFile).fileLength - fileOffset
+                Array.Copy(FileAPI_MemFiles(hFile).fileBytes, fileOffset, byteArray, 0, readNumBytes)
+                FileAPI_MemFiles(hFile).filePos = fileOffset + readNumBytes
+                retVal = True
+            Catch msg As System.Exception
+                retVal = False
+            End Try
+        Else  'NOT in memory
+
+            ' Any negative offset reads from the current file position without seeking.
+            If (fileOffset > -1) Then
+                retVal = FileAPI_SetFileOffset(hFile, fileOffset)
+            End If
+
+            ' A read that hits end of file fills only bytesRead bytes and still returns True.
+            bRetVal = ReadFile_NoUDT(hFile, byteArray, readNumBytes, bytesRead, 0)
+            retVal = (bRetVal <> 0)
+        End If
+
+        FileAPI_GetBytes = retVal
+
+    End Function
+
+    Public Function FileAPI_GetByte(ByVal hfile As System.Int64, ByVal fileOffset As System.Int64, ByRef retByte As Byte) As Boolean
+
+        Dim retLong As Integer
+        Dim byteCount As Integer
+        Dim retVal As Boolean
+
+        If (hfile < FileAPI_MemCount AndAlso FileAPI_MemFiles(hfile).fileName <> "") Then
+            If (fileOffset < 0) Then fileOffset = FileAPI_MemFiles(hfile).filePos  'get current position
+            If (fileOffset < FileAPI_MemFiles(hfile).fileLength) Then
+                retByte = FileAPI_MemFiles(hfile).fileBytes(fileOffset)
+                FileAPI_MemFiles(hfile).filePos = fileOffset + 1
+                FileAPI_GetByte = True
+            Else
+                FileAPI_GetByte = False
+            End If
+        Else
+
+            If (fileOffset > -1) Then
+                retVal = FileAPI_SetFileOffset(hfile, fileOffset)
+            End If
+
+            Dim tmpByteArr(0) As Byte
+            retLong = ReadFile_NoUDT(hfile, tmpByteArr, 1, byteCount, 0)
+            retByte = tmpByteArr(0)
+
+            ' Past the end of the file ReadFile succeeds with no byte read.
+            FileAPI_GetByte = (retLong <> 0 AndAlso byteCount = 1)
+
+        End If
+
+    End Function
+
+    Public Function FileAPI_GetINT32(ByVal hfile As System.Int64, ByVal fileOffset As System.Int64, ByRef retInteger As Integer) As Boolean
+
+        ' Little-endian, as VB's Get# reads an Integer.
+        Dim tmpByteArr(3) As Byte
+        FileAPI_GetINT32 = FileAPI_GetBytes(hfile, fileOffset, 4, tmpByteArr)
+        retInteger = BitConverter.ToInt32(tmpByteArr, 0)
+
+    End Function
+
     Public Function FileAPI_IsEOF(ByVal hfile As System.Int64) As Boolean
 
         Dim n As Long 'file size
@@ -347,6 +429,16 @@ Partial Module modFileAPI
     End Function
 
 
+    Public Sub FileMem_ZeroFile(ByVal hfile As Integer)
+
+        ' Empties the slot's data; the name and the slot flag are left to FileMem_CloseFile.
+        ReDim FileAPI_MemFiles(hfile).fileBytes(0)
+        FileAPI_MemFiles(hfile).fileLength = 0
+        FileAPI_MemFiles(hfile).filePos = 0
+        FileAPI_MemFiles(hfile).fileWindowOffset = 0
+
+    End Sub
+
     Public Sub FileMem_CloseFile(ByVal hfile As Integer)
 
         FileMem_ZeroFile(hfile)
@@ -488,6 +580,43 @@ Partial Module modFileAPI
 
     End Function
 
+    Public Function FileAPI_CloseFile(ByVal hFile As System.Int64) As Boolean
+
+        Dim retLong As Integer
+
+        ' Numbers below 1 (a failed open gives -1) are no file at all.
+        If (hFile < 1) Then Return False
+
+        If (hFile < FileAPI_MemCount AndAlso FileAPI_MemFiles(hFile).fileName <> "") Then
+            FileMem_CloseFile(hFile)
+            FileAPI_CloseFile = True
+        Else
+            retLong = CloseHandle(hFile)
+            If (retLong <> 0) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount - 1
+            FileAPI_CloseFile = (retLong <> 0)
+        End If
+
+    End Function
+
+    ''' <summary>
+    ''' Gives the extended-length form that lets CreateFileW open names over 260 characters:
+    ''' "C:\a\b.pdf" becomes "\\?\C:\a\b.pdf" and "\\srv\share\b.pdf" becomes
+    ''' "\\?\UNC\srv\share\b.pdf". That form takes no "/", "." or "..", so a drive path is made
+    ''' full first. Names already in that form, and any other name, pass through unchanged.
+    ''' </summary>
+    Private Function FileAPI_GetUNCfileName(ByVal theFileName As String) As String
+
+        If theFileName.StartsWith("\\?\") Then
+            Return theFileName
+        ElseIf Mid(theFileName, 2, 1) = ":" Then
+            Return "\\?\" & Path.GetFullPath(theFileName)
+        ElseIf theFileName.StartsWith("\\") Then
+            Return "\\?\UNC\" & Mid(theFileName, 3)
+        End If
+        Return theFileName
+
+    End Function
+
     Public Function FileAPI_SetFileSize(ByVal hfile As System.Int64, ByVal fileLength As System.Int64) As Boolean
 
         Dim retLong As Integer
@@ -565,6 +694,19 @@ Partial Module modFileAPI
         ' Len(theString).
         Dim encoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
         theByteArray = encoding.GetBytes(theString)
+
+    End Sub
+
+    Private Sub PVT_FileAPI_ByteArrayToString(ByRef theByteArray() As Byte, ByVal startIdx As Long, ByVal numBytes As Integer, ByRef retString As String)
+
+        'the reverse of PVT_FileAPI_StringToByteArray: one character per byte (code page 1252)
+
+        If numBytes <= 0 Then
+            retString = ""
+        Else
+            ' A range outside the array throws; FileAPI_GetString catches it and returns False.
+            retString = System.Text.Encoding.GetEncoding(1252).GetString(theByteArray, startIdx, numBytes)
+        End If
 
     End Sub
 
