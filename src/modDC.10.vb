@@ -382,6 +382,141 @@ Partial Module modDC
         Return (retMatchedPct = 100)
     End Function
     ''' <summary>
+    ''' Byte-array form of ImageINTs_Compare_GetComparedImage. Both arrays are walked 3 bytes per
+    ''' pixel (B, G, R) with the one stride given. A differing pixel is not counted when it lies in
+    ''' an ignore rectangle, when it is white in either image and compareWhitePixels is off, when
+    ''' it is grey (R = G = B, neither black nor white) in either image and compareGrayPixels is
+    ''' off, or when hdc_Compare_GetComparedImage_ComparePixelWithTolerance lets it pass. Unless
+    ''' getPctOnly is set, the highlight sheet is built as hdc_Compare_GetComparedImage builds it,
+    ''' with GDI+ only. Returns True only when no pixel was flagged.
+    ''' </summary>
+    Public Function ImageBytes_Compare_GetComparedImage(ByVal imgWidth As Int32, ByVal imgHeight As Int32, ByVal imgStrideABS As Int32, ByRef img1Bytes() As Byte, ByRef img2Bytes() As Byte, ByVal imgPixelFormat As PixelFormat, ByVal highlightColor As Color, ByVal highlightRadiusPixels As Int32, ByRef retComparedImage As Image, ByRef retMatchedPct As Double, ByRef rectsIgnoreAreas() As Rectangle, ByVal rectCount As Int32, ByVal returnNothingIfMatch100pct As Boolean, ByVal tolerance_XYpixels As Int32, ByVal tolerance_ColorPct As Double, ByVal compareWhitePixels As Boolean, ByVal compareGrayPixels As Boolean, ByVal getPctOnly As Boolean) As Boolean
+        Dim i1 As Int32 = 0
+        Dim y1 As Int32 = 0
+        Dim bytesPerPxl As Int32 = 3
+        Dim x As Int32
+        Dim y As Int32
+
+        If highlightRadiusPixels < 1 Then highlightRadiusPixels = 20
+
+        Dim compColorSumPct As Int32 = CInt((tolerance_ColorPct * 256) / 100)
+        Dim compColorVAL As Int32 = 0
+
+        ' The sheet and the mask are made only when an image is wanted.
+        Dim highlightImg As Bitmap = Nothing
+        Dim gHxx As Graphics = Nothing
+        Dim gBrush As SolidBrush = Nothing
+        Dim rectFillRect As New RectangleF
+        Dim maskImg As Bitmap = Nothing
+        Dim maskBytes(0) As Byte
+        Dim maskWidthBytes As Int32 = 0
+        Dim maskWidthBytesABS As Int32 = 0
+        Dim jj As Int32 = 0
+        Dim j1 As Int32 = 0
+        If Not (getPctOnly) Then
+            highlightImg = New Bitmap(imgWidth, imgHeight, PixelFormat.Format32bppArgb)
+            gHxx = Graphics.FromImage(highlightImg)
+            gHxx.Clear(Color.FromArgb(255, 255, 255, 255))
+            gBrush = New SolidBrush(highlightColor)
+
+            maskImg = New Bitmap(imgWidth, imgHeight, PixelFormat.Format32bppArgb)
+            Call Image_GetBytes(maskImg, maskBytes, PixelFormat.Format32bppArgb, maskWidthBytes)
+            maskWidthBytesABS = Abs(maskWidthBytes)
+        End If
+
+        Dim compBytes1_PXL32 As UInt32
+        Dim compBytes2_PXL32 As UInt32
+        Dim compImgBytes1_24() As Byte = {0, 0, 0, 0}
+
+        Dim nonMatchCount As Int32 = 0
+        Dim rectChkIdx As Int32 = 0
+
+        Dim isChkMatchNoDisplay As Boolean = False
+
+        For y = 0 To imgHeight - 1
+            i1 = y1
+            j1 = jj
+            For x = 0 To imgWidth - 1
+                Array.Copy(img1Bytes, i1, compImgBytes1_24, 0, bytesPerPxl)
+                compBytes1_PXL32 = BitConverter.ToUInt32(compImgBytes1_24, 0)
+                Array.Copy(img2Bytes, i1, compImgBytes1_24, 0, bytesPerPxl)
+                compBytes2_PXL32 = BitConverter.ToUInt32(compImgBytes1_24, 0)
+
+                isChkMatchNoDisplay = False
+
+                If compBytes1_PXL32 <> compBytes2_PXL32 Then
+                    For rectChkIdx = 0 To rectCount - 1
+                        If rectsIgnoreAreas(rectChkIdx).Contains(x, y) Then
+                            isChkMatchNoDisplay = True
+                            Exit For
+                        End If
+                    Next
+                    If Not (compareWhitePixels) AndAlso (compBytes1_PXL32 = 16777215 OrElse compBytes2_PXL32 = 16777215) Then
+                        isChkMatchNoDisplay = True
+                    End If
+                    If Not (compareGrayPixels) Then
+                        If img1Bytes(i1) = img1Bytes(i1 + 1) AndAlso img1Bytes(i1) = img1Bytes(i1 + 2) AndAlso compBytes1_PXL32 <> 0 AndAlso compBytes1_PXL32 <> 16777215 Then isChkMatchNoDisplay = True
+                        If img2Bytes(i1) = img2Bytes(i1 + 1) AndAlso img2Bytes(i1) = img2Bytes(i1 + 2) AndAlso compBytes2_PXL32 <> 0 AndAlso compBytes2_PXL32 <> 16777215 Then isChkMatchNoDisplay = True
+                    End If
+                    ' As in hdc_Compare_GetComparedImage, a result of 0 counts the pixel as
+                    ' matching.
+                    If Not (isChkMatchNoDisplay) AndAlso (tolerance_XYpixels > 0 OrElse compColorSumPct > 0) Then
+                        compColorVAL = hdc_Compare_GetComparedImage_ComparePixelWithTolerance(img1Bytes, img2Bytes, imgStrideABS, imgStrideABS, x, y, imgWidth, imgHeight, compColorSumPct, tolerance_XYpixels)
+                        If compColorVAL = 0 Then isChkMatchNoDisplay = True
+                    End If
+                End If
+
+                If compBytes1_PXL32 <> compBytes2_PXL32 AndAlso Not (isChkMatchNoDisplay) Then
+                    nonMatchCount += 1
+                    If Not (getPctOnly) Then
+                        rectFillRect = New RectangleF(x - highlightRadiusPixels, y - highlightRadiusPixels, highlightRadiusPixels * 2, highlightRadiusPixels * 2)
+                        gHxx.FillEllipse(gBrush, rectFillRect)
+
+                        ' Mask bytes run B, G, R, A: green where only the first image is white,
+                        ' red where only the second is, else the second image's colour.
+                        If compBytes1_PXL32 = 16777215 Then
+                            maskBytes(j1 + 3) = 255 : maskBytes(j1 + 0) = 0 : maskBytes(j1 + 1) = 255 : maskBytes(j1 + 2) = 0
+                        ElseIf compBytes2_PXL32 = 16777215 Then
+                            maskBytes(j1 + 3) = 255 : maskBytes(j1 + 0) = 0 : maskBytes(j1 + 1) = 0 : maskBytes(j1 + 2) = 255
+                        Else
+                            maskBytes(j1 + 3) = 255 : maskBytes(j1 + 0) = img2Bytes(i1 + 0) : maskBytes(j1 + 1) = img2Bytes(i1 + 1) : maskBytes(j1 + 2) = img2Bytes(i1 + 2)
+                        End If
+                    End If
+                ElseIf Not (getPctOnly) Then
+                    ' Matching pixels become a grey from the second image's green byte, and
+                    ' matching white ones turn transparent.
+                    maskBytes(j1 + 3) = 255 : maskBytes(j1 + 0) = img2Bytes(i1 + 1) : maskBytes(j1 + 1) = img2Bytes(i1 + 1) : maskBytes(j1 + 2) = img2Bytes(i1 + 1)
+                    If compBytes1_PXL32 = 16777215 Then maskBytes(j1 + 3) = 0
+                End If
+                i1 += bytesPerPxl : j1 += 4
+            Next
+            y1 += imgStrideABS
+            jj += maskWidthBytesABS
+        Next
+
+        ' Pixels skipped above count as matches, as in the sibling functions.
+        Dim pixelsChecked As Int32 = imgWidth * imgHeight
+        Dim pixelsMatch As Int32 = pixelsChecked - nonMatchCount
+        Dim pctMatch As Double = (pixelsMatch / pixelsChecked) * 100
+        retMatchedPct = pctMatch
+
+        If Not (getPctOnly) Then
+            gBrush.Dispose()
+            ' As in ImageINTs_Compare_GetComparedImage, retComparedImage is left as passed when
+            ' every pixel matched and returnNothingIfMatch100pct is set.
+            If returnNothingIfMatch100pct = False Or retMatchedPct < 100 Then
+                Call Image_PutBytes(maskImg, maskBytes)
+                gHxx.DrawImage(maskImg, 0, 0, imgWidth, imgHeight)
+                retComparedImage = highlightImg
+            Else
+                highlightImg.Dispose()
+            End If
+            gHxx.Dispose()
+            maskImg.Dispose()
+        End If
+        Return (retMatchedPct = 100)
+    End Function
+    ''' <summary>
     ''' Image-based front end that reads both images as Int32 pixels and hands them on. Returns
     ''' False on a missing image or a size mismatch.
     ''' </summary>

@@ -162,7 +162,7 @@ Partial Module modDC
     ''' UBound throws on an unallocated array; the error is swallowed and -1 returned. An empty
     ''' array also yields -1, so callers cannot tell the two apart.
     ''' </summary>
-    Private Function ArrayL_GetUBound(ByRef longArray() As Integer) As Integer
+    Public Function ArrayL_GetUBound(ByRef longArray() As Integer) As Integer
         Dim returnValue As Integer = -1
         On Error Resume Next
         returnValue = UBound(longArray)

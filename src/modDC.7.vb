@@ -132,6 +132,117 @@ Partial Module modDC
                                                                PadRowTo_Bits, rasterTransparentColor, resumeFromPreviousXY, onlyDraw1bits)
     End Function
 
+    ''' <summary>
+    ''' Draws a raster held one character per byte, most significant bit first, into imageDC pixel
+    ''' by pixel. Depths up to 16 are indexes into ColorTable; deeper pixels are read as R, G, B
+    ''' bytes, and any further byte (the fourth at 32 bits) is skipped. Each row is padded to a
+    ''' multiple of PadRowTo_Bits, where 0 means rows follow each other bit by bit. Pixels of
+    ''' rasterTransparentColor, and with onlyDraw1bits pixels of value 0, leave the DC as it is.
+    ''' The raster is turned by rasterRotation degrees about its top left corner (see
+    ''' Rotation_RotatePoint) and placed at dcXoffset, dcYoffset.
+    ''' With resumeFromPreviousXY on the DC of the previous call, rasterData goes on from the pixel
+    ''' where that call stopped: hdcDraw_PrevImgX/Y hold that raster pixel and hdcDraw_PrevCrX/Y
+    ''' the DC offset the raster is drawn at.
+    ''' </summary>
+    Public Function hDC_DrawImageDataS_Raster_IMGBYTES(ByVal imageDC As IntPtr, ByRef rasterData As String, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal rasterBitDepth As Integer,
+                                             ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByRef ColorTable() As Integer,
+                                             ByVal PadRowTo_Bits As Integer, ByVal rasterTransparentColor As Integer, ByVal resumeFromPreviousXY As Boolean, Optional ByVal onlyDraw1bits As Boolean = False) As Boolean
+        Dim imgX As Integer = 0
+        Dim imgY As Integer = 0
+        If resumeFromPreviousXY AndAlso imageDC = hdcDraw_PrevDC Then
+            imgX = hdcDraw_PrevImgX
+            imgY = hdcDraw_PrevImgY
+            dcXoffset = hdcDraw_PrevCrX
+            dcYoffset = hdcDraw_PrevCrY
+        End If
+
+        'Bits per row, padding included
+        Dim rowBits As Integer = rasterWidth * rasterBitDepth
+        If PadRowTo_Bits > 0 Then
+            If rowBits Mod PadRowTo_Bits <> 0 Then rowBits = rowBits + (PadRowTo_Bits - (rowBits Mod PadRowTo_Bits))
+        End If
+
+        ' rasterData starts with the pixel at imgX, so the current row began imgX pixels earlier.
+        Dim rowStartBit As Integer = 0 - (imgX * rasterBitDepth)
+        Dim currBit As Integer = 0
+        Dim totalBits As Integer = Len(rasterData) * 8
+        Dim currByteNum As Integer = -1
+        Dim currByteVal As Integer = 0
+
+        Dim pxlVal As Long
+        Dim pxlColor As Integer
+        Dim bitIdx As Integer
+        Dim newX As Integer
+        Dim newY As Integer
+
+        Do While imgY < rasterHeight
+            If currBit + rasterBitDepth > totalBits Then Exit Do
+
+            'Read the pixel value bit by bit, so pixels may straddle bytes
+            pxlVal = 0
+            For bitIdx = currBit To currBit + rasterBitDepth - 1
+                If (bitIdx \ 8) <> currByteNum Then
+                    currByteNum = bitIdx \ 8
+                    currByteVal = Asc(Mid(rasterData, currByteNum + 1, 1))
+                End If
+                pxlVal = pxlVal * 2
+                If (currByteVal And CInt(2 ^ (7 - (bitIdx Mod 8)))) <> 0 Then pxlVal = pxlVal + 1
+            Next bitIdx
+
+            If rasterBitDepth <= 16 Then
+                pxlColor = ColorTable(CInt(pxlVal))
+            Else
+                ' The first three bytes of the pixel are red, green and blue.
+                pxlColor = RGB(CInt((pxlVal \ CLng(2 ^ (rasterBitDepth - 8))) And 255),
+                               CInt((pxlVal \ CLng(2 ^ (rasterBitDepth - 16))) And 255),
+                               CInt((pxlVal \ CLng(2 ^ (rasterBitDepth - 24))) And 255))
+            End If
+
+            If Not (onlyDraw1bits AndAlso pxlVal = 0) AndAlso pxlColor <> rasterTransparentColor Then
+                Call Rotation_RotatePoint(imgX, imgY, rasterRotation, newX, newY)
+                Call hDC_SetPixel(imageDC, dcXoffset + newX, dcYoffset + newY, pxlColor)
+            End If
+
+            imgX = imgX + 1
+            currBit = currBit + rasterBitDepth
+            If imgX >= rasterWidth Then
+                'Next row, past the padding
+                imgX = 0
+                imgY = imgY + 1
+                rowStartBit = rowStartBit + rowBits
+                currBit = rowStartBit
+            End If
+        Loop
+
+        hdcDraw_PrevImgX = imgX
+        hdcDraw_PrevImgY = imgY
+        hdcDraw_PrevCrX = dcXoffset
+        hdcDraw_PrevCrY = dcYoffset
+        hdcDraw_PrevDC = imageDC
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' rasterBits holds the raster as "0" and "1" characters, one per bit; any other character
+    ''' counts as 0. They are packed 8 to a byte, the last byte filled up with 0 bits, and drawn
+    ''' by hDC_DrawImageDataS_Raster_IMGBYTES with the same arguments. Example: "1010000011" gives
+    ''' the bytes 160 and 192.
+    ''' </summary>
+    Public Function hDC_DrawImageDataS_Raster_BitString(ByVal imageDC As IntPtr, ByRef rasterBits As String, ByVal rasterWidth As Integer, ByVal rasterHeight As Integer, ByVal rasterBitDepth As Integer,
+                                             ByVal dcXoffset As Integer, ByVal dcYoffset As Integer, ByVal rasterRotation As Integer, ByRef ColorTable() As Integer,
+                                             ByVal PadRowTo_Bits As Integer, ByVal rasterTransparentColor As Integer, ByVal resumeFromPreviousXY As Boolean, Optional ByVal onlyDraw1bits As Boolean = False) As Boolean
+        Dim rasterData As String = ""
+        Dim currBitNum As Integer
+        For currBitNum = 1 To Len(rasterBits) Step 8
+            rasterData = rasterData & Chr(Convert_Bin2Dec(Left(Mid(rasterBits, currBitNum, 8) & "0000000", 8)))
+        Next currBitNum
+
+        Return hDC_DrawImageDataS_Raster_IMGBYTES(imageDC, rasterData, rasterWidth, rasterHeight, rasterBitDepth,
+                                                  dcXoffset, dcYoffset, rasterRotation, ColorTable,
+                                                  PadRowTo_Bits, rasterTransparentColor, resumeFromPreviousXY, onlyDraw1bits)
+    End Function
+
     Public Function hDC_Flip(ByVal imageDC As IntPtr, Optional ByVal FlipVertical As Boolean = False) As Boolean
         Dim tmpLng As Integer
         Dim imgW As Integer
