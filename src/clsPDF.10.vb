@@ -437,6 +437,86 @@ ErrorHandler:
 
     End Function
 
+    Private Function PDFread_GetXrefInfo_FromStreamBytes(ByRef xrefStreamBytes() As Byte, _
+                                                         ByVal xrefSize As String, _
+                                                         ByVal xrefIndex As String, _
+                                                         ByVal xrefRoot As String, _
+                                                         ByVal xrefWArray As String, _
+                                                         ByRef objIDarray() As Integer, _
+                                                         ByRef objGenArray() As Integer, _
+                                                         ByRef objOffsetArray() As Long, _
+                                                         ByRef objTypeArray() As Integer, _
+                                                         ByRef objField2Array() As Integer, _
+                                                         ByRef objCount As Integer) As Boolean
+        'PURPOSE: Read the rows of a (decoded) cross-reference stream (PDF 1.5).
+        '  - xrefWArray is the /W value (eg "1 2 1 "), the byte widths of the 3 fields of a row (big-endian)
+        '  - xrefIndex is the /Index value (pairs of first object number and count), "" means "0 {/Size}"
+        '  - type 0 (free) rows get offset -1
+        '  - type 1 rows get offset = field 2 + 1 (1-based, as the xref table reader) and generation = field 3
+        '  - type 2 rows (object inside an object stream) get offset -1, field 2 is the object stream's
+        '    object number and field 3 (in objGenArray) the index inside that stream
+        '  - the type (1 when /W gives it no bytes) and field 2 of every row are kept in objTypeArray and objField2Array
+        '  (xrefRoot is not needed to read the rows)
+
+        objCount = 0
+        ReDim objIDarray(0) : ReDim objGenArray(0) : ReDim objOffsetArray(0) : ReDim objTypeArray(0) : ReDim objField2Array(0)
+
+        Dim wItems() As String = Split(Trim(PDFread_ObjHeaderStr_CleanWhiteSpace(xrefWArray)), " ")
+        If UBound(wItems) < 2 Then Return False
+        Dim fieldWidths(2) As Integer
+        Dim f As Integer
+        For f = 0 To 2
+            fieldWidths(f) = CInt(Val(wItems(f)))
+        Next f
+        Dim rowLen As Integer = fieldWidths(0) + fieldWidths(1) + fieldWidths(2)
+        If rowLen < 1 Then Return False
+
+        If Trim(xrefIndex) = "" Then xrefIndex = "0 " & CStr(CInt(Val(xrefSize)))
+        Dim indexItems() As String = Split(Trim(PDFread_ObjHeaderStr_CleanWhiteSpace(xrefIndex)), " ")
+
+        Dim byteCount As Integer = 0
+        If Not IsNothing(xrefStreamBytes) Then byteCount = xrefStreamBytes.Length
+        Dim rowCount As Integer = byteCount \ rowLen
+        If rowCount < 1 Then Return False
+        ReDim objIDarray(rowCount - 1) : ReDim objGenArray(rowCount - 1) : ReDim objOffsetArray(rowCount - 1)
+        ReDim objTypeArray(rowCount - 1) : ReDim objField2Array(rowCount - 1)
+
+        Dim fieldVals(2) As Long
+        Dim bytePos As Integer = 0
+        Dim s As Integer, k As Integer, j As Integer
+        Dim sectionFirstID As Integer, sectionCount As Integer
+        For s = 0 To UBound(indexItems) - 1 Step 2
+            sectionFirstID = CInt(Val(indexItems(s)))
+            sectionCount = CInt(Val(indexItems(s + 1)))
+            For k = 0 To sectionCount - 1
+                If objCount >= rowCount Then Exit For
+
+                For f = 0 To 2
+                    fieldVals(f) = 0
+                    For j = 1 To fieldWidths(f)
+                        fieldVals(f) = fieldVals(f) * 256 + xrefStreamBytes(bytePos)
+                        bytePos += 1
+                    Next j
+                Next f
+                If fieldWidths(0) = 0 Then fieldVals(0) = 1
+
+                objIDarray(objCount) = sectionFirstID + k
+                objTypeArray(objCount) = CInt(fieldVals(0))
+                objField2Array(objCount) = CInt(fieldVals(1))
+                objGenArray(objCount) = CInt(fieldVals(2))
+                If fieldVals(0) = 1 Then
+                    objOffsetArray(objCount) = fieldVals(1) + 1
+                Else
+                    objOffsetArray(objCount) = -1
+                End If
+                objCount += 1
+            Next k
+        Next s
+
+        Return (objCount > 0)
+
+    End Function
+
     Public Function PDFread_GetRootID(ByVal pdfFileName As String, _
                                       ByRef rootObjID As Integer, _
                                       ByRef rootObjGen As Integer) As Boolean
@@ -549,6 +629,44 @@ ErrorHandler:
         If (pagetreeID = 0) Then
             Return False
         End If
+        Return True
+
+    End Function
+
+    Public Function PDFread_GetPageOffsetArray(ByVal pdfFileName As String, _
+                                               ByRef pageOffsetArray() As Long, _
+                                               ByRef pageCount As Integer, _
+                                      Optional ByVal openFileNumber As Long = -1) As Boolean
+        'PURPOSE: Return the file offsets of all page objects, in the order of PDFread_GetPagetreeInfo
+        '         (root -> page tree -> pages), so index i of both lists is the same page.
+        '         - returns False when the root, the page tree or its kids were not found (pageCount 0).
+
+        pageCount = 0
+        ReDim pageOffsetArray(0)
+
+        Dim rootID, rootGen As Integer
+        If PDFread_GetRootID(pdfFileName, rootID, rootGen) = False Then Return False
+        Dim rootOffset As Long = PDFread_FindResource(pdfFileName, rootID, rootGen, openFileNumber).resOffset
+        If rootOffset < 1 Then Return False
+
+        Dim pagetreeID, pagetreeGen, namesdictID, namesdictGen As Integer
+        If PDFread_GetRootInfo(pdfFileName, rootOffset, pagetreeID, pagetreeGen, namesdictID, namesdictGen) = False Then Return False
+        Dim pagetreeOffset As Long = PDFread_FindResource(pdfFileName, pagetreeID, pagetreeGen, openFileNumber).resOffset
+        If pagetreeOffset < 1 Then Return False
+
+        Dim pgObjIDs() As Integer = New Integer(0) {}
+        Dim pgObjGens() As Integer = New Integer(0) {}
+        Dim pgCount As Integer
+        If PDFread_GetPagetreeInfo(pdfFileName, pagetreeOffset, pgObjIDs, pgObjGens, pgCount) = False Then Return False
+
+        If pgCount > 0 Then
+            ReDim pageOffsetArray(pgCount - 1)
+            Dim i As Integer
+            For i = 0 To pgCount - 1
+                pageOffsetArray(i) = PDFread_FindResource(pdfFileName, pgObjIDs(i), pgObjGens(i), openFileNumber).resOffset
+            Next i
+        End If
+        pageCount = pgCount
         Return True
 
     End Function

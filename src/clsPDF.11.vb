@@ -23,6 +23,11 @@ Partial Class clsPDF
     Private PDFwrite_PagesModified As Boolean
     Private PDFwrite_PageStreamCompress As Boolean
     Private PDFwrite_Type3cpCount As Integer
+    ' Kept by PDFwrite_BeginPage for PDFwrite_EndPage: the page size in points and the ID of the
+    ' page's content stream (its /Length object takes the next ID).
+    Private PDFwrite_PageWidth As Integer
+    Private PDFwrite_PageHeight As Integer
+    Private PDFwrite_PageContentObjID As Integer
 
     'Page resources
 
@@ -294,6 +299,249 @@ gxoErr:
 pcfErr:
         FileNum_Close(pdfFileNum)
         Return False
+    End Function
+
+    ''' <summary>
+    ''' One-time set-up for the writer. The writer uses the reader's helpers, so the reader's tables
+    ''' are filled here; per-file state is reset by the Create/Append routines.
+    ''' </summary>
+    Private Sub PDFwrite_InitConstants()
+        PDFread_InitConstants()
+    End Sub
+
+    ''' <summary>
+    ''' "%PDF-x.y" on a line of its own (PDFfile_SetVersion overwrites it there), then optionally a
+    ''' comment of four bytes above 127 that marks the file as binary. Every character is one byte.
+    ''' </summary>
+    Private Function PDF_BuildFileHeaderString(ByVal pdfVersion As String, Optional ByVal addBinaryMarker As Boolean = True) As String
+        pdfVersion = Trim(pdfVersion) : If Len(pdfVersion) <> 3 Then pdfVersion = "1.4"
+        Dim s As String = "%PDF-" & pdfVersion & vbLf
+        If addBinaryMarker Then s = s & "%" & ChrW(226) & ChrW(227) & ChrW(207) & ChrW(211) & vbLf
+        Return s
+    End Function
+
+    ''' <summary>
+    ''' Writes strData at the 1-based fileOffset, or at the end of the file when fileOffset is below
+    ''' 1 (every recorded object offset assumes appends at the end). A file number below 1 opens and
+    ''' closes pdfFileName here; otherwise the caller's file number is used and left open.
+    ''' </summary>
+    Private Function PDFwrite_WriteString(ByVal pdfFileName As String, ByVal strData As String, Optional ByVal openFileNumber As Long = -1, Optional ByVal fileOffset As Long = -1) As Boolean
+        Dim pdfFileNum As Long
+        On Error GoTo pwsErr
+        If openFileNumber < 1 Then FileNum_OpenBINARY(pdfFileName, pdfFileNum) Else pdfFileNum = openFileNumber
+        If fileOffset < 1 Then fileOffset = FileNum_GetFileSize(pdfFileNum) + 1
+        PDFwrite_WriteString = FileNum_Binary_PutString(pdfFileNum, fileOffset, strData)
+        If openFileNumber < 1 Then FileNum_Close(pdfFileNum)
+        Exit Function
+pwsErr:
+        If openFileNumber < 1 And pdfFileNum > 0 Then FileNum_Close(pdfFileNum)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Appends the whole array at the end of the file. File numbers as in PDFwrite_WriteString.
+    ''' </summary>
+    Private Function PDFwrite_WriteBytes(ByVal pdfFileName As String, ByRef byteData() As Byte, Optional ByVal openFileNumber As Long = -1) As Boolean
+        Dim pdfFileNum As Long
+        On Error GoTo pwbErr
+        If openFileNumber < 1 Then FileNum_OpenBINARY(pdfFileName, pdfFileNum) Else pdfFileNum = openFileNumber
+        PDFwrite_WriteBytes = FileNum_Binary_PutBytes(pdfFileNum, FileNum_GetFileSize(pdfFileNum) + 1, byteData)
+        If openFileNumber < 1 Then FileNum_Close(pdfFileNum)
+        Exit Function
+pwbErr:
+        If openFileNumber < 1 And pdfFileNum > 0 Then FileNum_Close(pdfFileNum)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Appends numBytes of srcFileName, from its 1-based srcOffset, to the PDF, in chunks. A source
+    ''' file number below 1 opens and closes srcFileName here.
+    ''' </summary>
+    Private Function PDFwrite_WriteBytesFromFile(ByVal pdfFileName As String, ByVal srcFileName As String, ByVal srcOffset As Long, ByVal numBytes As Long, Optional ByVal openFileNumber As Long = -1, Optional ByVal srcOpenFileNumber As Long = -1) As Boolean
+        Dim srcFileNum As Long
+        Dim chunkBytes() As Byte
+        Dim chunkLen As Integer
+        Dim result As Boolean = True
+        On Error GoTo pwfErr
+        If srcOpenFileNumber < 1 Then FileNum_OpenBINARY_ReadOnly(srcFileName, srcFileNum) Else srcFileNum = srcOpenFileNumber
+        Do While numBytes > 0 And result
+            chunkLen = CInt(Math.Min(numBytes, 1048576))
+            ReDim chunkBytes(chunkLen - 1)
+            FileNum_Binary_GetBytes(srcFileNum, srcOffset, chunkLen, chunkBytes)
+            result = PDFwrite_WriteBytes(pdfFileName, chunkBytes, openFileNumber)
+            srcOffset += chunkLen : numBytes -= chunkLen
+        Loop
+        If srcOpenFileNumber < 1 Then FileNum_Close(srcFileNum)
+        Return result
+pwfErr:
+        If srcOpenFileNumber < 1 And srcFileNum > 0 Then FileNum_Close(srcFileNum)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Opens a page: writes the header of the page's content stream, whose /Length refers to the
+    ''' next object ID, and marks the page open. The AddPageObject_* calls then append to the stream,
+    ''' and no resource can be added until PDFwrite_EndPage. Sizes are in points.
+    ''' </summary>
+    Public Function PDFwrite_BeginPage(ByVal pdfFileName As String, ByVal pgWidth As Integer, ByVal pgHeight As Integer, Optional ByVal openFileNumber As Long = -1, Optional ByVal compressPageStream As Boolean = False) As Boolean
+        If PDFwrite_PageStreamStartOffset > 0 Then Return False
+        If PDFwrite_FormStreamStartOffset > 0 Then PDFwrite_AddRes_EndFormXObject(pdfFileName, openFileNumber)
+
+        ReDim PDFwrite_PageProcs(0) : PDFwrite_PageProcCount = 0
+        ReDim PDFwrite_PageFonts(0) : PDFwrite_PageFontCount = 0
+        ReDim PDFwrite_PageXobjs(0) : PDFwrite_PageXobjCount = 0
+        ReDim PDFwrite_PagePatterns(0) : PDFwrite_PagePatternCount = 0
+        ReDim PDFwrite_PageCSpaces(0) : PDFwrite_PageCSpaceCount = 0
+        ReDim PDFwrite_PageGStates(0) : PDFwrite_PageGStateCount = 0
+        ReDim PDFwrite_PageAnnots(0) : PDFwrite_PageAnnotCount = 0
+
+        PDFwrite_PageStreamCompress = compressPageStream
+        PDFwrite_PageWidth = pgWidth : PDFwrite_PageHeight = pgHeight
+        PDFwrite_PageContentObjID = PDFwrite_NextID
+
+        Dim objOffset As Long = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        PDFwrite_AddResToArray(pdfFileName, PDFwrite_PageContentObjID, 0, pdfFileName, objOffset, "")
+        Dim result As Boolean = PDFwrite_WriteString(pdfFileName, PDF_BuildStreamHeaderString(PDFwrite_PageContentObjID, 0, (PDFwrite_PageContentObjID + 1) & " 0 R", PDFwrite_PageStreamCompress), openFileNumber, -1)
+        ' Advanced once only, as in PDFwrite_AddRes_BeginImageData_LZW8bit: the next ID is the
+        ' length object that PDFwrite_EndPage writes.
+        PDFwrite_NextID += 1
+
+        ' The first byte of the stream data. Above 0, it marks the page as open.
+        PDFwrite_PageStreamStartOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Closes the open page: ends its content stream, then writes the stream's length object, the
+    ''' page's resources object (the resources its page objects named), an annotations array when
+    ''' there are annotations, and the /Page object, which is added to the page list. Without an
+    ''' open page it does nothing and returns False.
+    ''' </summary>
+    Public Function PDFwrite_EndPage(ByVal pdfFileName As String, Optional ByVal openFileNumber As Long = -1) As Boolean
+        If PDFwrite_PageStreamStartOffset < 1 Then Return False
+
+        Dim result As Boolean = True
+        Dim objOffset As Long
+        Dim streamLen As Long = PDF_FileLen(pdfFileName, openFileNumber) + 1 - PDFwrite_PageStreamStartOffset
+
+        ' A compressed page stream is read back, cut off and written again deflated.
+        If PDFwrite_PageStreamCompress And streamLen > 0 Then
+            Dim pdfFileNum As Long
+            If openFileNumber < 1 Then FileNum_OpenBINARY(pdfFileName, pdfFileNum) Else pdfFileNum = openFileNumber
+            Dim rawBytes(CInt(streamLen) - 1) As Byte
+            Dim packedBytes() As Byte = {0}
+            FileNum_Binary_GetBytes(pdfFileNum, PDFwrite_PageStreamStartOffset, CInt(streamLen), rawBytes)
+            FileNum_SetFileSize(pdfFileNum, PDFwrite_PageStreamStartOffset - 1)
+            StreamFilter_Deflate_CompressBytes(rawBytes, CInt(streamLen), packedBytes, 0)
+            result = PDFwrite_WriteBytes(pdfFileName, packedBytes, pdfFileNum)
+            streamLen = packedBytes.Length
+            If openFileNumber < 1 Then FileNum_Close(pdfFileNum)
+        End If
+        ' The line feed before "endstream" is outside /Length, as in the image writers.
+        result = result And PDFwrite_WriteString(pdfFileName, vbLf & PDF_BuildStreamTrailerString(), openFileNumber, -1)
+
+        'length object
+        Dim lenID As Integer = PDFwrite_PageContentObjID + 1
+        objOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        PDFwrite_AddResToArray(pdfFileName, lenID, 0, pdfFileName, objOffset, "")
+        result = result And PDFwrite_WriteString(pdfFileName, PDF_BuildValueResourceString(lenID, 0, CStr(streamLen)), openFileNumber, -1)
+        PDFwrite_NextID += 1
+
+        'resources object
+        Dim resID As Integer = PDFwrite_NextID
+        objOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        PDFwrite_AddResToArray(pdfFileName, resID, 0, pdfFileName, objOffset, "")
+        result = result And PDFwrite_WriteString(pdfFileName, PDF_BuildPageResourcesString(resID, 0, PDFwrite_PageProcs, PDFwrite_PageProcCount, PDFwrite_PageFonts, PDFwrite_PageFontCount, PDFwrite_PageXobjs, PDFwrite_PageXobjCount, PDFwrite_PagePatterns, PDFwrite_PagePatternCount, PDFwrite_PageCSpaces, PDFwrite_PageCSpaceCount, PDFwrite_PageGStates, PDFwrite_PageGStateCount), openFileNumber, -1)
+        PDFwrite_NextID += 1
+
+        'annotations array
+        Dim annotsRef As String = ""
+        If PDFwrite_PageAnnotCount > 0 Then
+            Dim annotsID As Integer = PDFwrite_NextID
+            objOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+            PDFwrite_AddResToArray(pdfFileName, annotsID, 0, pdfFileName, objOffset, "")
+            result = result And PDFwrite_WriteString(pdfFileName, PDF_BuildPageAnnotsString(annotsID, 0, PDFwrite_PageAnnots, PDFwrite_PageAnnotCount), openFileNumber, -1)
+            PDFwrite_NextID += 1
+            annotsRef = "/Annots " & annotsID & " 0 R"
+        End If
+
+        'page object; page numbers are 0-based
+        Dim pageID As Integer = PDFwrite_NextID
+        objOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        PDFwrite_AddResToArray(pdfFileName, pageID, 0, pdfFileName, objOffset, "/Page")
+        result = result And PDFwrite_WriteString(pdfFileName, PDF_BuildValueResourceString(pageID, 0, "<</Type/Page/Parent " & PDFwrite_PagesID & " " & PDFwrite_PagesGen & " R/MediaBox[0 0 " & PDFwrite_PageWidth & " " & PDFwrite_PageHeight & "]/Contents " & PDFwrite_PageContentObjID & " 0 R/Resources " & resID & " 0 R" & annotsRef & ">>"), openFileNumber, -1)
+        PDFwrite_AddPageResToArray(pageID, 0, objOffset, PDFwrite_PageResCount)
+        PDFwrite_NextID += 1
+
+        PDFwrite_PagesModified = True
+        PDFwrite_PageStreamStartOffset = 0
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Ends the file: closes an open page, then writes the /Pages object (the pages in page order),
+    ''' the /Catalog, a cross-reference table of every object written (offsets 0-based there, 20
+    ''' bytes a line) and the trailer. The caller's file number is left open. isAppendMode needs
+    ''' nothing more here, since the table lists the existing objects too.
+    ''' </summary>
+    Public Function PDFwrite_CloseFile(ByVal pdfFileName As String, Optional ByVal openFileNumber As Long = -1, Optional ByVal isAppendMode As Boolean = False) As Boolean
+        If PDFwrite_PageStreamStartOffset > 0 Then PDFwrite_EndPage(pdfFileName, openFileNumber)
+        If PDFwrite_FormStreamStartOffset > 0 Then PDFwrite_AddRes_EndFormXObject(pdfFileName, openFileNumber)
+
+        Dim result As Boolean
+        Dim objOffset As Long
+        Dim i As Integer
+        Dim pgOffset As Long, arrPos As Integer
+
+        'pages object; with no page the kids array holds a single 0, which PDF_BuildPagesString skips
+        Dim kidIDs(0) As Integer, kidGens(0) As Integer
+        If PDFwrite_PageResCount > 0 Then ReDim kidIDs(PDFwrite_PageResCount - 1) : ReDim kidGens(PDFwrite_PageResCount - 1)
+        For i = 0 To PDFwrite_PageResCount - 1
+            PDFwrite_GetPageInfo(pdfFileName, i, pgOffset, kidIDs(i), kidGens(i), arrPos)
+        Next i
+        objOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        ' A /Pages object taken over from an existing file is already in the table: it moves here.
+        If PDFwrite_FindResource(pdfFileName, PDFwrite_PagesID, PDFwrite_PagesGen).resObjID = PDFwrite_PagesID Then
+            PDFwrite_ModifyResInArray(pdfFileName, PDFwrite_PagesID, PDFwrite_PagesGen, pdfFileName, objOffset, "/Pages")
+        Else
+            PDFwrite_AddResToArray(pdfFileName, PDFwrite_PagesID, PDFwrite_PagesGen, pdfFileName, objOffset, "/Pages")
+        End If
+        result = PDFwrite_WriteString(pdfFileName, PDF_BuildPagesString(PDFwrite_PagesID, PDFwrite_PagesGen, kidIDs, kidGens), openFileNumber, -1)
+
+        'catalog object
+        Dim catID As Integer = PDFwrite_NextID
+        objOffset = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        PDFwrite_AddResToArray(pdfFileName, catID, 0, pdfFileName, objOffset, "/Catalog")
+        result = result And PDFwrite_WriteString(pdfFileName, PDF_BuildValueResourceString(catID, 0, "<</Type/Catalog/Pages " & PDFwrite_PagesID & " " & PDFwrite_PagesGen & " R>>"), openFileNumber, -1)
+        PDFwrite_NextID += 1
+
+        'cross-reference table: one entry per object ID; IDs never written are free
+        Dim highestID As Integer = PDFwrite_NextID - 1
+        For i = 0 To PDFwrite_RES_Count - 1
+            If PDFwrite_RES_Array(i).resObjID > highestID Then highestID = PDFwrite_RES_Array(i).resObjID
+        Next i
+        Dim xrefOffsets(highestID) As Long, xrefGens(highestID) As Integer
+        For i = 0 To PDFwrite_RES_Count - 1
+            ' An object kept inside an object stream has no offset of its own (it would need a
+            ' cross-reference stream); the stream that holds it is listed.
+            If PDFwrite_RES_Array(i).resObjID > 0 And PDFwrite_RES_Array(i).streamContainerObjID = 0 Then
+                xrefOffsets(PDFwrite_RES_Array(i).resObjID) = PDFwrite_RES_Array(i).resOffset
+                xrefGens(PDFwrite_RES_Array(i).resObjID) = PDFwrite_RES_Array(i).resObjGen
+            End If
+        Next i
+        Dim xrefOffset As Long = PDF_FileLen(pdfFileName, openFileNumber) + 1
+        Dim xrefStr As New System.Text.StringBuilder("xref" & vbLf & "0 " & (highestID + 1) & vbLf & "0000000000 65535 f " & vbLf)
+        For i = 1 To highestID
+            If xrefOffsets(i) > 0 Then
+                xrefStr.Append(Format(xrefOffsets(i) - 1, "0000000000") & " " & Format(xrefGens(i), "00000") & " n " & vbLf)
+            Else
+                xrefStr.Append("0000000000 65535 f " & vbLf)
+            End If
+        Next i
+        xrefStr.Append(PDF_BuildFileTrailerString(highestID, catID, 0, xrefOffset))
+        result = result And PDFwrite_WriteString(pdfFileName, xrefStr.ToString, openFileNumber, -1)
+
+        Return result
     End Function
 
     Public Function PDFwrite_CreateFileFromExistingFile(existingPDFfileName As String, outPDFfileName As String) As Boolean

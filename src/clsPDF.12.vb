@@ -273,6 +273,40 @@ Partial Friend Class clsPDF
         Return mboxValue <> ""
     End Function
 
+    ' return the value of an entry of an object already written to the pdf being written
+    ' (objects are located through the write-side table, PDFwrite_FindResource)
+    '  followReferences: a reference value ("ID_GEN_R") is replaced by the value of that object
+    '  searchParents: an entry missing from the object is looked for up its /Parent chain
+    Private Function PDFwrite_GetResourceItemValue(ByVal pdfFileName As String,
+                                                   ByVal pdfResourceOffset As Long,
+                                                   ByVal itemName As String,
+                                                   Optional ByVal openFileNumber As Long = -1,
+                                                   Optional ByVal followReferences As Boolean = False,
+                                                   Optional ByVal searchParents As Boolean = False) As String
+        Dim retVal As String = PDFread_GetResourceItemValue(pdfFileName, pdfResourceOffset, itemName, openFileNumber)
+        Dim refStr As String
+        Dim refID As Integer, refGen As Integer
+
+        Do While retVal = "" And searchParents
+            refStr = PDFread_GetResourceItemValue(pdfFileName, pdfResourceOffset, "/Parent", openFileNumber)
+            If Right(refStr, 2) <> "_R" Then Exit Do
+            refID = CInt(Val(refStr))
+            refGen = CInt(Val(Mid(refStr, InStr(1, refStr, "_") + 1)))
+            pdfResourceOffset = PDFwrite_FindResource(pdfFileName, refID, refGen, openFileNumber).resOffset
+            If pdfResourceOffset < 1 Then Exit Do
+            retVal = PDFread_GetResourceItemValue(pdfFileName, pdfResourceOffset, itemName, openFileNumber)
+        Loop
+
+        If followReferences And Right(retVal, 2) = "_R" Then
+            refID = CInt(Val(retVal))
+            refGen = CInt(Val(Mid(retVal, InStr(1, retVal, "_") + 1)))
+            Dim refOffset As Long = PDFwrite_FindResource(pdfFileName, refID, refGen, openFileNumber).resOffset
+            If refOffset > 0 Then retVal = PDFread_GetResourceValue(pdfFileName, refOffset, openFileNumber)
+        End If
+
+        Return retVal
+    End Function
+
     Private Function PDFread_GetNamesArray(ByVal pdfFileName As String, ByVal namesOffset As Long, ByRef namesIDs() As Integer, ByRef namesGens() As Integer, ByRef namesStrings() As String, ByRef namesCount As Integer, Optional ByVal openFileNumber As Long = -1) As Boolean
         namesCount = 0
         namesIDs = New Integer(0) {}

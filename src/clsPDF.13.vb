@@ -317,7 +317,7 @@ Partial Friend Class clsPDF
         'non-compressing data will be high resolution images.
         Dim tempb() As Byte
         ReDim tempb(dataBytes.Length - 1)
-        ArrayB_FromString_1(dataBytes, tempb, 0)
+        ArrayB_FromString(dataBytes, tempb, 0)
         Dim cBytes() As Byte
         ReDim cBytes(0)
 
@@ -850,6 +850,20 @@ Partial Friend Class clsPDF
 
         Return returnFilter
 
+    End Function
+
+
+    ''' <summary>
+    ''' Index of the smallest value, scanning upward, so on a tie the lower index (raw, index 0, in
+    ''' the compression choosers) wins. An empty or unallocated array gives 0.
+    ''' </summary>
+    Private Function ArrayINT_GetLowestValueIndex(ByRef intArray() As Integer) As Integer
+        If intArray Is Nothing OrElse intArray.Length = 0 Then Return 0
+        Dim lowestIndex As Integer = LBound(intArray)
+        For i As Integer = LBound(intArray) + 1 To UBound(intArray)
+            If intArray(i) < intArray(lowestIndex) Then lowestIndex = i
+        Next
+        Return lowestIndex
     End Function
 
 

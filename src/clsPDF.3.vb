@@ -164,6 +164,62 @@ Partial Friend Class clsPDF
 
     End Function
 
+    Private Function PDF_BuildExtGStateString(ByVal objID As Integer, ByVal objGen As Integer, ByVal overprintStroking As Boolean, ByVal overprintNonStroking As Boolean, ByVal overprintWhiteIsClear As Boolean, ByVal overprintBlendMode As String, ByVal opacityStroking0to100 As Single, ByVal opacityNonStroking0to100 As Single) As String
+        ' Example: 12 0 obj
+        '          <</Type/ExtGState/OP true/op true/OPM 1/BM/Multiply/CA .5/ca .5>>
+        '          endobj
+        ' OPM 1 (overprintWhiteIsClear): colour components of 0 leave what is below unchanged.
+        ' An empty blend mode leaves /BM out.
+
+        Dim blendModeStr As String = ""
+        If overprintBlendMode <> "" Then
+            If Left(overprintBlendMode, 1) = "/" Then overprintBlendMode = Mid(overprintBlendMode, 2)
+            blendModeStr = "/BM/" & overprintBlendMode
+        End If
+
+        Return PDF_BuildValueResourceString(objID, objGen, "<</Type/ExtGState/OP " & LCase(CStr(overprintStroking)) & "/op " & LCase(CStr(overprintNonStroking)) & _
+            "/OPM " & IIf(overprintWhiteIsClear, "1", "0") & blendModeStr & _
+            "/CA " & PDF_FormatNumber(CDbl(opacityStroking0to100) / 100) & "/ca " & PDF_FormatNumber(CDbl(opacityNonStroking0to100) / 100) & ">>")
+
+    End Function
+
+    Private Function PDF_BuildColorSpace_ICC_String(ByVal objID As Integer, ByVal objGen As Integer, ByVal iccStreamObjID As Integer, ByVal iccStreamObjGen As Integer) As String
+        ' Example: 15 0 obj
+        '          [/ICCBased 14 0 R]
+        '          endobj
+        Return PDF_BuildValueResourceString(objID, objGen, "[/ICCBased " & iccStreamObjID & " " & iccStreamObjGen & " R]")
+    End Function
+
+    Private Function PDF_BuildColorSpace_Indexed8bitCMYK_String(ByVal objID As Integer, ByVal objGen As Integer, ByVal lookupObjID As Integer, ByVal lookupObjGen As Integer) As String
+        ' 256 colours, the lookup table stream holds 4 CMYK bytes for each (1024 bytes)
+        ' Example: 17 0 obj
+        '          [/Indexed/DeviceCMYK 255 16 0 R]
+        '          endobj
+        Return PDF_BuildValueResourceString(objID, objGen, "[/Indexed/DeviceCMYK 255 " & lookupObjID & " " & lookupObjGen & " R]")
+    End Function
+
+    Private Function PDF_BuildColorProfileStream_ICC_String(ByVal objID As Integer, ByVal objGen As Integer, ByRef iccByteArray() As Byte, ByVal iccByteCount As Integer, ByVal iccNumComponents As Integer) As String
+        ' Example: 14 0 obj
+        '          <</N 3/Alternate/DeviceRGB/Length 3144>>stream
+        '          {profile bytes}
+        '          endstream
+        '          endobj
+        ' The alternate colour space follows the number of components (1 gray, 4 CMYK, else RGB).
+
+        Dim alternateStr As String
+        Select Case iccNumComponents
+            Case 1
+                alternateStr = "/DeviceGray"
+            Case 4
+                alternateStr = "/DeviceCMYK"
+            Case Else
+                alternateStr = "/DeviceRGB"
+        End Select
+
+        Return objID & " " & objGen & " obj" & vbLf & "<</N " & iccNumComponents & "/Alternate" & alternateStr & "/Length " & iccByteCount & ">>stream" & vbLf & _
+            ArrayB_GetString(iccByteArray, 0, iccByteCount) & vbLf & "endstream" & vbLf & "endobj" & vbLf
+    End Function
+
     ''' <summary>
     ''' Glyph widths are in thousandths of the font size: 500 units at 12 points gives 6 points.
     ''' </summary>

@@ -572,6 +572,17 @@ Partial Friend Class clsPDF
     End Function
 
     ''' <summary>
+    ''' Closes an open form XObject stream. Nothing opens one: PDFwrite_FormStreamStartOffset is only
+    ''' ever set to 0, and its opener PDFwrite_AddRes_BeginFormXObject exists only in comments, so
+    ''' there is never a form to close.
+    ''' </summary>
+    Public Function PDFwrite_AddRes_EndFormXObject(ByVal pdfFileName As String, Optional ByVal pdfOpenFileNumber As Long = -1) As Boolean
+        If PDFwrite_FormStreamStartOffset < 1 Then Return True
+        PDFwrite_FormStreamStartOffset = 0
+        Return False
+    End Function
+
+    ''' <summary>
     ''' Writes the reserved CharProcs and Encoding objects for a Type 3 font, each optionally inside
     ''' an object stream.
     ''' </summary>
@@ -710,7 +721,7 @@ Partial Friend Class clsPDF
 
             Dim tmpOrigLen As Integer = tmpByteArray.Length
             Dim tmpSmallestArr1() As Byte = {0}
-            Dim tmpFormat1 As CompressionFormatTypeEnum
+            Dim tmpFormat1 As String
 
             ' The best lossless filter for the raw 24-bit RGB pixels is chosen, giving the size
             ' the JPEG candidate is compared against.
@@ -732,7 +743,7 @@ Partial Friend Class clsPDF
             imgDataIsJPEG = True
 
             Dim tmpSmallestArr2() As Byte = {0}
-            Dim tmpFormat2 As CompressionFormatTypeEnum
+            Dim tmpFormat2 As String
 
             tmpFormat2 = PDF_GetBestImageCompressionFilter(tmpByteArray_JPEG, tmpSmallestArr2, tmpOutWidth, tmpOutHeight, 24, True, False)
 

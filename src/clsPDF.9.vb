@@ -133,6 +133,103 @@ Partial Friend Class clsPDF
         Return emptyResource
     End Function
 
+    ''' <summary>
+    ''' True while PDFread_LoadFileResources fills the table, so that a lookup made during the load
+    ''' (an xref stream whose /Length is an indirect object) does not start a second load.
+    ''' </summary>
+    Private PDFread_RES_Loading As Boolean
+
+    Private Function PDFread_LoadFileResources(ByVal pdfFileName As String,
+                                               Optional ByVal openFileNumber As Long = -1) As Boolean
+        'fill the read-side resource table (PDFread_RES_Array) for this file from its xref:
+        'one entry per object in use, with its /Type value, sorted by file offset
+        'the table is kept while the file name and the file length stay the same
+
+        If PDFread_RES_Loading Then Return False
+
+        Dim inpFileNum As Long
+        On Error GoTo lfrErr
+        If openFileNumber < 1 Then
+            FileNum_OpenBINARY_ReadOnly(pdfFileName, inpFileNum)
+        Else
+            inpFileNum = openFileNumber
+        End If
+        Dim fileLength As Long = FileNum_GetFileSize(inpFileNum)
+
+        If StrComp(PDFread_RES_CurrentFN, pdfFileName, CompareMethod.Text) = 0 And fileLength = PDFread_RES_CurrentFLen Then
+            If openFileNumber < 1 Then FileNum_Close(inpFileNum)
+            Return True
+        End If
+
+        'the name and length are set first: PDFread_AddResToArray starts a new array for any
+        'other name, and the item readers re-use the length
+        PDFread_RES_Loading = True
+        PDFread_RES_CurrentFN = pdfFileName
+        PDFread_RES_CurrentFLen = fileLength
+        ReDim PDFread_RES_Array(0)
+        PDFread_RES_Count = 0
+
+        Dim objIDs() As Integer = New Integer(0) {}
+        Dim objGens() As Integer = New Integer(0) {}
+        Dim objOffsets() As Long = New Long(0) {}
+        Dim objCount As Integer, highestObjID As Integer
+        Dim firstXrefOffset As Long
+        Dim xrefOffset As Long = PDFread_GetXrefOffset(pdfFileName, inpFileNum)
+        If xrefOffset > 0 Then
+            Call PDFread_GetXrefInfo(pdfFileName, xrefOffset, objIDs, objGens, objOffsets, objCount, highestObjID, firstXrefOffset, inpFileNum)
+        End If
+
+        'the newest xref section is read first, so an object listed again in an older
+        'section (an earlier version of it) is skipped
+        Dim seenIDs As New System.Collections.Generic.HashSet(Of Integer)
+        Dim resType As String
+        Dim i As Integer
+        For i = 0 To objCount - 1
+            If seenIDs.Add(objIDs(i)) Then
+                'free entries have offset -1, object 0 heads the free list
+                If objIDs(i) > 0 And objOffsets(i) > 0 Then
+                    resType = PDFread_GetResourceItemValue(pdfFileName, objOffsets(i), "/Type", inpFileNum)
+                    Call PDFread_AddResToArray(pdfFileName, PDFread_RES_Array, PDFread_RES_Count, objIDs(i), objGens(i), pdfFileName, objOffsets(i), resType)
+                End If
+            End If
+        Next i
+
+        'sort by file offset (PDFread_GetNextResourceOffset relies on it)
+        If PDFread_RES_Count > 1 Then
+            Dim sortKeys() As Long
+            ReDim sortKeys(PDFread_RES_Count - 1)
+            For i = 0 To PDFread_RES_Count - 1
+                sortKeys(i) = PDFread_RES_Array(i).resOffset
+            Next i
+            Array.Sort(sortKeys, PDFread_RES_Array, 0, PDFread_RES_Count)
+        End If
+
+        PDFread_RES_Loading = False
+        If openFileNumber < 1 Then FileNum_Close(inpFileNum)
+        Return (PDFread_RES_Count > 0)
+
+lfrErr:
+        'a failed load is not kept
+        PDFread_RES_Loading = False
+        PDFread_RES_CurrentFN = ""
+        PDFread_RES_Count = 0
+        If openFileNumber < 1 And inpFileNum > 0 Then FileNum_Close(inpFileNum)
+        Return False
+    End Function
+
+    Private Function PDFread_LoadFileResources_GetFileStartOffset(ByVal openFileNumber As Long) As Long
+        'return the number of bytes in front of "%PDF-" (a pdf inside another file)
+        'return 0 for a normal pdf file, or when "%PDF-" is not in the first 1024 bytes
+        Dim fileLength As Long = FileNum_GetFileSize(openFileNumber)
+        If fileLength < 1 Then Return 0
+
+        Dim probeStr As String = Space(CInt(Math.Min(1024, fileLength)))
+        FileNum_Binary_GetString(openFileNumber, 1, -1, probeStr)
+        Dim versIndex As Integer = InStr(1, probeStr, "%PDF-")
+        If versIndex > 0 Then Return versIndex - 1
+        Return 0
+    End Function
+
     Private Function PDFwrite_FindResource(ByVal pdfFileName As String,
                                            ByVal pdfObjID As Integer,
                                            ByVal pdfObjGen As Integer,
@@ -451,6 +548,17 @@ Partial Friend Class clsPDF
             retStr = Trim(retStr)
         End If
         Return retStr
+    End Function
+
+    Public Function PDFread_GetResourceValue(ByVal pdfFileName As String, _
+                                             ByVal pdfResourceOffset As Long, _
+                                             Optional ByVal openFileNumber As Long = -1) As String
+        'return the value of an indirect object that is not a dictionary, eg "612" or
+        '"[ 0 0 612 792 ]" (the text between "obj" and "endobj")
+        'an offset below 1 (object not found) returns "", as PDFread_GetResourceItemValue does
+        If pdfResourceOffset < 1 Then Return ""
+        Dim streamPresent As Boolean
+        Return PDFread_GetEntireObjectHeader(pdfFileName, pdfResourceOffset, streamPresent, openFileNumber)
     End Function
 
     Public Function PDFread_ObjHeaderStr_ParseObjectRef(ByVal inpValStr As String, _

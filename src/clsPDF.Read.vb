@@ -135,6 +135,92 @@ Partial Friend Class clsPDF
         Loop While seekOffset <= pdfFSize
     End Function
 
+    Private Function PDFfile_FindNextStopPos(ByVal pdfFileName As String,
+            ByVal currPos As Long, Optional ByVal openFileNumber As Long = -1,
+            Optional ByVal pdfFileLength As Long = -1) As Long
+        'search current .pdf (main) file data, starting at {currPos}, for the start of
+        'the NEXT pdf 'item': the next delimiter char, or the first non-space char after
+        'white space.  "<<" and ">>" are one item, any other delimiter (except "/") at
+        '{currPos} is a one-character item
+        '
+        'return that position (always > currPos), or 0 if no item follows before the
+        'end of the file (or before {pdfFileLength}, when passed)
+
+        PDFread_InitConstants()
+
+        Dim fn As Long
+        If openFileNumber < 1 Then
+            On Error GoTo exitFunct
+            FileNum_OpenBINARY_ReadOnly(pdfFileName, fn)
+            On Error GoTo 0
+        Else
+            fn = openFileNumber
+        End If
+
+        'get the file size, or re-use the already-known size
+        Dim pdfFSize As Long
+        If pdfFileLength > 0 Then
+            pdfFSize = pdfFileLength
+        ElseIf Len(PDFread_RES_CurrentFN) > 0 AndAlso StrComp(PDFread_RES_CurrentFN, pdfFileName, CompareMethod.Text) = 0 Then
+            pdfFSize = PDFread_RES_CurrentFLen
+        Else
+            pdfFSize = FileNum_GetFileSize(fn)
+        End If
+
+        Dim retPos As Long = 0
+
+        If currPos >= 1 And currPos <= pdfFSize Then
+            Dim bytesAtATime As Integer = 4000
+            Dim onePDFbytes() As Byte
+            Dim seekOffset As Long = currPos
+            Dim chunkLen As Integer
+            Dim fgOffset As Integer
+            Dim firstOffset As Integer = 1
+            Dim aByte As Integer
+            Dim itemEnded As Boolean = False
+
+            'read chunk of data from pdf (main), the first byte is the item at currPos
+            ReDim onePDFbytes(bytesAtATime - 1)
+            chunkLen = CInt(Math.Min(bytesAtATime, pdfFSize - seekOffset + 1))
+            Call FileNum_Binary_GetBytes(fn, seekOffset, chunkLen, onePDFbytes)
+
+            aByte = onePDFbytes(0)
+            If PDFread_SpaceChars(aByte) Then
+                itemEnded = True
+            ElseIf PDFread_DelimiterChars(aByte) And aByte <> 47 Then
+                'one-character item (or "<<", ">>"), the next item starts right after it
+                itemEnded = True
+                If (aByte = 60 Or aByte = 62) And chunkLen > 1 Then
+                    If onePDFbytes(1) = aByte Then firstOffset = 2
+                End If
+            End If
+
+            Do
+                For fgOffset = firstOffset To chunkLen - 1
+                    aByte = onePDFbytes(fgOffset)
+                    If PDFread_SpaceChars(aByte) Then
+                        itemEnded = True
+                    ElseIf itemEnded Or PDFread_DelimiterChars(aByte) Then
+                        retPos = seekOffset + fgOffset
+                        Exit Do
+                    End If
+                Next fgOffset
+
+                seekOffset = seekOffset + chunkLen
+                If seekOffset > pdfFSize Then Exit Do
+                chunkLen = CInt(Math.Min(bytesAtATime, pdfFSize - seekOffset + 1))
+                Call FileNum_Binary_GetBytes(fn, seekOffset, chunkLen, onePDFbytes)
+                firstOffset = 0
+            Loop
+        End If
+
+        If openFileNumber < 1 Then FileNum_Close(fn)
+        Return retPos
+
+exitFunct:
+        Return 0
+    End Function
+
     Private Function PDFread_ObjHeaderStr_FindNextStopPos(ByVal headerStr As String, ByVal currPos As Integer) As Integer
         'scan the !passed! string ({headerStr}), starting at {currpos}, looking for the
         'end of the current 'text' being evaluated (when whitespace or a delimeter is

@@ -282,6 +282,84 @@ Partial Friend Class clsPDF
 
     '-------------------------------------------------------------------------------------------
 
+    Private Function PDF_BuildFontString_Type1(ByVal objID As Integer, ByVal objGen As Integer, ByVal pdfBaseFontName As String) As String
+        ' Returns a String representing a (standard, not embedded) Type 1 Font object
+        ' Example: 12 0 obj
+        '          <</Type/Font/Subtype/Type1/BaseFont/Helvetica/Encoding/WinAnsiEncoding>>
+        '          endobj
+
+        If Left(pdfBaseFontName, 1) = "/" Then pdfBaseFontName = Mid(pdfBaseFontName, 2)
+
+        Return PDF_BuildValueResourceString(objID, objGen, "<</Type/Font/Subtype/Type1/BaseFont/" & pdfBaseFontName & "/Encoding/WinAnsiEncoding>>")
+    End Function
+
+    '-------------------------------------------------------------------------------------------
+
+    Private Function PDF_BuildFontString_TrueType(ByVal objID As Integer, ByVal objGen As Integer, ByVal ttfPSname As String, _
+                        ByVal fontFirstChar As Integer, ByVal fontLastChar As Integer, _
+                        ByRef fontCharWidths() As Integer, _
+                        ByVal fontDescriptorObjID As Integer, ByVal fontDescriptorObjGen As Integer) As String
+        ' Returns a String representing a TrueType Font object
+        ' Example: 14 0 obj
+        '          <</Type/Font/Subtype/TrueType/BaseFont/Arial-BoldMT/FirstChar 32/LastChar 126
+        '          /Widths[278 333 ...]
+        '          /FontDescriptor 13 0 R/Encoding/WinAnsiEncoding>>
+        '          endobj
+        ' fontCharWidths() is indexed by character code (fontFirstChar to fontLastChar), widths in 1/1000 em.
+
+        If Left(ttfPSname, 1) = "/" Then ttfPSname = Mid(ttfPSname, 2)
+
+        Dim sFontString As New System.Text.StringBuilder
+        Dim charIndex As Integer
+
+        sFontString.Append(objID & " " & objGen & " obj" & vbLf & "<</Type/Font/Subtype/TrueType/BaseFont/" & ttfPSname & "/FirstChar " & fontFirstChar & "/LastChar " & fontLastChar & vbLf & "/Widths[")
+        For charIndex = fontFirstChar To fontLastChar
+            sFontString.Append(fontCharWidths(charIndex) & " ")
+        Next charIndex
+        sFontString.Append("]" & vbLf & "/FontDescriptor " & fontDescriptorObjID & " " & fontDescriptorObjGen & " R/Encoding/WinAnsiEncoding>>" & vbLf & "endobj" & vbLf)
+
+        PDF_BuildFontString_TrueType = sFontString.ToString
+    End Function
+
+    '-------------------------------------------------------------------------------------------
+
+    Private Function PDF_BuildFontDescriptorString(ByVal objID As Integer, ByVal objGen As Integer, ByVal ttfPSname As String, _
+                        ByVal ttfBBoxX As Integer, ByVal ttfBBoxY As Integer, ByVal ttfBBoxWidth As Integer, ByVal ttfBBoxHeight As Integer, _
+                        ByVal ttfItalicAngle As Integer, ByVal ttfAscent As Integer, ByVal ttfDescent As Integer, _
+                        ByVal ttfCapHeight As Integer, ByVal ttfStemV As Integer, ByVal ttfFlags As Integer, _
+                        ByVal ttfMaxWidth As Integer, ByVal ttfAvgWidth As Integer, ByVal ttfMissingWidth As Integer, _
+                        ByVal fontFileObjID As Integer, ByVal fontFileObjGen As Integer, _
+                        ByVal ttfFamilyName As String, ByVal ttfWeightClass As Integer, ByVal ttfWidthClass As Integer) As String
+        ' Returns a String representing the FontDescriptor object of an embedded TrueType font (/FontFile2)
+        ' Example: 13 0 obj
+        '          <</Type/FontDescriptor/FontName/Arial-BoldMT/FontFamily(Arial)/Flags 32/FontBBox[-628 -376 2000 1010]
+        '          /ItalicAngle 0/Ascent 905/Descent -212/CapHeight 716/StemV 80/MaxWidth 2000/AvgWidth 479/MissingWidth 750
+        '          /FontWeight 700/FontStretch/Normal/FontFile2 12 0 R>>
+        '          endobj
+        ' The BBox is passed as x, y, width, height. /FontFamily, /FontWeight and /FontStretch
+        ' (usWidthClass 1 to 9) are left out when not known.
+
+        If Left(ttfPSname, 1) = "/" Then ttfPSname = Mid(ttfPSname, 2)
+
+        Dim stretchNames() As String = {"UltraCondensed", "ExtraCondensed", "Condensed", "SemiCondensed", "Normal", _
+                                        "SemiExpanded", "Expanded", "ExtraExpanded", "UltraExpanded"}
+
+        Dim familyStr As String = ""
+        If ttfFamilyName <> "" Then familyStr = "/FontFamily(" & PDF_FormatText(ttfFamilyName, Len(ttfFamilyName)) & ")"
+        Dim weightStr As String = ""
+        If ttfWeightClass > 0 Then weightStr = "/FontWeight " & ttfWeightClass
+        Dim stretchStr As String = ""
+        If ttfWidthClass >= 1 And ttfWidthClass <= 9 Then stretchStr = "/FontStretch/" & stretchNames(ttfWidthClass - 1)
+
+        Return PDF_BuildValueResourceString(objID, objGen, "<</Type/FontDescriptor/FontName/" & ttfPSname & familyStr & "/Flags " & ttfFlags & _
+            "/FontBBox[" & ttfBBoxX & " " & ttfBBoxY & " " & (ttfBBoxX + ttfBBoxWidth) & " " & (ttfBBoxY + ttfBBoxHeight) & "]" & vbLf & _
+            "/ItalicAngle " & ttfItalicAngle & "/Ascent " & ttfAscent & "/Descent " & ttfDescent & "/CapHeight " & ttfCapHeight & "/StemV " & ttfStemV & _
+            "/MaxWidth " & ttfMaxWidth & "/AvgWidth " & ttfAvgWidth & "/MissingWidth " & ttfMissingWidth & vbLf & _
+            weightStr & stretchStr & "/FontFile2 " & fontFileObjID & " " & fontFileObjGen & " R>>")
+    End Function
+
+    '-------------------------------------------------------------------------------------------
+
     Private Function PDF_BuildPageAnnotsString(ByVal objID As Integer, ByVal objGen As Integer, ByRef pdfAnnotIDArray() As String, ByVal pdfAnnotCount As Integer) As String
         '  Returns a String representing a Page's annotation array object definition
         ' Format:   [/XYZ423 nnnn 0 R/XYZ555 mmmm 0 R ...]
@@ -308,6 +386,21 @@ Partial Friend Class clsPDF
         Next annotIndex
         sOutput.Append("]" & vbLf & "endobj" & vbLf)
         PDF_BuildPageAnnotsString = sOutput.ToString ' successful completion
+    End Function
+
+    '-------------------------------------------------------------------------------------------
+
+    Private Function PDF_BuildAnnotationString_WebLink(ByVal objID As Integer, ByVal objGen As Integer, _
+                        ByVal annotX1 As Double, ByVal annotY1 As Double, ByVal annotX2 As Double, ByVal annotY2 As Double, _
+                        ByVal annotURL As String) As String
+        '  Returns a String representing a Link annotation that opens a web address
+        ' Example:  4442 0 obj
+        '           <</Type/Annot/Subtype/Link/Rect[72 700 200 720]/Border[0 0 0]/A<</S/URI/URI(http://www.example.com)>>>>
+        '           endobj
+
+        Return PDF_BuildValueResourceString(objID, objGen, "<</Type/Annot/Subtype/Link/Rect[" & _
+            PDF_FormatNumber(annotX1) & " " & PDF_FormatNumber(annotY1) & " " & PDF_FormatNumber(annotX2) & " " & PDF_FormatNumber(annotY2) & _
+            "]/Border[0 0 0]/A<</S/URI/URI(" & PDF_FormatText(annotURL, Len(annotURL)) & ")>>>>")
     End Function
 
     '-------------------------------------------------------------------------------------------

@@ -568,6 +568,86 @@ errorhandler:
     End Function
 
     ''' <summary>
+    ''' Appends a copy of the object at srcResOffset of another PDF. Its "id gen obj" header and each
+    ''' "id gen R" reference whose id is one of srcObjIDs(0 To objMaxIndex) take the matching
+    ''' newObjIDs/newObjGens; stream data is copied as it is. The caller records the offset first.
+    ''' </summary>
+    Private Function PDFwrite_WriteResFromPDFfile( _
+        ByVal pdfFileName As String, _
+        ByVal srcPDFfileName As String, _
+        ByVal srcResOffset As Long, _
+        ByRef srcObjIDs() As Integer, _
+        ByRef newObjIDs() As Integer, _
+        ByRef newObjGens() As Integer, _
+        ByVal objMaxIndex As Integer, _
+        Optional ByVal openFileNumber As Long = -1, _
+        Optional ByVal srcOpenFileNumber As Long = -1 _
+    ) As Boolean
+
+        Dim filNumS As Long
+        Dim objSize As Integer
+        Dim objBytes() As Byte
+        Dim objText As String
+        Dim textLen As Integer
+        Dim streamMatch As System.Text.RegularExpressions.Match
+        Dim refMatch As System.Text.RegularExpressions.Match
+        Dim newText As System.Text.StringBuilder
+        Dim lastPos As Integer
+        Dim k As Integer
+        Dim Success As Boolean
+
+        If (srcOpenFileNumber < 1) Then
+            On Error GoTo errorhandler
+            Call modFileAPI.FileNum_OpenBINARY_ReadOnly(srcPDFfileName, filNumS)
+            On Error GoTo 0
+        Else
+            filNumS = srcOpenFileNumber
+        End If
+
+        ' The whole object, from its header to just past "endobj".
+        objSize = CInt(Val(PDFread_GetResourceSize(srcPDFfileName, srcResOffset, filNumS)))
+        If (objSize < 1) Then GoTo errorhandler
+        ReDim objBytes(0 To objSize - 1)
+        On Error GoTo errorhandler
+        Call FileNum_Binary_GetBytes(filNumS, srcResOffset, objSize, objBytes)
+        On Error GoTo 0
+        If (srcOpenFileNumber < 1) Then Call modFileAPI.FileNum_Close(filNumS)
+
+        ' One character per byte. Only the text before the stream data is rewritten.
+        objText = System.Text.Encoding.GetEncoding(1252).GetString(objBytes)
+        textLen = objSize
+        streamMatch = System.Text.RegularExpressions.Regex.Match(objText, "stream(\r\n|\n|\r)")
+        If (streamMatch.Success) Then textLen = streamMatch.Index + streamMatch.Length
+
+        newText = New System.Text.StringBuilder
+        lastPos = 0
+        For Each refMatch In System.Text.RegularExpressions.Regex.Matches(objText.Substring(0, textLen), "(?<![\d.])(\d+)\s+(\d+)\s+(R|obj)\b")
+            newText.Append(objText, lastPos, refMatch.Index - lastPos)
+            k = Array.IndexOf(srcObjIDs, CInt(refMatch.Groups(1).Value), 0, objMaxIndex + 1)
+            If (k >= 0) Then
+                newText.Append(newObjIDs(k) & " " & newObjGens(k) & " " & refMatch.Groups(3).Value)
+            Else
+                newText.Append(refMatch.Value)
+            End If
+            lastPos = refMatch.Index + refMatch.Length
+        Next
+        newText.Append(objText, lastPos, textLen - lastPos)
+
+        Success = PDFwrite_WriteString(pdfFileName, newText.ToString, openFileNumber, -1)
+        If (textLen < objSize) Then
+            Dim dataBytes(0 To objSize - textLen - 1) As Byte
+            Array.Copy(objBytes, textLen, dataBytes, 0, objSize - textLen)
+            Success = Success And PDFwrite_WriteBytes(pdfFileName, dataBytes, openFileNumber)
+        End If
+        PDFwrite_WriteResFromPDFfile = Success
+        Exit Function
+
+errorhandler:
+        If (srcOpenFileNumber < 1) Then Call modFileAPI.FileNum_Close(filNumS)
+
+    End Function
+
+    ''' <summary>
     ''' Overwrites the file, offset and type of the first entry with a matching ID and generation.
     ''' Returns False when there is no such entry.
     ''' </summary>
@@ -608,7 +688,7 @@ errorhandler:
         ByRef resGen As Integer, _
         ByVal resFileName As String, _
         ByVal resOffset As Long, _
-        ByVal resObjType As String, _
+        Optional ByVal resObjType As String = "", _
         Optional ByVal streamContainerObjID As Integer = 0, _
         Optional ByVal streamContainerObjIndex As Integer = 0 _
     ) As Boolean
@@ -742,6 +822,298 @@ errorhandler:
         PDFwrite_ImageResArray(PDFwrite_ImageResCount).resOriginalName = imageFileName
         PDFwrite_ImageResCount = PDFwrite_ImageResCount + 1
         PDFwrite_AddImageResToArray = True
+
+    End Function
+
+    ''' <summary>
+    ''' PDFwrite_AddImageResToArray, then the resources the image needs (colour space, graphics state
+    ''' or XObject identifiers with their types) are kept with the new entry; empty identifiers are
+    ''' skipped. PDFwrite_AddPageObject_ImageRef copies them into the page's lists.
+    ''' </summary>
+    Private Function PDFwrite_AddImageResToArrayEX( _
+        ByVal objID As Integer, _
+        ByVal objGen As Integer, _
+        ByVal objOffset As Long, _
+        ByVal imageIdentifier As String, _
+        ByVal imageFileName As String, _
+        ByRef resReqIdentifiers() As String, _
+        ByRef resReqTypes() As String, _
+        ByVal resReqCount As Integer _
+    ) As Boolean
+
+        Dim i As Integer
+        Dim reqCount As Integer
+        Dim reqArray() As PDFResourceRequirement
+
+        If (PDFwrite_AddImageResToArray(objID, objGen, objOffset, imageIdentifier, imageFileName) = False) Then Return False
+
+        ReDim reqArray(0 To Math.Max(resReqCount - 1, 0))
+        reqCount = 0
+        For i = 0 To resReqCount - 1
+            If (Len(resReqIdentifiers(i)) > 0) Then
+                reqArray(reqCount).resIdentifier = resReqIdentifiers(i)
+                reqArray(reqCount).resType = resReqTypes(i)
+                reqCount = reqCount + 1
+            End If
+        Next i
+        PDFwrite_ImageResArray(PDFwrite_ImageResCount - 1).resRequirements = reqArray
+        PDFwrite_ImageResArray(PDFwrite_ImageResCount - 1).resRequirementCount = reqCount
+        PDFwrite_AddImageResToArrayEX = True
+
+    End Function
+
+    ''' <summary>
+    ''' Same growth and duplicate rule as the font list, for colour spaces.
+    ''' </summary>
+    Private Function PDFwrite_AddColorSpaceResToArray( _
+        ByVal objID As Integer, _
+        ByVal objGen As Integer, _
+        ByVal objOffset As Long, _
+        ByVal cspaceIdentifier As String, _
+        ByVal cspaceOriginalName As String _
+    ) As Boolean
+
+        Dim arrSize As Integer
+        Dim i As Integer
+
+        arrSize = -1
+        On Error Resume Next
+        arrSize = UBound(PDFwrite_CSpaceResArray)
+        On Error GoTo 0
+        If (arrSize = -1) Then
+            arrSize = 100
+            ReDim PDFwrite_CSpaceResArray(0 To arrSize)
+            PDFwrite_CSpaceResCount = 0
+        End If
+        If (PDFwrite_CSpaceResCount > arrSize) Then
+            arrSize = arrSize + 100
+            ReDim Preserve PDFwrite_CSpaceResArray(0 To arrSize)
+        End If
+
+        For i = 0 To PDFwrite_CSpaceResCount - 1
+            If (StrComp(PDFwrite_CSpaceResArray(i).resIdentifier, cspaceIdentifier, vbBinaryCompare) = 0) Then
+                Exit Function
+            End If
+        Next i
+
+        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resIdentifier = cspaceIdentifier
+        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resObjID = objID
+        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resObjGen = objGen
+        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resObjOffset = objOffset
+        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resOriginalName = cspaceOriginalName
+        PDFwrite_CSpaceResCount = PDFwrite_CSpaceResCount + 1
+        PDFwrite_AddColorSpaceResToArray = True
+
+    End Function
+
+    ''' <summary>
+    ''' Same growth and duplicate rule as the font list, for functions.
+    ''' </summary>
+    Private Function PDFwrite_AddFunctionResToArray( _
+        ByVal objID As Integer, _
+        ByVal objGen As Integer, _
+        ByVal objOffset As Long, _
+        ByVal funcIdentifier As String, _
+        ByVal funcOriginalName As String _
+    ) As Boolean
+
+        Dim arrSize As Integer
+        Dim i As Integer
+
+        arrSize = -1
+        On Error Resume Next
+        arrSize = UBound(PDFwrite_FuncResArray)
+        On Error GoTo 0
+        If (arrSize = -1) Then
+            arrSize = 100
+            ReDim PDFwrite_FuncResArray(0 To arrSize)
+            PDFwrite_FuncResCount = 0
+        End If
+        If (PDFwrite_FuncResCount > arrSize) Then
+            arrSize = arrSize + 100
+            ReDim Preserve PDFwrite_FuncResArray(0 To arrSize)
+        End If
+
+        For i = 0 To PDFwrite_FuncResCount - 1
+            If (StrComp(PDFwrite_FuncResArray(i).resIdentifier, funcIdentifier, vbBinaryCompare) = 0) Then
+                Exit Function
+            End If
+        Next i
+
+        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resIdentifier = funcIdentifier
+        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resObjID = objID
+        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resObjGen = objGen
+        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resObjOffset = objOffset
+        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resOriginalName = funcOriginalName
+        PDFwrite_FuncResCount = PDFwrite_FuncResCount + 1
+        PDFwrite_AddFunctionResToArray = True
+
+    End Function
+
+    ''' <summary>
+    ''' Same growth and duplicate rule as the font list, for graphics states. Without an original
+    ''' name the identifier is kept as the name, which PDFwrite_AddRes_ExtGState looks up.
+    ''' </summary>
+    Private Function PDFwrite_AddGStateResToArray( _
+        ByVal objID As Integer, _
+        ByVal objGen As Integer, _
+        ByVal objOffset As Long, _
+        ByVal gstateIdentifier As String, _
+        Optional ByVal gstateOriginalName As String = "" _
+    ) As Boolean
+
+        Dim arrSize As Integer
+        Dim i As Integer
+
+        If (gstateOriginalName = "") Then gstateOriginalName = gstateIdentifier
+        arrSize = -1
+        On Error Resume Next
+        arrSize = UBound(PDFwrite_GStateResArray)
+        On Error GoTo 0
+        If (arrSize = -1) Then
+            arrSize = 100
+            ReDim PDFwrite_GStateResArray(0 To arrSize)
+            PDFwrite_GStateResCount = 0
+        End If
+        If (PDFwrite_GStateResCount > arrSize) Then
+            arrSize = arrSize + 100
+            ReDim Preserve PDFwrite_GStateResArray(0 To arrSize)
+        End If
+
+        For i = 0 To PDFwrite_GStateResCount - 1
+            If (StrComp(PDFwrite_GStateResArray(i).resIdentifier, gstateIdentifier, vbBinaryCompare) = 0) Then
+                Exit Function
+            End If
+        Next i
+
+        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resIdentifier = gstateIdentifier
+        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resObjID = objID
+        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resObjGen = objGen
+        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resObjOffset = objOffset
+        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resOriginalName = gstateOriginalName
+        PDFwrite_GStateResCount = PDFwrite_GStateResCount + 1
+        PDFwrite_AddGStateResToArray = True
+
+    End Function
+
+    ''' <summary>
+    ''' Same growth and duplicate rule as the font list, for patterns.
+    ''' </summary>
+    Private Function PDFwrite_AddPatternResToArray( _
+        ByVal objID As Integer, _
+        ByVal objGen As Integer, _
+        ByVal objOffset As Long, _
+        ByVal patternIdentifier As String, _
+        Optional ByVal patternOriginalName As String = "" _
+    ) As Boolean
+
+        Dim arrSize As Integer
+        Dim i As Integer
+
+        arrSize = -1
+        On Error Resume Next
+        arrSize = UBound(PDFwrite_PatternResArray)
+        On Error GoTo 0
+        If (arrSize = -1) Then
+            arrSize = 100
+            ReDim PDFwrite_PatternResArray(0 To arrSize)
+            PDFwrite_PatternResCount = 0
+        End If
+        If (PDFwrite_PatternResCount > arrSize) Then
+            arrSize = arrSize + 100
+            ReDim Preserve PDFwrite_PatternResArray(0 To arrSize)
+        End If
+
+        For i = 0 To PDFwrite_PatternResCount - 1
+            If (StrComp(PDFwrite_PatternResArray(i).resIdentifier, patternIdentifier, vbBinaryCompare) = 0) Then
+                Exit Function
+            End If
+        Next i
+
+        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resIdentifier = patternIdentifier
+        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resObjID = objID
+        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resObjGen = objGen
+        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resObjOffset = objOffset
+        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resOriginalName = patternOriginalName
+        PDFwrite_PatternResCount = PDFwrite_PatternResCount + 1
+        PDFwrite_AddPatternResToArray = True
+
+    End Function
+
+    ''' <summary>
+    ''' True when an entry of the font, image, pattern, colour space, graphics state or function
+    ''' list already has this identifier (compared case-sensitively). The page list is not searched.
+    ''' </summary>
+    Private Function PDFwrite_IsResourceIDTaken(ByVal resIdentifier As String) As Boolean
+
+        If (resIdentifier = "") Then Return False
+        If (PDFwrite_GetResourceIDMapFromID(resIdentifier, PDFwrite_FontResArray, PDFwrite_FontResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromID(resIdentifier, PDFwrite_ImageResArray, PDFwrite_ImageResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromID(resIdentifier, PDFwrite_PatternResArray, PDFwrite_PatternResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromID(resIdentifier, PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromID(resIdentifier, PDFwrite_GStateResArray, PDFwrite_GStateResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromID(resIdentifier, PDFwrite_FuncResArray, PDFwrite_FuncResCount).resIdentifier <> "") Then Return True
+        Return False
+
+    End Function
+
+    ''' <summary>
+    ''' True when an entry of the same six lists was written for this original name (a file name, a
+    ''' file and offset key, or the first identifier). Identifiers are not compared.
+    ''' </summary>
+    Private Function PDFwrite_IsResourceOriginalNameTaken(ByVal resOriginalName As String) As Boolean
+
+        If (resOriginalName = "") Then Return False
+        If (PDFwrite_GetResourceIDMapFromOriginalName(resOriginalName, PDFwrite_FontResArray, PDFwrite_FontResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromOriginalName(resOriginalName, PDFwrite_ImageResArray, PDFwrite_ImageResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromOriginalName(resOriginalName, PDFwrite_PatternResArray, PDFwrite_PatternResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromOriginalName(resOriginalName, PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromOriginalName(resOriginalName, PDFwrite_GStateResArray, PDFwrite_GStateResCount).resIdentifier <> "") Then Return True
+        If (PDFwrite_GetResourceIDMapFromOriginalName(resOriginalName, PDFwrite_FuncResArray, PDFwrite_FuncResCount).resIdentifier <> "") Then Return True
+        Return False
+
+    End Function
+
+    ''' <summary>
+    ''' A copy of the first of the resCount entries with this identifier (case-sensitive), or an
+    ''' empty entry (object 0, no identifier) when there is none.
+    ''' </summary>
+    Private Function PDFwrite_GetResourceIDMapFromID( _
+        ByVal resIdentifier As String, _
+        ByRef resArray() As pdfResourceIDMap, _
+        ByVal resCount As Integer _
+    ) As pdfResourceIDMap
+
+        Dim i As Integer
+
+        For i = 0 To resCount - 1
+            If (StrComp(resArray(i).resIdentifier, resIdentifier, vbBinaryCompare) = 0) Then
+                PDFwrite_GetResourceIDMapFromID = resArray(i)
+                Exit Function
+            End If
+        Next i
+        PDFwrite_GetResourceIDMapFromID = New pdfResourceIDMap
+
+    End Function
+
+    ''' <summary>
+    ''' As PDFwrite_GetResourceIDMapFromID, matched on the original name.
+    ''' </summary>
+    Private Function PDFwrite_GetResourceIDMapFromOriginalName( _
+        ByVal resOriginalName As String, _
+        ByRef resArray() As pdfResourceIDMap, _
+        ByVal resCount As Integer _
+    ) As pdfResourceIDMap
+
+        Dim i As Integer
+
+        For i = 0 To resCount - 1
+            If (StrComp(resArray(i).resOriginalName, resOriginalName, vbBinaryCompare) = 0) Then
+                PDFwrite_GetResourceIDMapFromOriginalName = resArray(i)
+                Exit Function
+            End If
+        Next i
+        PDFwrite_GetResourceIDMapFromOriginalName = New pdfResourceIDMap
 
     End Function
 
