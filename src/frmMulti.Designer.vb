@@ -67,7 +67,6 @@ Partial Class frmMulti
         Me.Text3 = New System.Windows.Forms.TextBox()
         Me.cbxIncludeExtension = New System.Windows.Forms.CheckBox()
         Me.ColumnHeader1 = New System.Windows.Forms.ColumnHeader()
-        Me.ColumnHeader2 = New System.Windows.Forms.ColumnHeader()
         Me.GroupBox1.SuspendLayout()
         Me.GroupBox2.SuspendLayout()
         Me.GroupBox3.SuspendLayout()
@@ -78,7 +77,7 @@ Partial Class frmMulti
         '
         'ListView1
         '
-        Me.ListView1.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.ColumnHeader1, Me.ColumnHeader2})
+        Me.ListView1.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.ColumnHeader1})
         Me.ListView1.Location = New System.Drawing.Point(12, 12)
         Me.ListView1.Size = New System.Drawing.Size(440, 260)
         Me.ListView1.View = System.Windows.Forms.View.Details
@@ -90,12 +89,7 @@ Partial Class frmMulti
         'ColumnHeader1
         '
         Me.ColumnHeader1.Text = "File name"
-        Me.ColumnHeader1.Width = 200
-        '
-        'ColumnHeader2
-        '
-        Me.ColumnHeader2.Text = "Folder"
-        Me.ColumnHeader2.Width = 230
+        Me.ColumnHeader1.Width = 430
         '
         'btnAddFiles
         '
@@ -531,5 +525,4 @@ Partial Class frmMulti
     Friend Text3 As System.Windows.Forms.TextBox
     Friend cbxIncludeExtension As System.Windows.Forms.CheckBox
     Friend ColumnHeader1 As System.Windows.Forms.ColumnHeader
-    Friend ColumnHeader2 As System.Windows.Forms.ColumnHeader
 End Class

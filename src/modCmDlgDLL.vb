@@ -136,7 +136,7 @@ Module modCmDlgDLL
             bReturn = False
         Else
             ''Get return path
-            iPos = InStrRev(commondialog.FileName, "\")
+            iPos = InStrRev(commondialog.FileName, System.IO.Path.DirectorySeparatorChar)
             retSelPath = Left(commondialog.FileName, iPos - 1)
             If Right(retSelPath, 1) = ":" Then
                 retSelPath = retSelPath & "\"

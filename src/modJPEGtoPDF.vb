@@ -72,6 +72,7 @@ Module modJPEGtoPDF
             p = droppedFiles(f)
             ' Quotes are stripped because dropped or command-line paths may arrive quoted.
             p = Replace(p, Chr(34), "")
+            If Path.DirectorySeparatorChar = "/"c Then p = Replace(p, "/", "\") ' paths from a Unix host (Mono)
             rightBckSlash = InStrRev(p, "\", -1)
             FPath = Left(p, rightBckSlash)
             fname = Mid(p, rightBckSlash + 1)
@@ -688,7 +689,7 @@ Module modJPEGtoPDF
                         ' 1.
                         rAddedDPI = rAddedDPI + 1
 
-                        ok = XPSwrite_EndPage(XPStempPackagePath, theImgMemStream, rAddedDPI, True)
+                        ok = XPSwrite_EndPage(XPStempPackagePath, theImgMemStream, Format(rAddedDPI, "000"), True)
 
                         theImgMemStream.Close()
                         theImgMemStream.Dispose()
@@ -910,8 +911,8 @@ Module modJPEGtoPDF
 
                             'end page
                             ok = XPSwrite_EndPage(XPStempPath, theImgMemStream, 1, True)
-                            theImgMemStream.Close()
-                            theImgMemStream.Dispose()
+                            theImgMemStream?.Close()
+                            theImgMemStream?.Dispose()
 
                             'close file
                             ok = XPSwrite_CloseFile(XPStempPath, fout, True)
