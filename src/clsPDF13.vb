@@ -863,7 +863,54 @@ errorhandler:
     End Function
 
     ''' <summary>
-    ''' Same growth and duplicate rule as the font list, for colour spaces.
+    ''' Adds an entry to one of the resource lists with the growth and duplicate rule of the font
+    ''' list: the array grows in blocks of 100, and an identifier already present returns False.
+    ''' </summary>
+    Private Function PDFwrite_AddResToMap( _
+        ByRef resArray() As pdfResourceIDMap, _
+        ByRef resCount As Integer, _
+        ByVal objID As Integer, _
+        ByVal objGen As Integer, _
+        ByVal objOffset As Long, _
+        ByVal resIdentifier As String, _
+        ByVal resOriginalName As String _
+    ) As Boolean
+
+        Dim arrSize As Integer
+        Dim i As Integer
+
+        arrSize = -1
+        On Error Resume Next
+        arrSize = UBound(resArray)
+        On Error GoTo 0
+        If (arrSize = -1) Then
+            arrSize = 100
+            ReDim resArray(0 To arrSize)
+            resCount = 0
+        End If
+        If (resCount > arrSize) Then
+            arrSize = arrSize + 100
+            ReDim Preserve resArray(0 To arrSize)
+        End If
+
+        For i = 0 To resCount - 1
+            If (StrComp(resArray(i).resIdentifier, resIdentifier, vbBinaryCompare) = 0) Then
+                Exit Function
+            End If
+        Next i
+
+        resArray(resCount).resIdentifier = resIdentifier
+        resArray(resCount).resObjID = objID
+        resArray(resCount).resObjGen = objGen
+        resArray(resCount).resObjOffset = objOffset
+        resArray(resCount).resOriginalName = resOriginalName
+        resCount = resCount + 1
+        PDFwrite_AddResToMap = True
+
+    End Function
+
+    ''' <summary>
+    ''' The colour-space list, kept by PDFwrite_AddResToMap.
     ''' </summary>
     Private Function PDFwrite_AddColorSpaceResToArray( _
         ByVal objID As Integer, _
@@ -873,41 +920,12 @@ errorhandler:
         ByVal cspaceOriginalName As String _
     ) As Boolean
 
-        Dim arrSize As Integer
-        Dim i As Integer
-
-        arrSize = -1
-        On Error Resume Next
-        arrSize = UBound(PDFwrite_CSpaceResArray)
-        On Error GoTo 0
-        If (arrSize = -1) Then
-            arrSize = 100
-            ReDim PDFwrite_CSpaceResArray(0 To arrSize)
-            PDFwrite_CSpaceResCount = 0
-        End If
-        If (PDFwrite_CSpaceResCount > arrSize) Then
-            arrSize = arrSize + 100
-            ReDim Preserve PDFwrite_CSpaceResArray(0 To arrSize)
-        End If
-
-        For i = 0 To PDFwrite_CSpaceResCount - 1
-            If (StrComp(PDFwrite_CSpaceResArray(i).resIdentifier, cspaceIdentifier, vbBinaryCompare) = 0) Then
-                Exit Function
-            End If
-        Next i
-
-        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resIdentifier = cspaceIdentifier
-        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resObjID = objID
-        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resObjGen = objGen
-        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resObjOffset = objOffset
-        PDFwrite_CSpaceResArray(PDFwrite_CSpaceResCount).resOriginalName = cspaceOriginalName
-        PDFwrite_CSpaceResCount = PDFwrite_CSpaceResCount + 1
-        PDFwrite_AddColorSpaceResToArray = True
+        Return PDFwrite_AddResToMap(PDFwrite_CSpaceResArray, PDFwrite_CSpaceResCount, objID, objGen, objOffset, cspaceIdentifier, cspaceOriginalName)
 
     End Function
 
     ''' <summary>
-    ''' Same growth and duplicate rule as the font list, for functions.
+    ''' The function list, kept by PDFwrite_AddResToMap.
     ''' </summary>
     Private Function PDFwrite_AddFunctionResToArray( _
         ByVal objID As Integer, _
@@ -917,42 +935,13 @@ errorhandler:
         ByVal funcOriginalName As String _
     ) As Boolean
 
-        Dim arrSize As Integer
-        Dim i As Integer
-
-        arrSize = -1
-        On Error Resume Next
-        arrSize = UBound(PDFwrite_FuncResArray)
-        On Error GoTo 0
-        If (arrSize = -1) Then
-            arrSize = 100
-            ReDim PDFwrite_FuncResArray(0 To arrSize)
-            PDFwrite_FuncResCount = 0
-        End If
-        If (PDFwrite_FuncResCount > arrSize) Then
-            arrSize = arrSize + 100
-            ReDim Preserve PDFwrite_FuncResArray(0 To arrSize)
-        End If
-
-        For i = 0 To PDFwrite_FuncResCount - 1
-            If (StrComp(PDFwrite_FuncResArray(i).resIdentifier, funcIdentifier, vbBinaryCompare) = 0) Then
-                Exit Function
-            End If
-        Next i
-
-        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resIdentifier = funcIdentifier
-        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resObjID = objID
-        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resObjGen = objGen
-        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resObjOffset = objOffset
-        PDFwrite_FuncResArray(PDFwrite_FuncResCount).resOriginalName = funcOriginalName
-        PDFwrite_FuncResCount = PDFwrite_FuncResCount + 1
-        PDFwrite_AddFunctionResToArray = True
+        Return PDFwrite_AddResToMap(PDFwrite_FuncResArray, PDFwrite_FuncResCount, objID, objGen, objOffset, funcIdentifier, funcOriginalName)
 
     End Function
 
     ''' <summary>
-    ''' Same growth and duplicate rule as the font list, for graphics states. Without an original
-    ''' name the identifier is kept as the name, which PDFwrite_AddRes_ExtGState looks up.
+    ''' The graphics-state list. Without an original name the identifier is kept as the name, which
+    ''' PDFwrite_AddRes_ExtGState looks up.
     ''' </summary>
     Private Function PDFwrite_AddGStateResToArray( _
         ByVal objID As Integer, _
@@ -962,42 +951,13 @@ errorhandler:
         Optional ByVal gstateOriginalName As String = "" _
     ) As Boolean
 
-        Dim arrSize As Integer
-        Dim i As Integer
-
         If (gstateOriginalName = "") Then gstateOriginalName = gstateIdentifier
-        arrSize = -1
-        On Error Resume Next
-        arrSize = UBound(PDFwrite_GStateResArray)
-        On Error GoTo 0
-        If (arrSize = -1) Then
-            arrSize = 100
-            ReDim PDFwrite_GStateResArray(0 To arrSize)
-            PDFwrite_GStateResCount = 0
-        End If
-        If (PDFwrite_GStateResCount > arrSize) Then
-            arrSize = arrSize + 100
-            ReDim Preserve PDFwrite_GStateResArray(0 To arrSize)
-        End If
-
-        For i = 0 To PDFwrite_GStateResCount - 1
-            If (StrComp(PDFwrite_GStateResArray(i).resIdentifier, gstateIdentifier, vbBinaryCompare) = 0) Then
-                Exit Function
-            End If
-        Next i
-
-        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resIdentifier = gstateIdentifier
-        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resObjID = objID
-        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resObjGen = objGen
-        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resObjOffset = objOffset
-        PDFwrite_GStateResArray(PDFwrite_GStateResCount).resOriginalName = gstateOriginalName
-        PDFwrite_GStateResCount = PDFwrite_GStateResCount + 1
-        PDFwrite_AddGStateResToArray = True
+        Return PDFwrite_AddResToMap(PDFwrite_GStateResArray, PDFwrite_GStateResCount, objID, objGen, objOffset, gstateIdentifier, gstateOriginalName)
 
     End Function
 
     ''' <summary>
-    ''' Same growth and duplicate rule as the font list, for patterns.
+    ''' The pattern list, kept by PDFwrite_AddResToMap.
     ''' </summary>
     Private Function PDFwrite_AddPatternResToArray( _
         ByVal objID As Integer, _
@@ -1007,36 +967,7 @@ errorhandler:
         Optional ByVal patternOriginalName As String = "" _
     ) As Boolean
 
-        Dim arrSize As Integer
-        Dim i As Integer
-
-        arrSize = -1
-        On Error Resume Next
-        arrSize = UBound(PDFwrite_PatternResArray)
-        On Error GoTo 0
-        If (arrSize = -1) Then
-            arrSize = 100
-            ReDim PDFwrite_PatternResArray(0 To arrSize)
-            PDFwrite_PatternResCount = 0
-        End If
-        If (PDFwrite_PatternResCount > arrSize) Then
-            arrSize = arrSize + 100
-            ReDim Preserve PDFwrite_PatternResArray(0 To arrSize)
-        End If
-
-        For i = 0 To PDFwrite_PatternResCount - 1
-            If (StrComp(PDFwrite_PatternResArray(i).resIdentifier, patternIdentifier, vbBinaryCompare) = 0) Then
-                Exit Function
-            End If
-        Next i
-
-        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resIdentifier = patternIdentifier
-        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resObjID = objID
-        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resObjGen = objGen
-        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resObjOffset = objOffset
-        PDFwrite_PatternResArray(PDFwrite_PatternResCount).resOriginalName = patternOriginalName
-        PDFwrite_PatternResCount = PDFwrite_PatternResCount + 1
-        PDFwrite_AddPatternResToArray = True
+        Return PDFwrite_AddResToMap(PDFwrite_PatternResArray, PDFwrite_PatternResCount, objID, objGen, objOffset, patternIdentifier, patternOriginalName)
 
     End Function
 
