@@ -540,7 +540,7 @@ Module modJPEGtoPDF
 
             fname = frmMulti.ListView1.Items(i).Text
             inpFPATH = frmMulti.ListView1.Items(i).Tag.ToString
-            If Right(inpFPATH, 1) <> "\" Then inpFPATH = inpFPATH & "\"
+            If Right(inpFPATH, 1) <> "\" And inpFPATH <> "" Then inpFPATH = inpFPATH & "\"
 
             ' fext comes from the last dot and fbase stops at the first dot. Example: scan.v2.tif
             ' gives .TIF and scan.
@@ -824,7 +824,7 @@ Module modJPEGtoPDF
 
             fname = frmMulti.ListView1.Items(i).Text
             inputImageFPATH = frmMulti.ListView1.Items(i).Tag.ToString
-            If Right(inputImageFPATH, 1) <> "\" Then inputImageFPATH = inputImageFPATH & "\"
+            If Right(inputImageFPATH, 1) <> "\" And inputImageFPATH <> "" Then inputImageFPATH = inputImageFPATH & "\"
 
             ii = InStrRev(fname, ".", -1)
             fext = UCase(Mid(fname, ii))
@@ -1233,7 +1233,7 @@ Module modJPEGtoPDF
 
             fname = frmMulti.ListView1.Items(i).Text
             inpFPATH = frmMulti.ListView1.Items(i).Tag.ToString
-            If Right(inpFPATH, 1) <> "\" Then inpFPATH = inpFPATH & "\"
+            If Right(inpFPATH, 1) <> "\" And inpFPATH <> "" Then inpFPATH = inpFPATH & "\"
 
             i31 = InStrRev(fname, ".", -1)
             fext = UCase(Mid(fname, i31))
@@ -1528,7 +1528,7 @@ Module modJPEGtoPDF
 
             fname = frmMulti.ListView1.Items(i).Text
             inputImageFPATH = frmMulti.ListView1.Items(i).Tag.ToString
-            If Right(inputImageFPATH, 1) <> "\" Then inputImageFPATH = inputImageFPATH & "\"
+            If Right(inputImageFPATH, 1) <> "\" And inputImageFPATH <> "" Then inputImageFPATH = inputImageFPATH & "\"
 
             ii = InStrRev(fname, ".", -1)
             fext = UCase(Mid(fname, ii))

@@ -102,6 +102,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub AddFiles_ListFile_ItsImagesAreConverted()
+        Dim dir = ImageFolder()
+        File.WriteAllLines(Path.Combine(dir, "list.lst"), {Path.Combine(dir, "a.jp2"), Path.Combine(dir, "b.j2k")})
+        Dim f = NewForm()
+        modJPEGtoPDF.JPEGtoPDF_AddFiles(dir, {"list.lst"}, 1)
+        Dim outDir = Path.Combine(dir, "out")
+        f.rdoWriteFilesTo.Checked = True
+        f.Text1.Text = outDir
+        Assert.True(modJPEGtoPDF.JPEGtoPDF_Convert_SinglePDF())
+        Assert.Equal(2, MediaBoxes(Path.Combine(outDir, "output.PDF")).Length)
+
+        f.rdoUseImageFolder.Checked = True
+        Assert.True(modJPEGtoPDF.JPEGtoPDF_Convert_MultiPDF())
+        For Each name In {"a.PDF", "b.PDF"}
+            Assert.Matches("/Subtype\s*/Image", File.ReadAllText(Path.Combine(dir, name), Text.Encoding.GetEncoding(1252)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub StartedWithPaths_WritesOnePdfAndExits()
         Dim dir = ImageFolder()
         Dim exe = GetType(frmMulti).Assembly.Location
