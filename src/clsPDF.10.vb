@@ -221,6 +221,9 @@ Partial Friend Class clsPDF
                         If GetSubRequirements = True Then
                             Dim subResLoc As Long = PDFread_FindResource(pdfFileName, prvID, prvGen, pdfFileNum).resOffset
                             subResLoadedOK = PDFread_GetResourceRequirements(pdfFileName, subResLoc, reqResIDs, reqResGens, curCount, pdfFileNum, GetSubRequirements, pvtResourceLevel + 1)
+                            If subResLoadedOK = False Then
+                                GoTo ErrorHandler
+                            End If
                             pvtMaxUBound = UBound(reqResIDs)
                         End If
 
@@ -886,7 +889,7 @@ ErrorHandler:
                                                               , txtX, txtY _
                                                               , pdfFontID, pdfFontSize, txtRotation _
                                                               , txtRed, txtGreen, txtBlue _
-                                                              , txtHscale, 0)
+                                                              , txtHscale, txtAdditionalSpaceWidth_Points)
         Dim retBool As Boolean = PDFwrite_WriteString(pdfFileName, text_stream, openFileNumber, -1)
 
         Call ArraySsorted_AddItem(PDFwrite_PageFonts, PDFwrite_PageFontCount, pdfFontID)
