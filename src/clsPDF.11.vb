@@ -75,6 +75,7 @@ nextxrefstream:
                 objIDarray(objCount) = objIDarrayB(i3)
                 objGenArray(objCount) = objGenArrayB(i3)
                 objOffsetArray(objCount) = objOffsetArrayB(i3)
+                If objIDarrayB(i3) > highestObjID Then highestObjID = objIDarrayB(i3)
                 objCount += 1
             Next i3
             'Go to prev object and loop back
@@ -82,7 +83,9 @@ nextxrefstream:
                 xrefStreamOffset = Val(pdfPrevOffset) + 1
                 If visitedXrefOffsets.Add(xrefStreamOffset) Then GoTo nextxrefstream
             End If
-            Exit Function
+            If openFileNumber < 1 Then FileNum_Close(pdfFileNum)
+            If objCount > 0 Then ReDim Preserve objIDarray(objCount - 1) : ReDim Preserve objGenArray(objCount - 1) : ReDim Preserve objOffsetArray(objCount - 1)
+            Return True
         End If
 
         Do
@@ -159,7 +162,7 @@ gxiErr:
 
     Private Function PDFread_AddResToArray(currentPDFfilename As String, ByRef pdfResourceArray() As PDFResource, ByRef pdfResourceCount As Integer, resID As Integer, ByRef resGen As Integer, resFileName As String, resOffset As Long, resObjType As String, Optional streamContainerObjID As Integer = 0, Optional streamContainerObjIndex As Integer = 0) As Boolean
         On Error Resume Next
-        If StrComp(currentPDFfilename, PDFread_RES_CurrentFN, CompareMethod.Text) <> 0 Then ReDim pdfResourceArray(0)
+        If StrComp(currentPDFfilename, PDFread_RES_CurrentFN, CompareMethod.Text) <> 0 Then Erase pdfResourceArray
 
         Dim maxNum As Integer = -1
         maxNum = UBound(pdfResourceArray, 1)
@@ -551,10 +554,12 @@ pwfErr:
         Dim firstXrefOffset As Long
         Dim objIDarrayA(0) As Integer : Dim objGenArrayA(0) As Integer : Dim objOffsetArrayA(0) As Long : Dim objCountA As Integer : Dim highestObjID As Integer
         result = PDFread_GetXrefInfo(existingPDFfileName, xrefOffset, objIDarrayA, objGenArrayA, objOffsetArrayA, objCountA, highestObjID, firstXrefOffset, -1)
-        xrefOffset = firstXrefOffset
+        If result = False Or objCountA < 1 Then Return False
+        If firstXrefOffset > xrefOffset Then xrefOffset = firstXrefOffset
 
         Dim rootObjID As Integer, rootObjGen As Integer
         result = PDFread_GetRootID(existingPDFfileName, rootObjID, rootObjGen)
+        If result = False Then Return False
         Dim rootOffset As Long = PDFread_GetResourceOffset(existingPDFfileName, rootObjID, rootObjGen)
         Dim pagesObjID As Integer, pagesObjGen As Integer : Dim namesObjID As Integer, namesObjGen As Integer
         result = PDFread_GetRootInfo(existingPDFfileName, rootOffset, pagesObjID, pagesObjGen, namesObjID, namesObjGen)
