@@ -10,6 +10,7 @@ Partial Friend Class clsPDF
     ' Ye olde append function
     Public Function PDFwrite_AppendExistingFile(ByVal existingPDFfileName As String) As Boolean
         Dim filePDFcomplete As Boolean = PDFfile_IsPDFcomplete(existingPDFfileName)
+        If Not filePDFcomplete Then Return False
         Dim xrefOffset As Long = PDFread_GetXrefOffset(existingPDFfileName, -1)
         Dim trailerOffset As Long
         Dim objID() As Integer = New Integer(0) {}
@@ -17,8 +18,9 @@ Partial Friend Class clsPDF
         Dim objOffset() As Long = New Long(0) {}
         Dim maxID As Integer, tObjCount As Integer
         filePDFcomplete = PDFread_GetXrefInfo(existingPDFfileName, xrefOffset, objID, objGen, objOffset, maxID, tObjCount, trailerOffset, -1)
+        If Not filePDFcomplete Then Return False
 
-        xrefOffset = trailerOffset  ' necessary to make the read-trailer section work for XRef-Stream-based PDFs.
+        If trailerOffset > xrefOffset Then xrefOffset = trailerOffset  ' necessary to make the read-trailer section work for XRef-Stream-based PDFs.
 
         ' 09-06-2013 The trailer section should contain these values and we 
         ' should read it from there instead of getting them from the root
@@ -228,6 +230,7 @@ Partial Friend Class clsPDF
             Return True
         End If
         ReDim pgImageIDs(PDFwrite_PageXobjCount - 1)
+        pgImageCount = PDFwrite_PageXobjCount
         For i As Integer = 0 To PDFwrite_PageXobjCount - 1
             pgImageIDs(i) = PDFwrite_PageXobjs(i)
         Next
