@@ -671,6 +671,7 @@ Partial Friend Class clsPDF
                 Dim msImg As MemoryStream = New MemoryStream(imgBytes)
                 msImg.Position = 0
                 msImg.Write(imgBytes, 0, imgBytes.Length)
+                msImg.Position = 0
 
                 Dim tmpImage As System.Drawing.Image = Drawing.Image.FromStream(msImg)
                 Dim imgFormat As Drawing.Imaging.PixelFormat = tmpImage.PixelFormat
