@@ -90,12 +90,14 @@ Partial Friend Class clsPDF
             str = (str & PDF_BuildStreamEntryEx_Path_LineTo(arrayPosX(i), arrayPosY(i)))
         Next i
         'polygon close path not needed
+        Dim pathStr As String = str
         '-------------------------------
         If (fillInside = True) Then
             str = str & PDF_BuildStreamEntryEx_Path_Fill() & vbLf
         End If
         '-------------------------------
         If (drawBorder = True) Then
+            If (fillInside = True) Then str = str & pathStr
             str = str & PDF_BuildStreamEntryEx_Path_Stroke() & vbLf
         End If
         '-------------------------------
@@ -111,12 +113,14 @@ Partial Friend Class clsPDF
             str = (str & PDF_BuildStreamEntryEx_Path_LineTo(arrayPosX(i), arrayPosY(i)))
         Next i
         'polygon close path not needed
+        Dim pathStr As String = str
         '-------------------------------
         If (fillInside = True) Then
             str = str & PDF_BuildStreamEntryEx_Path_Fill() & vbLf
         End If
         '-------------------------------
         If (drawBorder = True) Then
+            If (fillInside = True) Then str = str & pathStr
             str = str & PDF_BuildStreamEntryEx_Path_Stroke() & vbLf
         End If
         '-------------------------------
