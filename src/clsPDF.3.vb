@@ -780,6 +780,12 @@ PDF_FileLen_Error:
 
         Dim retBool As Boolean
 
+        'work on a copy when a separate output file is given
+        If Len(outPDFfileName) > 0 And StrComp(outPDFfileName, pdfFileName, vbTextCompare) <> 0 Then
+            System.IO.File.Copy(pdfFileName, outPDFfileName, True)
+            pdfFileName = outPDFfileName
+        End If
+
         retBool = PDFwrite_AppendExistingFile(pdfFileName) 'allocate mem buffer and append the existing objects to the mem buffer
 
         'add a new blank page
@@ -857,7 +863,24 @@ PDF_FileLen_Error:
 
                     PDFfile_RemoveEntryFromPagetree(pdfFileName, newPagetreeOffset, delPageNumber, currPageNum, openFileNumber, removedSuccess)
 
-                    If removedSuccess = True Then Exit Do
+                    If removedSuccess = True Then
+                        'fix this node's page count as well
+                        currOffset = pagetreeOffset
+                        Do
+                            currOffset = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
+                            currVal = PDFfile_ReadItem(pdfFileName, currOffset, openFileNumber)
+                        Loop Until StrComp(currVal, "/count", vbTextCompare) = 0
+
+                        currOffsetTemp = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
+                        currVal = PDFfile_ReadItem(pdfFileName, currOffsetTemp, openFileNumber)
+
+                        newVal = CStr(CInt(Val(currVal) - 1))
+                        If Len(newVal) <> Len(currVal) Then newVal = " " & newVal
+
+                        FileNum_Binary_PutString(openFileNumber, currOffsetTemp, newVal)
+
+                        Exit Do
+                    End If
                 ElseIf StrComp(objType, "/page", vbTextCompare) = 0 Then
                     'check the page num
                     If currPageNum = delPageNumber Then
