@@ -446,7 +446,7 @@ Partial Friend Class clsPDF
                 End If
                 'now add if filled
                 If chrCurr <> "" Then
-                    Mid(buffStr, chrCnt, 1) = chr
+                    Mid(buffStr, chrCnt, 1) = chrCurr
                     chrCnt = chrCnt + 1
                 End If
             Else
@@ -512,7 +512,7 @@ Partial Friend Class clsPDF
             End Select
         Next ctrI
 
-        PDFwrite_AddPageObject_ImageRef = True
+        Return PDFwrite_AddPageObject_ImageRef
 
     End Function
 
