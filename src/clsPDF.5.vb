@@ -363,7 +363,7 @@ Partial Friend Class clsPDF
 
         ' create catalog entry once first outline has an ID
         fileOffset = PDF_FileLen(pdfFileName, pdfOpenFileNumber) + 1
-        pdfString = PDF_BuildOutlinesString(objOutlinesID, objOutlinesGen, firstTopLevelOutlineID, firstTopLevelOutlineGen, lastTopLevelOutlineID, lastTopLevelOutlineGen, pageTitleCount)
+        pdfString = PDF_BuildOutlinesString(objOutlinesID, objOutlinesGen, firstTopLevelOutlineID, firstTopLevelOutlineGen, lastTopLevelOutlineID, lastTopLevelOutlineGen, currBookmarkCount)
         writeReturn = PDFwrite_WriteString(pdfFileName, pdfString, pdfOpenFileNumber, -1)
         PDFwrite_AddResToArray(pdfFileName, objOutlinesID, objOutlinesGen, "", fileOffset, "/Outlines", 0, 0)
 
