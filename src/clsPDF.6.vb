@@ -80,7 +80,7 @@ Partial Class clsPDF
         grpContentObjGen = 0
 
         Dim grpContentObjDict As String
-        grpContentObjDict = grpContentObjID & " " & grpContentObjGen & " obj" & vbLf & "<</Type/XObject/Subtype/Form/Group" & grpDictStr & "/BBox[0 0 " & grpBox_Width & " " & grpBox_Height & "]/Length " & grpContentByteCount & ">>stream" & vbLf & grpContent & vbLf & "endstream" & vbLf & "endobj" & vbLf
+        grpContentObjDict = grpContentObjID & " " & grpContentObjGen & " obj" & vbLf & "<</Type/XObject/Subtype/Form/Group" & grpDictStr & "/BBox[0 0 " & PDF_FormatNumber(grpBox_Width) & " " & PDF_FormatNumber(grpBox_Height) & "]/Length " & grpContentByteCount & ">>stream" & vbLf & grpContent & vbLf & "endstream" & vbLf & "endobj" & vbLf
         Dim grpContentObjOffset As Long
         ' The offset is read before anything is written so that it points at the "N 0 obj" header.
         ' The + 1 makes it a 1-based file position.
@@ -188,7 +188,7 @@ Partial Class clsPDF
         grpObjGen = 0
 
         Dim grpObjDict As String
-        grpObjDict = grpObjID & " " & grpObjGen & " obj" & vbLf & "<</Type/XObject/Subtype/Form/Group " & grpContentRequestID & " " & grpContentRequestGen & " R/BBox[0 0 " & grpBox_Width & " " & grpBox_Height & "]/Length " & grpContentByteCount & ">>stream" & vbLf & grpContent & vbLf & "endstream" & vbLf & "endobj" & vbLf
+        grpObjDict = grpObjID & " " & grpObjGen & " obj" & vbLf & "<</Type/XObject/Subtype/Form/Group " & grpContentRequestID & " " & grpContentRequestGen & " R/BBox[0 0 " & PDF_FormatNumber(grpBox_Width) & " " & PDF_FormatNumber(grpBox_Height) & "]/Length " & grpContentByteCount & ">>stream" & vbLf & grpContent & vbLf & "endstream" & vbLf & "endobj" & vbLf
         Dim grpObjOffset As Long
         grpObjOffset = PDF_FileLen(pdfFileName, pdfOpenFileNumber) + 1
 
