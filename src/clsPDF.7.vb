@@ -90,8 +90,8 @@ Partial Friend Class clsPDF
         Dim tmpStr As String
         'Build the object header
         tmpStr = CStr(newImageObjID) & " " & newImageObjGen & " obj" & vbLf & _
-            "<</Type/XObject/Subtype/Image/Filter/LZWDecode/Predictor 2/BitsPerComponent 8" & csStr & _
-            "/Columns " & CStr(lzwWidth) & "/Colors 1" & _
+            "<</Type/XObject/Subtype/Image/Filter/LZWDecode/DecodeParms<</Predictor 2/Colors 1/BitsPerComponent 8" & _
+            "/Columns " & CStr(lzwWidth) & ">>/BitsPerComponent 8" & csStr & _
             "/Width " & CStr(lzwWidth) & "/Height " & CStr(lzwHeight) & _
             "/Length " & CStr(newImageObjID + 1) & " 0 R" & _
             maskObjStr & ">>stream" & vbLf
@@ -739,6 +739,8 @@ Partial Friend Class clsPDF
             tmpStream.Position = 0
             tmpStream.Read(tmpByteArray_JPEG, 0, tmpByteArray_JPEG.Length)
             tmpStream.Dispose()
+            tmpImgResampled.Dispose()
+            If tmpBMP IsNot Nothing Then tmpBMP.Dispose()
 
             imgDataIsJPEG = True
 
