@@ -785,6 +785,8 @@ lfrErr:
                 If StrComp(nextItem, ">>", CompareMethod.Text) = 0 Then
                     openNestCount -= 1
                     If openNestCount = 0 Then Exit Do
+                ElseIf StrComp(nextItem, "<<", CompareMethod.Text) = 0 Then
+                    openNestCount += 1
                 End If
                 retVal &= nextItem & " "
             End If
@@ -965,6 +967,8 @@ lfrErr:
                 If StrComp(nextItem, ">>", CompareMethod.Text) = 0 Then
                     openNestCount -= 1
                     If openNestCount = 0 Then Exit Do
+                ElseIf StrComp(nextItem, "<<", CompareMethod.Text) = 0 Then
+                    openNestCount += 1
                 End If
                 retVal &= nextItem & " "
             End If
@@ -1033,6 +1037,7 @@ lfrErr:
         Dim nextItem As String = PDFfile_ReadItem(pdfFileName, nextItemStartPos, inpFileNum)
 
         Dim inOpenParenth As Boolean = False, lastIsStream As Boolean = False
+        Dim streamFound As Boolean = False
         Dim retVal As String = ""
         Do
 
@@ -1063,6 +1068,7 @@ lfrErr:
                 'have found the start, next read binary data in the stream
                 nextItemStartPos = PDFfile_FindNextStopPos(pdfFileName, nextItemStartPos, inpFileNum, -1)
                 PDFread_ReadBytes(pdfFileName, nextItemStartPos, streamLength, streamBytes, inpFileNum)
+                streamFound = True
                 Exit Do
             ElseIf StrComp(nextItem, "(", CompareMethod.Binary) = 0 Then
                 inOpenParenth = True
@@ -1089,7 +1095,7 @@ lfrErr:
 
         If openFileNumber < 1 Then FileNum_Close(inpFileNum)
 
-        Return True
+        Return streamFound
     End Function
 
 End Class
