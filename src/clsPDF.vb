@@ -46,7 +46,7 @@ Partial Friend Class clsPDF
             If (cpObjIDs(index) <> 0) Then
 
                 ' output the charProc reference and ID
-                If (index < PDFwrite_MaxPageContentsCached) Then
+                If (index < 16) Then
                     ' Codes below 16 get a leading "0", so every name has two hex digits. For
                     ' example, 10 gives /0A and 200 gives /C8.
                     cpCharPrefix = "/0" & Hex(index)
@@ -109,7 +109,7 @@ Partial Friend Class clsPDF
 
 
                 ' output the charProc reference and ID
-                If (lCount < PDFwrite_MaxPageContentsCached) Then
+                If (lCount < 16) Then
                     ' Codes below 16 get a leading "0" so the names match those written by
                     ' PDF_BuildCharProcsString; 5 gives /05.
                     cpCharPrefix = "/0" & Hex(lCount)
@@ -125,7 +125,7 @@ Partial Friend Class clsPDF
                 ' Text character is unused by this font, so do nothing
 
                 ' continue ALL the character GlyphID values.
-                If (lCount < PDFwrite_MaxPageContentsCached) Then
+                If (lCount < 16) Then
                     cpCharPrefix = "/0" & Hex(lCount)
                 Else
                     cpCharPrefix = "/" & Hex(lCount)
@@ -237,11 +237,11 @@ Partial Friend Class clsPDF
         Dim fontMaxMyDescender As Double
         ' Pixel measures are converted to points by multiplying by 72/DPI. A 10-pixel descender at
         ' 144 DPI becomes 5.
-        fontMaxMyDescender = fontMaxDescender * 72 / fontDPIx
+        fontMaxMyDescender = fontMaxDescender * 72 / fontDPIy
         Dim fontMaxMyWidth As Double
         fontMaxMyWidth = fontMaxWidth * 72 / fontDPIx
         Dim fontMaxMyHeight As Double
-        fontMaxMyHeight = fontMaxHeight * 72 / fontDPIx
+        fontMaxMyHeight = fontMaxHeight * 72 / fontDPIy
 
         Dim sFontString As New System.Text.StringBuilder
         Dim charIndex As Integer
@@ -267,7 +267,7 @@ Partial Friend Class clsPDF
         ' The FontBBox runs from -descender to height minus that offset. With a 5-point descender
         ' and a 30-point height, the box is [0 -5 width 25]. The /ToUnicode and /Name entries
         ' appear only when they were set above.
-        sFontString.Append(objID & " " & objGen & " obj" & vbLf & "<</Type/Font/Subtype/Type3/FontBBox[0 " & PDF_FormatNumber(-fontMaxMyDescender) & " " & PDF_FormatNumber(fontMaxMyWidth) & " " & PDF_FormatNumber(fontMaxMyHeight + fontMaxMyDescender) & "]" & vbLf & "/FontMatrix[" & PDF_FormatNumber(inch_per_dpi_x) & " 0 0 " & PDF_FormatNumber(inch_per_dpi_y) & " 0 0]" & vbLf & "/FirstChar " & fontFirstChar & "/LastChar " & fontLastChar & "/Encoding " & fontEncodingObjID & " " & fontEncodingObjGen & " R" & vbLf & "/CharProcs " & fontCharProcsObjID & " " & fontCharProcsObjGen & " R" & vbLf & toUnicodeString & fontNameRef & vbLf & "/Widths[")
+        sFontString.Append(objID & " " & objGen & " obj" & vbLf & "<</Type/Font/Subtype/Type3/FontBBox[0 " & PDF_FormatNumber(-fontMaxMyDescender) & " " & PDF_FormatNumber(fontMaxMyWidth) & " " & PDF_FormatNumber(fontMaxMyHeight - fontMaxMyDescender) & "]" & vbLf & "/FontMatrix[" & PDF_FormatNumber(inch_per_dpi_x) & " 0 0 " & PDF_FormatNumber(inch_per_dpi_y) & " 0 0]" & vbLf & "/FirstChar " & fontFirstChar & "/LastChar " & fontLastChar & "/Encoding " & fontEncodingObjID & " " & fontEncodingObjGen & " R" & vbLf & "/CharProcs " & fontCharProcsObjID & " " & fontCharProcsObjGen & " R" & vbLf & toUnicodeString & fontNameRef & vbLf & "/Widths[")
 
         For charIndex = fontFirstChar To fontLastChar ' index char values correspond to character code values.
             ' fontCharWidths is indexed by character code, so it must extend to fontLastChar. A
@@ -799,14 +799,14 @@ Partial Friend Class clsPDF
         Dim strokeColorProfileLine As String = "" ' output String
         Dim fillColorProfileColor As String = "" ' output String
 
-        ' Any nonzero component writes a colour first and a reset to black fill afterwards. When
+        ' Any nonzero component writes a colour first and a reset to black stroke afterwards. When
         ' all components are zero, the current colour stays in effect.
         If (lineRed Or lineGreen Or lineBlue) Then
-            strokeColorProfileLine = PDF_FormatNumber(CDbl(lineRed) / 255) & " " & PDF_FormatNumber(CDbl(lineGreen) / 255) & " " & PDF_FormatNumber(CDbl(lineBlue) / 255) & " rg" & vbLf
-            fillColorProfileColor = "0 0 0 rg" & vbLf
+            strokeColorProfileLine = PDF_FormatNumber(CDbl(lineRed) / 255) & " " & PDF_FormatNumber(CDbl(lineGreen) / 255) & " " & PDF_FormatNumber(CDbl(lineBlue) / 255) & " RG" & vbLf
+            fillColorProfileColor = "0 0 0 RG" & vbLf
         End If
         ' "0 J" sets butt line caps, so the line ends exactly at the given points.
-        sOutput = strokeColorProfileLine & lineWidth & " w" & vbLf + "0 J" + vbLf + _
+        sOutput = strokeColorProfileLine & PDF_FormatNumber(lineWidth) & " w" & vbLf + "0 J" + vbLf + _
                 PDF_FormatNumber(lineX1) + " " + PDF_FormatNumber(lineY1) + " m" + vbLf + _
                 PDF_FormatNumber(lineX2) + " " + PDF_FormatNumber(lineY2) + " l" + vbLf + _
                 "S" + vbLf + fillColorProfileColor
