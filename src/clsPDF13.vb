@@ -108,9 +108,16 @@ Partial Friend Class clsPDF
                         Exit For
                     End If
                 Next fCNT
+                If (i = lenstr) And (fBEG <= lenstr) Then
+                    'last char: the rest found no space or hyphen, so it is the final line
+                    tSTR = Mid$(pdfText, fBEG)
+                    ReDim Preserve LineWords(lineCount)
+                    LineWords(lineCount) = tSTR
+                    lineCount = lineCount + 1
+                    lineWidth = 0
+                End If
             Else
-                ' The final line is emitted only here, when the last character fits on the current
-                ' line.
+                ' The final line is emitted here when the last character fits on the current line.
                 If (i = lenstr) Then
                     'last char
                     tSTR = Mid$(pdfText, fBEG, i - fBEG + 1)
@@ -382,6 +389,7 @@ Partial Friend Class clsPDF
             pdfFontOffset = PDFread_GetMostUsefulFontOffset(pdfFontFileName, filNumF)
             If (pdfFontOffset < 1) Then
                 'no font found
+                If (openFontFileNumber < 1) Then Call modFileAPI.FileNum_Close(filNumF)
                 Exit Function
             End If
         End If
@@ -400,7 +408,7 @@ Partial Friend Class clsPDF
         Call PDFfile_GetResourceInfoFromOffset(pdfFontFileName, pdfFontOffset, chkObjID, chkObjGen, filNumF)
         ReDim resourceObjID(0 To 0)
         ReDim resourceGen(0 To 0)
-        Call PDFread_GetResourceRequirements(pdfFontFileName, pdfFontOffset, resourceObjID, resourceGen, objCount, filNumF, True, 0)
+        If Not PDFread_GetResourceRequirements(pdfFontFileName, pdfFontOffset, resourceObjID, resourceGen, objCount, filNumF, True, 0) Then GoTo errorhandler
         ReDim Preserve resourceObjID(0 To objCount)
         ReDim Preserve resourceGen(0 To objCount)
         resourceObjID(objCount) = chkObjID
@@ -506,7 +514,7 @@ errorhandler:
 
         ReDim resObjID(0 To 0)
         ReDim resObjGen(0 To 0)
-        Call PDFread_GetResourceRequirements(pdfPageFileName, pdfPageOffset, resObjID, resObjGen, resObjCount, filNumP, True, 0)
+        If Not PDFread_GetResourceRequirements(pdfPageFileName, pdfPageOffset, resObjID, resObjGen, resObjCount, filNumP, True, 0) Then GoTo errorhandler
 
         'now include the Parent object
         tRstr = PDFread_GetResourceItemValue(pdfPageFileName, pdfPageOffset, "/Parent", filNumP)
@@ -519,7 +527,7 @@ errorhandler:
         resObjGen(resObjCount) = resMaxGen
         resObjCount = resObjCount + 1
         resObjID(resObjCount) = resObjParentObjID
-        resObjGen(resObjCount) = 0
+        resObjGen(resObjCount) = resObjParentObjGen
         resObjCount = resObjCount + 1
 
         'build new resource objID & objGen
