@@ -37,6 +37,7 @@ Module modCmDlgDLL
         ' With effects hidden the user cannot pick underline, strikeout or color, so those outputs
         ' come from the dialog's starting font and color.
         dlgFont.ShowEffects = Not disableStyleSelection
+        dlgFont.ShowColor = Not disableStyleSelection
         '
         result = dlgFont.ShowDialog(ownerForm)
         ' Any result other than Cancel counts as a choice. On cancel every ByRef output keeps
