@@ -187,6 +187,7 @@ Partial Module modDC
         ' The mask is drawn after the circles, so mask pixels sit on top and transparent ones let
         ' the circles and the white sheet show.
         gHxx.DrawImage(maskImg, 0, 0, cmpImgW, cmpImgH)
+        gHxx.Dispose()
         maskImg.Dispose()
 
         retComparedImage = highlightImg
@@ -197,7 +198,7 @@ Partial Module modDC
         Dim pixelsMatch As Int32 = pixelsChecked - nonMatchCount
         Dim pctMatch As Double = (pixelsMatch / pixelsChecked) * 100
         retMatchedPct = pctMatch
-
+        Return isMatch
     End Function
     ''' <summary>
     ''' Arrays of different length never match, and two empty arrays match. Arrays shorter than
@@ -376,6 +377,9 @@ Partial Module modDC
             hGxx.DrawImage(maskImg, 0, 0, cmpWidth, cmpHeight)
             hGxx.Dispose()
             retComparedImage = hBMP
+        Else
+            hGxx.Dispose()
+            hBMP.Dispose()
         End If
         maskImg.Dispose()
         ' True only when nonMatchCount is 0.
@@ -923,8 +927,10 @@ Partial Module modDC
 
     Public Sub BitmapImage_GetBytes(ByVal objBMPI As System.Windows.Media.Imaging.BitmapImage, ByRef retBytes() As Byte, ByVal currPxlFormat As PixelFormat, ByRef retStrideBytes As Int32)
         Dim bpp As Int32 = objBMPI.Format.BitsPerPixel
-        Dim stride As Int32
+        Dim stride As Int32 = ((objBMPI.PixelWidth * bpp) + 7) \ 8
+        ReDim retBytes(stride * objBMPI.PixelHeight - 1)
         objBMPI.CopyPixels(retBytes, stride, 0)
+        retStrideBytes = stride
 
     End Sub
 End Module
