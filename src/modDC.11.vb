@@ -263,7 +263,10 @@ Partial Module modDC
         ElseIf bkColor = 0 Then
             'Nothing needed
         Else
-            Call ArrayB_PatternFill(pixelBits, pixelBits.Length, 0, bkColorBytes, 3)
+            Call ArrayB_PatternFill(pixelBits, dcWidth * 3, 0, bkColorBytes, 3)
+            For rowIdx As Integer = 1 To dcHeight - 1
+                Array.Copy(pixelBits, 0, pixelBits, rowIdx * strideAbs, strideAbs)
+            Next
         End If
 
 
@@ -750,7 +753,7 @@ Partial Module modDC
 
             ElseIf patternPct < 100 Then
                 '6
-                ImageBytes_DrawRect(patternBytes, 7, 1, patternBPP, patternStride, patternColor1, 8, 8)
+                ImageBytes_DrawRect(patternBytes, 0, 0, patternBPP, patternStride, patternColor1, 8, 8)
                 ImageBytes_SetPixel(patternBytes, 4, 4, patternBPP, patternStride, patternColor0)
                 ImageBytes_SetPixel(patternBytes, 1, 7, patternBPP, patternStride, patternColor0)
 
