@@ -76,7 +76,7 @@ Partial Module modDC
         End If
 
         Dim imgHeightINT As Integer = imageBytes.Length \ imgStrideABS
-        If posY + lineLength - 1 > imgHeightINT - 1 Then lineLength = imgHeightINT - posY - 1
+        If posY + lineLength - 1 > imgHeightINT - 1 Then lineLength = imgHeightINT - posY
 
         Dim idxLine As Integer
         For idxLine = 0 To lineLength - 1
@@ -248,10 +248,10 @@ Partial Module modDC
 
         Dim imgBytesPerPixel As Double = imgBPP / 8
         Dim imgWidthINT As Integer = imgStrideABS / imgBytesPerPixel
-        If posX + tileFillWidth > imgWidthINT - 1 Then tileFillWidth = imgWidthINT - posX - 1
+        If posX + tileFillWidth > imgWidthINT Then tileFillWidth = imgWidthINT - posX
 
         Dim imgHeightINT As Integer = imageBytes.Length \ imgStrideABS
-        If posY + tileFillHeight > imgHeightINT Then tileFillHeight = imgHeightINT - posY - 1
+        If posY + tileFillHeight > imgHeightINT Then tileFillHeight = imgHeightINT - posY
 
 
         Dim idxTileY, idxBPP, bytePos, idxTileX As Integer
@@ -289,7 +289,19 @@ Partial Module modDC
 
                         Next
                     Next
-                Else 'Bit value is 0. Leave as is (white).
+                Else 'Bit value is 0. Leave as is (white) unless drawZeroBits is set.
+                    If drawZeroBits = True Then
+                        For idxTileY = 0 To tileFillHeight - 1 Step inpHeight
+                            For idxTileX = 0 To tileFillWidth - 1 Step inpWidth
+                                If posStartX + idxTileX < posX + tileFillWidth Then
+                                    If posStartY + idxTileY < posY + tileFillHeight Then
+                                        ImageBytes_SetPixel(imageBytes, posStartX + idxTileX, posStartY + idxTileY,
+                                                            imgBPP, imgStrideABS, pixelColorINT0)
+                                    End If
+                                End If
+                            Next
+                        Next
+                    End If
 
                 End If
 
@@ -361,7 +373,7 @@ Partial Module modDC
                     'Fill in imageBytes.
                     If posX < imgWidthINT Then
                         ImageBytes_SetPixel(imageBytes, posX, posY,
-                                        imgBPP:=24,
+                                        imgBPP:=imgBPP,
                                         imgStrideABS:=imgStrideABS, pixelColorINT:=pixelColorINT1)
 
                     End If
@@ -369,7 +381,7 @@ Partial Module modDC
                     If drawZeroBits = True Then
                         If posX < imgWidthINT Then
                             ImageBytes_SetPixel(imageBytes, posX, posY,
-                                            imgBPP:=24,
+                                            imgBPP:=imgBPP,
                                             imgStrideABS:=imgStrideABS, pixelColorINT:=pixelColorINT0)
 
                         End If
@@ -476,7 +488,7 @@ Partial Module modDC
                     'Fill in imageBytes.
 
                     ImageBytes_SetPixel(imageBytes, posX, posY,
-                                        imgBPP:=24,
+                                        imgBPP:=imgBPP,
                                         imgStrideABS:=imgStrideABS, pixelColorINT:=pixelColorINT1)
 
 
@@ -484,7 +496,7 @@ Partial Module modDC
                     If drawZeroBits = True Then
 
                         ImageBytes_SetPixel(imageBytes, posX, posY,
-                                            imgBPP:=24,
+                                            imgBPP:=imgBPP,
                                             imgStrideABS:=imgStrideABS, pixelColorINT:=pixelColorINT0)
 
 
@@ -539,7 +551,7 @@ Partial Module modDC
 
         Dim imgBytesPerPixel As Double = imgBPP / 8
         Dim imgWidthINT As Integer = imgStrideABS / imgBytesPerPixel
-        If posX + lineLength - 1 > imgWidthINT - 1 Then lineLength = imgWidthINT - posX - 1
+        If posX + lineLength - 1 > imgWidthINT - 1 Then lineLength = imgWidthINT - posX
 
 
         Dim imgStartPos As Double = ImageBytes_GetOffsetFromXY(posX, posY, imgBPP, imgStrideABS)
@@ -797,7 +809,7 @@ Partial Module modDC
                 ' take to write them.
                 retPixelColorINT = (imageBytes(imgStartPos + 0) * &H100 * &H100) + (imageBytes(imgStartPos + 1) * &H100) + (imageBytes(imgStartPos + 2))
             ElseIf imgBPP = 32 Then
-                retPixelColorINT = BitConverter.ToInt32(imageBytes, imgStartPos)
+                retPixelColorINT = (CInt(imageBytes(imgStartPos + 0)) << 24) Or (CInt(imageBytes(imgStartPos + 1)) << 16) Or (CInt(imageBytes(imgStartPos + 2)) << 8) Or CInt(imageBytes(imgStartPos + 3))
 
             End If
 
@@ -864,6 +876,8 @@ Partial Module modDC
 
 #Region "DC Icons"
 
+    Private Declare Function Icon_DestroyHandle Lib "user32.dll" Alias "DestroyIcon" (ByVal hIcon As IntPtr) As Boolean
+
     Public Function Icon_GetImageFromFile(ByVal aHandle As IntPtr, ByVal FilePath As String, ByVal retWidth As Integer, ByVal retHeight As Integer,
                                     Optional ByRef iconIndex As Short = 0) As Bitmap
 
@@ -889,6 +903,7 @@ Partial Module modDC
 
         ImgResizeBmp.Dispose()
         IconImage.Dispose()
+        Icon_DestroyHandle(AppHandle)
 
         Return NewImage
 
@@ -908,7 +923,9 @@ Partial Module modDC
         End Try
 
         Dim NewImage As Bitmap
-        NewImage = New Bitmap(NewIcon.ToBitmap(), retWidth, retHeight)
+        Dim IconBmp As Bitmap = NewIcon.ToBitmap()
+        NewImage = New Bitmap(IconBmp, retWidth, retHeight)
+        IconBmp.Dispose()
 
         Icon_GetImageFromFile_OLD = NewImage
         NewIcon.Dispose()
@@ -958,7 +975,7 @@ Partial Module modDC
         Dim bmpHeight As Integer = bmpI.PixelHeight
         ' Rows are packed at this stride with no 4-byte alignment added; retStride reports the
         ' stride used.
-        Dim bmpStride As Integer = bmpWidth * (bmpI.Format.BitsPerPixel + 7) / 8
+        Dim bmpStride As Integer = (bmpWidth * bmpI.Format.BitsPerPixel + 7) \ 8
         Dim imgWidthBytes() As Byte
         ReDim imgWidthBytes(bmpHeight * bmpStride - 1)
         Dim idxY As Integer
@@ -1111,7 +1128,7 @@ Partial Module modDC
                 bitPos = 7
                 newIdx += 1
             Else
-                If scanIdx > 0 Then
+                If scanIdx > 0 AndAlso startRowsOnByteBoundaries = True Then
                     ' \ binds tighter than Mod, so this is the 1-based pixel count modulo the
                     ' width; e.g. width 10 at scanIdx 27 gives 30 \ 3 = 10 and 10 Mod 10 = 0, so
                     ' the next row starts on a fresh byte.
@@ -1124,6 +1141,7 @@ Partial Module modDC
 
         Next
 
+        If bitPos = 7 Then newIdx -= 1
         ReDim Preserve newByteArray(newIdx)
         mainArray = newByteArray
 
