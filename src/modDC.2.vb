@@ -112,7 +112,7 @@ Partial Module modDC
 
         targetBit_FromLeft = startBit_FromLeft Mod 8 'find the remainder
         targetBit_FromLeft = 7 - targetBit_FromLeft 'need to go from right to left
-        arrayIndex = (startBit_FromLeft - targetBit_FromLeft) \ 8
+        arrayIndex = startBit_FromLeft \ 8
 
         bitArrayBit_FromLeft = 7 'check the leftmost bit of each byte
         bitArrayIndex = 0 'go from left array item to right array item
@@ -121,12 +121,12 @@ Partial Module modDC
             BitVal = BYTE_GetBitAsBOOL(ByteArrayOfBits(bitArrayIndex), bitArrayBit_FromLeft)
             BYTE_SetBitAsBOOL(byteArray(arrayIndex), targetBit_FromLeft, BitVal)
             targetBit_FromLeft -= 1
-            If targetBit_FromLeft = 0 Then
+            If targetBit_FromLeft < 0 Then
                 targetBit_FromLeft = 7
                 arrayIndex += 1
             End If
             bitArrayBit_FromLeft -= 1
-            If bitArrayBit_FromLeft = 0 Then
+            If bitArrayBit_FromLeft < 0 Then
                 bitArrayBit_FromLeft = 7
                 bitArrayIndex += 1
             End If
@@ -319,7 +319,7 @@ Partial Module modDC
         brange = CDbl(Bvalue) - brase
 
         For tempColor = 0 To table_numColors - 1
-            Rvalue = CInt(Rbase) : Gvalue = CInt(Gbase) : Bvalue = CInt(brase)
+            Rvalue = CInt(Rbase + Rrange * tempColor / Math.Max(table_numColors - 1, 1)) : Gvalue = CInt(Gbase + Grange * tempColor / Math.Max(table_numColors - 1, 1)) : Bvalue = CInt(brase + brange * tempColor / Math.Max(table_numColors - 1, 1))
             If Rvalue > 255 Then Rvalue = 255
             If Rvalue < 0 Then Rvalue = 0
             If Gvalue > 255 Then Gvalue = 255
@@ -548,9 +548,10 @@ Partial Module modDC
         Dim i As Integer
         For i = 0 To argbArray.Length - 1
             colorBytes = BitConverter.GetBytes(argbArray(i))
-            colorBytes(0) = colorBytes(3)
-            colorBytes(1) = colorBytes(2)
-            colorBytes(2) = colorBytes(1)
+            Dim srcBytes() As Byte = BitConverter.GetBytes(argbArray(i))
+            colorBytes(0) = srcBytes(3)
+            colorBytes(1) = srcBytes(2)
+            colorBytes(2) = srcBytes(1)
             colorBytes(3) = 0
             lpColorArray(i) = BitConverter.ToInt32(colorBytes, 0)
         Next i
@@ -660,6 +661,12 @@ Partial Module modDC
                 curR = curR + rStep
                 curG = curG + gStep
                 curB = curB + bStep
+                If curR < 0 Then curR = 0
+                If curR > 255 Then curR = 255
+                If curG < 0 Then curG = 0
+                If curG > 255 Then curG = 255
+                If curB < 0 Then curB = 0
+                If curB > 255 Then curB = 255
                 If doubleGradient Then
                     If i > (lngImageH / numSteps) And rStep > 0 Then rStep = rStep * -1 : gStep = gStep * -1 : bStep = bStep * -1
                 End If
@@ -676,6 +683,12 @@ Partial Module modDC
                 curR = curR + rStep
                 curG = curG + gStep
                 curB = curB + bStep
+                If curR < 0 Then curR = 0
+                If curR > 255 Then curR = 255
+                If curG < 0 Then curG = 0
+                If curG > 255 Then curG = 255
+                If curB < 0 Then curB = 0
+                If curB > 255 Then curB = 255
                 If doubleGradient Then
                     If i > (lngImageW / numSteps) And rStep > 0 Then rStep = rStep * -1 : gStep = gStep * -1 : bStep = bStep * -1
                 End If
@@ -730,6 +743,12 @@ Partial Module modDC
                 curR = curR + rStep
                 curG = curG + gStep
                 curB = curB + bStep
+                If curR < 0 Then curR = 0
+                If curR > 255 Then curR = 255
+                If curG < 0 Then curG = 0
+                If curG > 255 Then curG = 255
+                If curB < 0 Then curB = 0
+                If curB > 255 Then curB = 255
                 If doubleGradient Then
                     ' Clearing doubleGradient makes the reversal happen only once.
                     If i > (ImageH / numSteps) Then rStep = rStep * -1 : gStep = gStep * -1 : bStep = bStep * -1 : doubleGradient = False
