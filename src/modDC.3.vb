@@ -81,10 +81,10 @@ Partial Module modDC
                 tmpClearToX2 = copyToy
                 imgRotateWhich = RotateFlipType.Rotate90FlipNone
             Case 180
-                tmpClearToY1 = imgH - scrollY
-                tmpClearToY2 = imgH - copyToy
-                tmpClearToX1 = imgW - scrollX
-                tmpClearToX2 = imgW - copyTox
+                tmpClearToY1 = imgH - copyToy
+                tmpClearToY2 = imgH - scrollY
+                tmpClearToX1 = imgW - copyTox
+                tmpClearToX2 = imgW - scrollX
                 imgRotateWhich = RotateFlipType.Rotate180FlipNone
             Case 270
                 tmpClearToY1 = scrollX
@@ -155,7 +155,7 @@ Partial Module modDC
         hDC_SetStretchToGray(tmphdcMem, True)
         ' Target width and height add 1 because copyToWidth and copyToHeight are last-pixel
         ' offsets, not counts.
-        hDC_CopySection_InTiles(imageDC, tmphdcMem, scrollX, scrollY, copyTox, copyToy, copyFromx, copyFromy, (copyToWidth - copyFromx) + 1, (copyToHeight - copyFromy) + 1, False, True, SRCAND, -1)
+        hDC_CopySection_InTiles(imageDC, tmphdcMem, scrollX, scrollY, copyTox, copyToy, copyFromx, copyFromy, (copyToWidth - copyFromx) + 1, (copyToHeight - copyFromy) + 1, False, True, SRCCOPY, -1)
 
         ' There are four passes. Light gray lines go at each 1/gridLinesPerInch of an image inch.
         ' Blue lines on every whole inch are drawn last so they lie on top. The step is displayDPI
@@ -244,6 +244,7 @@ Partial Module modDC
         pBox.Refresh()
         tmpg = Nothing
         tmpBitmap = Nothing
+        Return True
     End Function
 
 
@@ -345,12 +346,12 @@ Partial Module modDC
         Dim res As Integer = StretchDIBits_NoUDT_ByVal(tmphdcMem, copyFromx, copyFromy, (copyToWidth - copyFromx) + 1, (copyToHeight - copyFromy) + 1, scrollX, scrollY, (copyTox - scrollX) + 1, (copyToy - scrollY) + 1, dibPointer, colorTable, DIB_RGB_COLORS, SRCCOPY)
 
         If gridLinesPerInch <> 0 Then
-            ' Here the grid positions are Integers, so each step is rounded. At 96 DPI, 100
-            ' percent and 5 lines per inch, the 19.2 px step gives 19, 38, 57, 76 and 95, one
-            ' pixel short per inch. The step must be at least 0.5 px, or xy never advances.
-            Dim screenPixelOffset As Integer
+            ' Here the grid positions are Doubles, so a fractional step such as 19.2 px at 96
+            ' DPI, 100 percent and 5 lines per inch does not accumulate rounding. The step must
+            ' be positive, or xy never advances.
+            Dim screenPixelOffset As Double
             Dim lineCount As Integer
-            Dim xy As Integer
+            Dim xy As Double
 
             screenPixelOffset = -((scrollX * displayDPIx) / imageDPIx) * zoomPct / 100
             lineCount = 0
@@ -409,12 +410,14 @@ Partial Module modDC
         tmpg.ReleaseHdc(tmphdcMem)
         tmpg.Dispose()
 
+        If Not (IsNothing(pBox.Image)) Then pBox.Image.Dispose()
         pBox.Image = New System.Drawing.Bitmap(tmpBitmap)
         tmpBitmap.Dispose()
         pBox.Width = picboxWidth
         pBox.Height = picboxHeight
         pBox.Visible = True
         pBox.Refresh()
+        Return True
     End Function
 
 
@@ -579,6 +582,7 @@ Partial Module modDC
         tmpg.ReleaseHdc(tmpMemhdc)
         tmpg.Dispose()
 
+        If Not (IsNothing(pBox.Image)) Then pBox.Image.Dispose()
         pBox.Image = New System.Drawing.Bitmap(tmpbits)
         tmpbits.Dispose()
 
@@ -999,8 +1003,9 @@ Partial Module modDC
         Dim v As Double = System.Math.Sqrt(vx * vx + vy * vy)
         Dim dotprod As Double = ux * vx + uy * vy
         Dim cosv As Double = dotprod / (u * v)
-        ' Rounding can push the cosine just above 1, where Acos returns NaN.
+        ' Rounding can push the cosine just above 1 or below -1, where Acos returns NaN.
         If cosv > 1.0 Then cosv = 1.0
+        If cosv < -1.0 Then cosv = -1.0
 
         Return Sign * System.Math.Acos(cosv)
     End Function
