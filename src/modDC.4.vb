@@ -500,9 +500,9 @@ Partial Module modDC
         For i = 0 To numColors - 1
             Color_Long_2_RGB(imgColorTable(i), RvalOut, GvalOut, BvalOut)
 
-            udtBytes(40 + (i * 4) + 0) = RvalOut
+            udtBytes(40 + (i * 4) + 0) = BvalOut
             udtBytes(40 + (i * 4) + 1) = GvalOut
-            udtBytes(40 + (i * 4) + 2) = BvalOut
+            udtBytes(40 + (i * 4) + 2) = RvalOut
         Next i
     End Sub
 
