@@ -139,6 +139,7 @@ Partial Module modDC
         ' The old font is selected back before DeleteObject, so the new font is no longer selected
         ' into the DC when it is deleted.
         SelectObject(imageDC, oldHFont) : DeleteObject(newHFont)
+        Return True
 
     End Function
 
@@ -683,7 +684,6 @@ skip2:
         fs.Close()
 
         Dim tmpImg As Image = Image.FromStream(ms)
-        ms.Close()
 
         Dim tempBitmap As Bitmap = New Bitmap(tmpImg, tmpImg.Width, tmpImg.Height)
         Dim tempG As Graphics = Graphics.FromImage(tempBitmap)
@@ -697,7 +697,8 @@ skip2:
         Dim drawG As Graphics = Graphics.FromHdc(retDC)
         drawG.DrawImageUnscaled(tempBitmap, 0, 0)
 
-        tempBitmap.Dispose() : tmpImg.Dispose() : drawG.Dispose() : ms.Dispose() : fs.Dispose()
+        tempG.Dispose() : tempBitmap.Dispose() : tmpImg.Dispose() : drawG.Dispose() : ms.Close() : ms.Dispose() : fs.Dispose()
+        Return True
 
     End Function
 
@@ -722,7 +723,7 @@ skip2:
             srcWidth = srcDCwidth : srcHeight = srcDCheight
             srcX2 = srcWidth - 1 : srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1 : srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Abs(srcX2 - srcX1) + 1 : srcHeight = Abs(srcY2 - srcY1) + 1
         End If
 
         Dim destX2 As Single, destY2 As Single
@@ -764,13 +765,14 @@ skip2:
         ' through DrawImage with a source rectangle in pixels. For example, srcX1 = 50 and
         ' srcWidth 100 drawn into destWidth 200 doubles that strip.
         If srcWidth = destWidth And srcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
-            gPaint.DrawImageUnscaled(srcImage, destX, destY, srcWidth, srcHeight)
+            gPaint.DrawImageUnscaledAndClipped(srcImage, New Rectangle(destX, destY, srcWidth, srcHeight))
         Else
             gPaint.DrawImage(srcImage, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         End If
         ImageDPI_Set(srcImage, srcDPI.X, srcDPI.Y)
 
         gPaint.Dispose() : srcImage.Dispose()
+        Return True
 
     End Function
 
@@ -790,7 +792,7 @@ skip2:
             srcWidth = srcImgWidth : srcHeight = srcImgHeight
             srcX2 = srcWidth - 1 : srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1 : srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Abs(srcX2 - srcX1) + 1 : srcHeight = Abs(srcY2 - srcY1) + 1
         End If
 
         Dim destX2 As Single, destY2 As Single
@@ -825,7 +827,7 @@ skip2:
         ' This uses the same unscaled-or-cropped choice as hDC_CopySection_GDIplus, but drawing
         ' into an Image instead of a DC.
         If srcWidth = destWidth And srcHeight = destHeight And srcX1 = 0 And srcY1 = 0 Then
-            gPaint.DrawImageUnscaled(srcImg, destX, destY, srcWidth, srcHeight)
+            gPaint.DrawImageUnscaledAndClipped(srcImg, New Rectangle(destX, destY, srcWidth, srcHeight))
         Else
             gPaint.DrawImage(srcImg, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         End If
