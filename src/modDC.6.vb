@@ -48,8 +48,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
         Call hDC_SetLowHigh_Single(srcX1, srcX2)
         Call hDC_SetLowHigh_Single(srcY1, srcY2)
@@ -83,14 +83,14 @@ Partial Module modDC
             ' The unscaled overload always draws from the image origin, hence the srcX1 = 0 and
             ' srcY1 = 0 test. Under Option Strict Off the Single position is rounded to Integer
             ' for this overload.
-            destGfx.DrawImageUnscaled(srcImg, destX, destY, srcWidth, srcHeight)
+            destGfx.DrawImageUnscaledAndClipped(srcImg, New Rectangle(destX, destY, srcWidth, srcHeight))
         Else
             ' Both rectangles are in pixels, so a 200 x 100 section drawn into 100 x 50 is halved
             ' on both axes.
             destGfx.DrawImage(srcImg, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         End If
         Call ImageDPI_Set(srcImg, oldImgDPI.X, oldImgDPI.Y)
-
+        retData = True
         Return retData
 
     End Function
@@ -134,8 +134,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
         Call hDC_SetLowHigh_Single(srcX1, srcX2)
         Call hDC_SetLowHigh_Single(srcY1, srcY2)
@@ -186,7 +186,7 @@ Partial Module modDC
 
         'copy the image Section
         If srcWidth = destWidth And srcHeight = destHeight Then
-            destGfx.DrawImageUnscaled(srcBmp, destX, destY, srcWidth, srcHeight)
+            destGfx.DrawImage(srcBmp, destX, destY, New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         Else
             destGfx.DrawImage(srcBmp, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         End If
@@ -242,8 +242,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
         Call hDC_SetLowHigh_Single(srcX1, srcX2)
         Call hDC_SetLowHigh_Single(srcY1, srcY2)
@@ -282,7 +282,7 @@ Partial Module modDC
 
         'copy the image Section
         If srcWidth = destWidth And srcHeight = destHeight Then
-            destGfx.DrawImageUnscaled(srcBmp, destX, destY, srcWidth, srcHeight)
+            destGfx.DrawImage(srcBmp, destX, destY, New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         Else
             destGfx.DrawImage(srcBmp, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         End If
@@ -290,6 +290,7 @@ Partial Module modDC
 
         ' destGfx belongs to the caller and is not disposed here.
         srcBmp.Dispose()
+        retData = True
         Return retData
 
     End Function
@@ -327,8 +328,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
         Call hDC_SetLowHigh_Single(srcX1, srcX2)
         Call hDC_SetLowHigh_Single(srcY1, srcY2)
@@ -367,7 +368,7 @@ Partial Module modDC
 
         'copy the image Section
         If srcWidth = destWidth And srcHeight = destHeight Then
-            destGfx.DrawImageUnscaled(srcImg, destX, destY, srcWidth, srcHeight)
+            destGfx.DrawImage(srcImg, destX, destY, New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         Else
             destGfx.DrawImage(srcImg, New RectangleF(destX, destY, destWidth, destHeight), New RectangleF(srcX1, srcY1, srcWidth, srcHeight), GraphicsUnit.Pixel)
         End If
@@ -482,8 +483,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
         Call hDC_SetLowHigh_Long(srcX1, srcX2)
         Call hDC_SetLowHigh_Long(srcY1, srcY2)
@@ -548,7 +549,7 @@ Partial Module modDC
                     ' StretchBlt even when the sizes are equal.
                     If useDestWidth = useSrcWidth And useDestHeight = useSrcHeight Then
                         If useRasterOp = SRCCOPY Then
-                            BitBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useRasterOp)
+                            retVal = BitBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useRasterOp)
                         Else
                             retVal = StretchBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useSrcWidth, useSrcHeight, useRasterOp)
                         End If
@@ -556,7 +557,7 @@ Partial Module modDC
                         retVal = StretchBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useSrcWidth, useSrcHeight, useRasterOp)
                     End If
                 Else
-                    Call TransparentBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useSrcWidth, useSrcHeight, transparentColor)
+                    retVal = TransparentBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useSrcWidth, useSrcHeight, transparentColor)
                 End If
                 useSrcX = useSrcX + useSrcWidth
                 useDestX = useDestX + useDestWidth
@@ -602,8 +603,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
         Call hDC_SetLowHigh_Long(srcX1, srcX2)
         Call hDC_SetLowHigh_Long(srcY1, srcY2)
@@ -658,7 +659,7 @@ Partial Module modDC
 
                 ' Every tile goes through TransparentBlt, so pixels equal to transparentColor are
                 ' never copied. With the default of 0 that colour is black.
-                Call TransparentBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useSrcWidth, useSrcHeight, transparentColor)
+                retVal = TransparentBlt(destDC, useDestX, useDestY, useDestWidth, useDestHeight, srcDC, useSrcX, useSrcY, useSrcWidth, useSrcHeight, transparentColor)
 
                 useSrcX = useSrcX + useSrcWidth
                 useDestX = useDestX + useDestWidth
@@ -704,8 +705,8 @@ Partial Module modDC
             srcX2 = srcWidth - 1
             srcY2 = srcHeight - 1
         Else
-            srcWidth = srcX2 - srcX1 + 1
-            srcHeight = srcY2 - srcY1 + 1
+            srcWidth = Math.Abs(srcX2 - srcX1) + 1
+            srcHeight = Math.Abs(srcY2 - srcY1) + 1
         End If
 
         Call hDC_SetLowHigh_Long(srcX1, srcX2)
@@ -833,7 +834,7 @@ Partial Module modDC
              New Single() {0.0F, -1.0F, 0.0F, 0.0F, 0.0F},
              New Single() {0.0F, 0.0F, -1.0F, 0.0F, 0.0F},
              New Single() {0.0F, 0.0F, 0.0F, 1.0F, 0.0F},
-             New Single() {0.0F, 0.0F, 0.0F, 0.0F, 1.0F}})
+             New Single() {1.0F, 1.0F, 1.0F, 0.0F, 1.0F}})
         ia.SetColorMatrix(cm)
 
         Dim bm As New Bitmap(Image.Width, Image.Height, Image.PixelFormat)
