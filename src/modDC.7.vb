@@ -33,7 +33,7 @@ Partial Module modDC
         Dim moreOutTranslate As Double = 0
         If outMin > outMax Then
             outTranslation = percentOf * (outMax - outMin)
-            moreOutTranslate = outTranslation + outMin
+            moreOutTranslate = outTranslation
             moreOutTranslate = outMin + moreOutTranslate
         Else
             outTranslation = percentOf * (outMax - outMin)
@@ -72,7 +72,7 @@ Partial Module modDC
         Dim moreOutTranslate As Double = 0
         If outMin > outMax Then
             outTranslation = percentOf * (outMax - outMin)
-            moreOutTranslate = outTranslation + outMin
+            moreOutTranslate = outTranslation
             moreOutTranslate = outMin + moreOutTranslate
         Else
             outTranslation = percentOf * (outMax - outMin)
@@ -108,7 +108,7 @@ Partial Module modDC
         Dim moreOutTranslate As Double = 0
         If outMin > outMax Then
             outTranslation = percentOf * (outMax - outMin)
-            moreOutTranslate = outTranslation + outMin
+            moreOutTranslate = outTranslation
             moreOutTranslate = outMin + moreOutTranslate
         Else
             outTranslation = percentOf * (outMax - outMin)
@@ -390,8 +390,8 @@ Partial Module modDC
         newPoint_Y = aPoint_Y * System.Math.Cos(RotationAngleInRadians) + (aPoint_X * System.Math.Sin(RotationAngleInRadians))
         'Move the point to (originPoint_X,originPoint_Y)
         newPoint_X = newPoint_X + originPoint_X
-        newPoint_Y = newPoint_Y + originPoint_Y
         newPoint_Y = 0 - newPoint_Y
+        newPoint_Y = newPoint_Y + originPoint_Y
     End Sub
 
     ''' <summary>
@@ -983,10 +983,13 @@ ArrayEnd:
             Case ".BMP"
                 imgFormat = ImageFormat.Bmp
         End Select
-        thisBitMap.Save(imgFileName, imgFormat)
-        thisBitMap.Dispose()
-        ' The screen DC obtained from GetDC must be released once the bitmap is saved.
-        ReleaseDC(System.IntPtr.Zero, hDC)
+        Try
+            thisBitMap.Save(imgFileName, imgFormat)
+        Finally
+            thisBitMap.Dispose()
+            ' The screen DC obtained from GetDC must be released once the save ends.
+            ReleaseDC(System.IntPtr.Zero, hDC)
+        End Try
         thisBitMap = Nothing
     End Sub
 
