@@ -206,7 +206,7 @@ Partial Module modDC
             ' vertValMIN / (vertValMAX - vertValMIN) from the baseline. That is -100 for the
             ' numbers above, which puts it 100 px above the bottom. A value below zero therefore
             ' gets a top under the zero line.
-            If valAdjust > vertValMIN Then
+            If valAdjust >= 0 Then
 
                 ' A value of exactly zero leaves its slot empty, but valX still advances past it.
                 If valValues(j) <> 0 Then
@@ -467,7 +467,7 @@ Partial Module modDC
             valAdjust = valValues(j) - vertValMIN
             valRemainder = CInt(valAdjust / (vertValMAX - vertValMIN) * graphHeight)
 
-            If valAdjust > vertValMIN Then
+            If valAdjust >= 0 Then
 
                 ' A zero value draws neither the shadow nor the face.
                 If valValues(j) <> 0 Then
