@@ -194,6 +194,7 @@ Partial Module modDC
             Dim tempPic As Bitmap
             tempPic = New Bitmap(inpImage)
             tempPic.SetResolution(newDPIx, newDPIy)
+            tempPic.Dispose()
 
             Dim backGr As Drawing.Graphics = Drawing.Graphics.FromImage(outBitmap)
 
@@ -341,7 +342,7 @@ Partial Module modDC
         Dim k As Integer
 
         'reverse the bit order inside every byte
-        For i = 0 To numBitsInArray - 8 Step 8
+        For i = 0 To numBitsInArray - 1 Step 8
             For j = 0 To ((7 - 1) \ 2)
                 currBit = bitArr(i + j)
                 bitArr(i + j) = bitArr(i + 7 - j)
@@ -357,9 +358,10 @@ Partial Module modDC
             '****************************************************************************************************
             For i = numBitsInArray - 1 To bitsPerRow - 1 Step -bitsPerRow
                 For j = 0 To bitsToAdd - 1
-                    For k = bitArr.Length - 1 To i Step -1
+                    For k = bitArr.Length - 1 To i + 1 Step -1
                         bitArr.Set(k, bitArr.Get(k - 1))
                     Next
+                    bitArr.Set(i + 1, False)
                 Next
             Next
         End If
@@ -367,7 +369,7 @@ Partial Module modDC
         '*****************************************************************************************************
         'fix byte order again.
         '*****************************************************************************************************
-        For i = 0 To (numBitsInArray - 8) Step 8
+        For i = 0 To (bitArr.Length - 8) Step 8
             For j = 0 To ((7 - 1) \ 2)
                 currBit = bitArr(i + j)
                 bitArr(i + j) = bitArr(i + 7 - j)
@@ -487,6 +489,11 @@ Partial Module modDC
         'get the number of points in the path
         retLineCount = FW_THIN
         ret = GetPath(hDC, tmpPoints, tmpTypes, 0)
+        If ret = -1 Then
+            retLineCount = -1
+            hDC_Path_FlattenAndGetPoints_SepXandY = -1
+            Exit Function
+        End If
         ' number(s) of points and types returned by GetPath
         retLineCount = ret
         ReDim tmpPoints(0 To retLineCount)
