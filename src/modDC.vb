@@ -364,7 +364,7 @@ Module modDC
     Private Const PS_JOIN_ROUND As Integer = &H0
     Private Const PS_JOIN_BEVEL As Integer = &H1000
     Private Const PS_JOIN_MITER As Integer = &H2000
-    Private Const PS_JOIN_MASK As Integer = &HFFFFF000
+    Private Const PS_JOIN_MASK As Integer = &HF000
 
     'sizes of GDI components (structures, classes, enums, etc):
     Private Const RECT_UDTsize As Integer = (2 * 4) * 2
