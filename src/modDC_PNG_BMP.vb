@@ -82,6 +82,7 @@ Partial Module modDC
                 tColor(1) = RGB(255, 255, 255)
                 tColor(0) = &H0
                 Dim imageDC1 As IntPtr = hDC_Create_WithColorTable(tImage.Width, tImage.Height, 1, tColor, RGB(255, 255, 255))
+                Try
                 ' SRCAND sets each target pixel to source AND target, so a pixel already black in
                 ' the monochrome target stays black whatever the source holds there.
                 hDC_CopySection_InTiles(imageDC, imageDC1, CInt(0), CInt(0), CInt(-1), CInt(-1), 0, 0, -1, -1, False, False, SRCAND, -1)
@@ -107,10 +108,12 @@ Partial Module modDC
                 EncoderInfo = Nothing
                 tImage1.Dispose()
                 tImage1 = Nothing
+                Finally
                 ' The Bitmap made by FromHbitmap holds its own copy of the pixels, so the
                 ' temporary monochrome DC can be destroyed once saving is done; imageDC itself
                 ' stays with the caller.
                 hDC_Destroy(imageDC1)
+                End Try
 
             Case Else
                 iFileType = System.Drawing.Imaging.ImageFormat.Png
@@ -145,8 +148,6 @@ Partial Module modDC
         ' an equal format obtained another way, such as an image's RawFormat, falls to the Else
         ' branch. The Tiff test below works the same way.
         If imgFormat Is System.Drawing.Imaging.ImageFormat.Jpeg Then
-            tImage.Save(imgIOstream, imgFormat)
-
             If forceCmykColorSpace = True Then
                 Dim iBitmapImage As System.Windows.Media.Imaging.BitmapImage = Bitmap2BitmapImage(tImage)
                 'this gives a better conversion
@@ -182,6 +183,7 @@ Partial Module modDC
             tColor(1) = RGB(255, 255, 255)
             tColor(0) = &H0
             Dim imageDC1 As IntPtr = hDC_Create_WithColorTable(tImage.Width, tImage.Height, 1, tColor, RGB(255, 255, 255))
+            Try
             ' As above, SRCAND keeps every pixel that is already black in the one-bit target.
             hDC_CopySection_InTiles(imageDC, imageDC1, CInt(0), CInt(0), CInt(-1), CInt(-1), 0, 0, -1, -1, False, False, SRCAND, -1)
             Dim imageHBitMap1 As IntPtr = hDC_GetHBitMap(imageDC1)
@@ -204,7 +206,9 @@ Partial Module modDC
             EncoderInfo = Nothing
             tImage1.Dispose()
             tImage1 = Nothing
+            Finally
             hDC_Destroy(imageDC1)
+            End Try
 
         Else
             tImage.Save(imgIOstream, imgFormat)
@@ -367,7 +371,7 @@ Partial Module modDC
             cy = (tValue) / (vertValMAX - vertValMIN) * (wY1)
             ' With vertValMIN = 0 only positive values are drawn; a zero or negative value leaves
             ' its slot empty but still advances cx.
-            If (tValue > vertValMIN) And (valValues(k) <> 0) Then hDC_DrawRect(newDC, CInt(cx), CInt(wBarTop), CInt(cx + cxGridWidth - 1), CInt(wY0 - cy), barColor, False)
+            If (tValue >= 0) And (valValues(k) <> 0) Then hDC_DrawRect(newDC, CInt(cx), CInt(wBarTop), CInt(cx + cxGridWidth - 1), CInt(wY0 - cy), barColor, False)
             cx += cxGridWidth
             ' After the last value of a group one extra unit is skipped for the gap.
             If j = horzNumValsPerElement - 1 Then cx += cxGridWidth
@@ -409,29 +413,45 @@ Partial Module modDC
         ' The DC is destroyed whether or not saving succeeded; False means no bitmap handle was
         ' found.
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
     Public Function hDC_BuildGraphStream_BarGraph_3D(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_3D(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
     Public Function hDC_BuildGraphStream_BarGraph_Gradient(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_Gradient(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
     Public Function hDC_BuildGraphStream_DotGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_DotGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
@@ -439,29 +459,45 @@ Partial Module modDC
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
         ' DPI 0, 0 leaves the bitmap at its default resolution, and the file type comes from the
         ' last four characters of imgFileName.
-        Dim retVal As Boolean = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
     Public Function hDC_BuildGraphFile_BarGraph_3D(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_3D(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
     Public Function hDC_BuildGraphFile_DotGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_DotGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
     Public Function hDC_BuildGraphFile_BarGraph_Gradient(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_Gradient(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        hDC_Destroy(newDC)
+        Dim retVal As Boolean = False
+        Try
+            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
         Return retVal
     End Function
 
