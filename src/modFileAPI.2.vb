@@ -577,7 +577,9 @@ Partial Module modFileAPI
         End If
 
         '----
-        If (tDbl < 10.0#) Then
+        If (theFileSize < 1024) Then
+            retVal = Format(tDbl, "###,##0") & tStr
+        ElseIf (tDbl < 10.0#) Then
             retVal = Format(tDbl, "###,##0.00") & tStr
         ElseIf (tDbl < 100.0#) Then
             retVal = Format(tDbl, "###,##0.0") & tStr
@@ -735,9 +737,9 @@ Partial Module modFileAPI
         Do
             If (tStart > inpFLen) Then Exit Do
 
-            ' Shortens the last chunk so the read stops at the stream's capacity.
-            If (tLen > (theStream.Capacity - tStart)) Then
-                tLen = theStream.Capacity - tStart
+            ' Shortens the last chunk so the read stops at the stream's length.
+            If (tLen > (theStream.Length - tStart)) Then
+                tLen = theStream.Length - tStart
             End If
             ReDim tBytes(tLen - 1)
             theStream.Position = tStart
@@ -755,6 +757,10 @@ Partial Module modFileAPI
                 'EOL char is at the very start;
                 ' don't add anything; exit
                 retLineStr = retLineStr
+                Exit Do
+            ElseIf tStart + tLen >= theStream.Length Then
+                ' Last chunk of the stream with no terminator: keep all of it; exit
+                retLineStr = retLineStr & tStr
                 Exit Do
             Else
                 ' No terminator in this chunk, so keep all but the last tStop-1 characters. Those
@@ -791,8 +797,8 @@ Partial Module modFileAPI
     ''' different lengths are rejected without reading any data.
     ''' </summary>
     Public Function File_CompareWithFile(ByVal inpFileName1 As String, ByVal inpFileName2 As String) As Boolean
-        Dim fs1 As New FileStream(inpFileName1, FileMode.Open, FileAccess.Read)
-        Dim fs2 As New FileStream(inpFileName2, FileMode.Open, FileAccess.Read)
+        Using fs1 As New FileStream(inpFileName1, FileMode.Open, FileAccess.Read)
+        Using fs2 As New FileStream(inpFileName2, FileMode.Open, FileAccess.Read)
 
         Dim chunkSize As Integer = 128000
         Dim bytes1 As [Byte]() = New [Byte](chunkSize - 1) {}
@@ -848,6 +854,8 @@ Partial Module modFileAPI
         fs2.Dispose()
 
         Return retval
+        End Using
+        End Using
     End Function
 
     ''' <summary>
