@@ -429,6 +429,7 @@ Partial Module modFileAPI
             If (inpCode = 256) Then
                 StreamFilter_LZW_DecompressBytes_ClearTable(dictTable, dictTableEntryCount)
                 numBits = 9
+                prevCode = 256
             ElseIf (inpCode = 257) Then
                 Exit While
             Else
@@ -439,7 +440,10 @@ Partial Module modFileAPI
                 ' This code names the entry that is about to be added, so it is not in the table
                 ' yet. Its string must be the previous string plus that same string's first
                 ' character: a previous "ab" gives "aba".
-                If (inpCode = dictTableEntryCount) Then
+                If (prevCode = 256) Then
+                    ' First code after a clear: output it without adding an entry.
+                    retStr.Append(currString)
+                ElseIf (inpCode = dictTableEntryCount) Then
                     StreamFilter_LZW_DecompressBytes_AddTableEntry(dictTable,
                              dictTableEntryCount, prevString + Left(prevString, 1))
                     retStr.Append(prevString + Left(prevString, 1))
