@@ -199,7 +199,7 @@ Partial Module modFileAPI
         For i = 0 To numBytesToAdd - 1
 
             For j = 7 To 0 Step -1
-                If (byteArray(i) And BitArray_TwoPowersBYTE(j)) = BitArray_TwoPowersBYTE(j) Then
+                If (byteArray(byteStartIdx + i) And BitArray_TwoPowersBYTE(j)) = BitArray_TwoPowersBYTE(j) Then
                     bits(k) = True
                 Else
                     bits(k) = False
