@@ -420,8 +420,8 @@ Partial Module modFileAPI
             ' written. The memory slot stays open afterwards.
             retLong = WriteFile_NoUDT(fileNum, FileAPI_MemFiles(hfile).fileBytes, FileAPI_MemFiles(hfile).fileLength, flenWrote, 0)
             FileNum_Close(fileNum)
-            ' Returns True for any memory slot, whatever retVal and retLong hold.
-            FileMem_CommitToDisk = True
+            ' Returns True only when the output file opened and the write succeeded.
+            FileMem_CommitToDisk = retVal AndAlso (retLong <> 0)
         Else
             FileMem_CommitToDisk = False
         End If
@@ -507,8 +507,8 @@ Partial Module modFileAPI
         lngCreationDisposition, _
         0, _
         IntPtr.Zero)
-        ' FileAPI_OpenFileCount counts every non-zero handle returned here.
-        If (retLong <> IntPtr.Zero) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
+        ' FileAPI_OpenFileCount counts every valid handle returned here.
+        If (retLong <> IntPtr.Zero AndAlso retLong <> New IntPtr(-1)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
 
         'note: retLong is also called the "file handle"  (HFILE)
 
@@ -541,7 +541,7 @@ Partial Module modFileAPI
         lngCreationDisposition, _
         0, _
         IntPtr.Zero)
-        If (retLong <> IntPtr.Zero) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
+        If (retLong <> IntPtr.Zero AndAlso retLong <> New IntPtr(-1)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
 
         'note: retLong is also called the "file handle"  (HFILE)
 
@@ -573,7 +573,7 @@ Partial Module modFileAPI
         lngCreationDisposition, _
         0, _
         IntPtr.Zero)
-        If (retLong <> IntPtr.Zero) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
+        If (retLong <> IntPtr.Zero AndAlso retLong <> New IntPtr(-1)) Then FileAPI_OpenFileCount = FileAPI_OpenFileCount + 1
 
         'note: retLong is also called the "file handle"  (HFILE)
         FileAPI_OpenFile_LockAll = retLong
@@ -807,6 +807,10 @@ Partial Module modFileAPI
             ElseIf (m = 1) Then
                 'EOL character is in the first byte of line, so return nothing
                 retLineStr = retLineStr
+                Exit Do
+            ElseIf k + blkSize >= theFileStream.Length Then
+                ' Last block of the stream with no terminator: keep all of it; exit
+                retLineStr = retLineStr & blockString
                 Exit Do
             Else
                 retLineStr = retLineStr & Left(blockString, blkSize - EOLstrLen + 1)
