@@ -40,7 +40,6 @@ Module modJ2K
         Dim fileNum As Long
         On Error GoTo ErrHandler
         FileNum_OpenBINARY(j2kFileName, fileNum)
-        On Error GoTo 0
 
         Dim j2kBytes() As Byte
         ReDim j2kBytes(1)
@@ -53,7 +52,9 @@ Module modJ2K
         j2kSOC = J2K_4BytesToLONG(0, 0, j2kBytes(0), j2kBytes(1))
         If Not j2kSOC = J2K_CODE_SOC Then GoTo ErrHandler
 
+        Dim j2kFileSize As Long = FileNum_GetFileSize(fileNum)
         Do
+            If posCurr > j2kFileSize Then GoTo ErrHandler
             J2Kfile_ReadChunk(j2kFileName, posCurr, chunkLen, chunkType, fileNum)
             If chunkType = J2K_ChunkType_EOC Or chunkType = J2K_ChunkType_SOD Then
                 Exit Do
@@ -175,8 +176,8 @@ ErrHandler:
 
 
         For i = 0 To j2kNumComponents - 1
-            j2kBitsPerPixel = j2kBitsPerPixel + j2kChunkBytes(40 + i * 3) + 1
-            j2kBitsPerComponent = j2kChunkBytes(40 + i * 3) + 1
+            j2kBitsPerPixel = j2kBitsPerPixel + (j2kChunkBytes(40 + i * 3) And &H7F) + 1
+            j2kBitsPerComponent = (j2kChunkBytes(40 + i * 3) And &H7F) + 1
         Next i
 
         'with a single component, BitsPerComponent equals BitsPerPixel
