@@ -27,7 +27,7 @@ Module modJB2
     Public Const JB2_SEGTYPE_IMLHR As Byte = 23   'Immediate lossless halftone region
     Public Const JB2_SEGTYPE_INGR As Byte = 36    'Intermediate generic region
     Public Const JB2_SEGTYPE_IMGR As Byte = 38    'Immediate generic region
-    Public Const JB2_SEGTYPE_IMLGR As Byte = 37   'Immediate lossless generic region
+    Public Const JB2_SEGTYPE_IMLGR As Byte = 39   'Immediate lossless generic region
     Public Const JB2_SEGTYPE_INGRR As Byte = 40   'Intermediate generic refinement
     Public Const JB2_SEGTYPE_IMGRR As Byte = 42   'Immediate generic refinement
     Public Const JB2_SEGTYPE_IMLGRR As Byte = 43  'Immediate lossless generic refinement
@@ -167,8 +167,8 @@ ErrHandler:
         jb2SegmentLength = JB2_4BytesToLONG(jb2Types(7), jb2Types(8), _
                                  jb2Types(9), jb2Types(10))
 
-        'add the header bytes before the length field
-        jb2SegmentLength = jb2SegmentLength + 7
+        'add the header bytes up to and including the length field
+        jb2SegmentLength = jb2SegmentLength + 11
 
 
         If openFileNumber = -1 Then FileNum_Close(fileNumCurr)
