@@ -127,12 +127,12 @@ ErrHandler:
         hrcN = JP2_4BytesToLONG(0, 0, resBytes(12), resBytes(13))
         hrcD = JP2_4BytesToLONG(0, 0, resBytes(14), resBytes(15))
         vrcE = resBytes(16)
-        If vrcE > 127 Then vrcE = (vrcE And &H7F) * -1
+        If vrcE > 127 Then vrcE = vrcE - 256
         hrcE = resBytes(17)
-        If hrcE > 127 Then hrcE = (hrcE And &H7F) * -1
+        If hrcE > 127 Then hrcE = hrcE - 256
 
-        jp2DPIx = CInt((CDbl(vrcN) / CDbl(vrcD)) * 10 ^ vrcE / 39.3700787)
-        jp2DPIy = CInt((CDbl(hrcN) / CDbl(hrcD)) * 10 ^ hrcE / 39.3700787)
+        jp2DPIy = CInt((CDbl(vrcN) / CDbl(vrcD)) * 10 ^ vrcE / 39.3700787)
+        jp2DPIx = CInt((CDbl(hrcN) / CDbl(hrcD)) * 10 ^ hrcE / 39.3700787)
 
 
     End Sub
@@ -154,7 +154,6 @@ ErrHandler:
         Dim fileNum As Long
         On Error GoTo ErrHandler
         FileNum_OpenBINARY_ReadOnly(jp2FileName, fileNum)
-        On Error GoTo 0
 
         chunkType = ""
 
