@@ -71,8 +71,8 @@ Module modJPG
         Next
         If sICCtest = "ICC_PROFILE" Then
             iccProfilePresent = True
-            iccChunkNum = jpgChunkBytes(15)
-            iccTotalChunks = jpgChunkBytes(16)
+            iccChunkNum = jpgChunkBytes(16)
+            iccTotalChunks = jpgChunkBytes(17)
         End If
     End Sub
     Private Sub JPG_GetAPP2Info_ICCdata(ByRef jpgChunkBytes() As Byte, ByRef iccProfilePresent As Boolean, ByRef iccChunkNum As Integer, ByRef iccTotalChunks As Integer, ByRef iccBytes() As Byte, ByRef iccByteCount As Integer)
@@ -88,11 +88,11 @@ Module modJPG
         Next
         If sICCtest = "ICC_PROFILE" Then
             iccProfilePresent = True
-            iccChunkNum = jpgChunkBytes(15)
-            iccTotalChunks = jpgChunkBytes(16)
-            iccByteCount = jpgChunkBytes.Length - 17
+            iccChunkNum = jpgChunkBytes(16)
+            iccTotalChunks = jpgChunkBytes(17)
+            iccByteCount = jpgChunkBytes.Length - 18
             ReDim iccBytes(iccByteCount - 1)
-            Array.Copy(jpgChunkBytes, 17, iccBytes, 0, iccByteCount)
+            Array.Copy(jpgChunkBytes, 18, iccBytes, 0, iccByteCount)
         End If
     End Sub
 
@@ -145,6 +145,7 @@ Module modJPG
         Dim jpgChunkType As Byte
         Dim iccProfilePresent As Boolean
         Do
+            If jpgChunkOffset >= jpgStream.Length Then GoTo JPGstream_GetImageInfo_Error
             JPGstream_ReadChunk(jpgStream, jpgChunkOffset, jpgChunkLength, jpgChunkType)
             If jpgChunkType = JPG_EndOfImage Or jpgChunkType = JPG_StartOfScan Then Exit Do
             If jpgChunkType = JPG_APP0 Then
@@ -191,9 +192,8 @@ JPGstream_GetImageInfo_Error:
 
         Dim tempFileNum As Long
         If jpgOpenFileNum < 1 Then
-            On Error GoTo JPGreadGetImageInfo_Error 'or, rather, FILE NOT FOUND
+            On Error GoTo JPGreadGetImageInfo_Error 'FILE NOT FOUND, or a read error while scanning
             FileNum_OpenBINARY_ReadOnly(jpgFileName, tempFileNum)
-            On Error GoTo 0
         Else
             tempFileNum = jpgOpenFileNum
         End If
@@ -209,7 +209,9 @@ JPGstream_GetImageInfo_Error:
         Dim jpgChunkLength As Integer
         Dim jpgChunkType As Byte
         Dim iccProfilePresent As Boolean
+        Dim jpgFileSize As Long = FileNum_GetFileSize(tempFileNum)
         Do
+            If jpgChunkOffset > jpgFileSize Then GoTo JPGreadGetImageInfo_Error
             JPGfile_ReadChunk(jpgFileName, jpgChunkOffset, jpgChunkLength, jpgChunkType, tempFileNum)
             If jpgChunkType = JPG_EndOfImage Or jpgChunkType = JPG_StartOfScan Then Exit Do
             If jpgChunkType = JPG_APP0 Then
@@ -298,9 +300,8 @@ JPGfileReadChunk_Error:
     Public Function JPGread_GetICCprofileInfo(jpgFileName As String, ByRef iccByteArray() As Byte, ByRef iccByteCount As Integer, Optional jpgOffset As Long = 1) As Boolean
         Dim jpgChunkOffset As Long = jpgOffset : If jpgChunkOffset < 1 Then jpgChunkOffset = 1
         Dim tempFileNum As Long
-        On Error GoTo JPGgetICCprofileInfo_Error 'or, rather, FILE NOT FOUND
+        On Error GoTo JPGgetICCprofileInfo_Error 'FILE NOT FOUND, or a read error while scanning
         FileNum_OpenBINARY_ReadOnly(jpgFileName, tempFileNum)
-        On Error GoTo 0
         Dim tempICCbytes(0) As Byte
         Const SOI_MARKER As Integer = &HFFD8
         Dim bytes() As Byte
@@ -313,7 +314,9 @@ JPGfileReadChunk_Error:
         Dim jpgChunkLength As Integer
         Dim jpgChunkType As Byte
         Dim iccProfilePresent As Boolean
+        Dim jpgFileSize As Long = FileNum_GetFileSize(tempFileNum)
         Do
+            If jpgChunkOffset > jpgFileSize Then GoTo JPGgetICCprofileInfo_Error
             JPGfile_ReadChunk(jpgFileName, jpgChunkOffset, jpgChunkLength, jpgChunkType, tempFileNum)
             If jpgChunkType = JPG_EndOfImage Or jpgChunkType = JPG_StartOfScan Then Exit Do
             If jpgChunkType = JPG_APP2 Then
