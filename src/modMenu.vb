@@ -85,12 +85,12 @@ Module modMenu
         ' gets posted.
         itemID = GetMenuItemID(hMenu, itemPos)
         ' PostMessage only queues the command, so this returns before the window handles it.
-        lRet = PostMessage(hWnd, WM_COMMAND, itemID, hMenu)
+        lRet = PostMessage(hWnd, WM_COMMAND, itemID, 0)
     End Sub
 
     Public Sub hMenu_ClickItem_ByID(ByVal hWnd As Integer, ByVal hMenu As Integer, ByVal itemID As Integer)
         Dim lRet As Integer
-        lRet = PostMessage(hWnd, WM_COMMAND, itemID, hMenu)
+        lRet = PostMessage(hWnd, WM_COMMAND, itemID, 0)
     End Sub
 
     Public Function hMenu_Create(ByVal makePopupMenu As Boolean) As Integer
@@ -308,17 +308,17 @@ Module modMenu
 
 		Dim lRet As Integer
 		lRet = GetMenuState(hMenu, itemPos, MF_BYPOSITION)
-		' Only the MF_DISABLED bit is tested, so MF_GRAYED on its own does not count as disabled.
+		' Both the MF_DISABLED and MF_GRAYED bits are tested, since either one disables the item.
 		' A missing item makes GetMenuState return -1, which has every bit set and so reads as
 		' disabled.
-		hMenu_IsItemEnabled_ByPos = ((lRet And MF_DISABLED) = 0)
+		hMenu_IsItemEnabled_ByPos = ((lRet And (MF_DISABLED Or MF_GRAYED)) = 0)
 
 	End Function
 
 	Public Function hMenu_IsItemEnabled_ByID(ByVal hMenu As Integer, ByVal itemID As Integer) As Boolean
 		Dim lRet As Integer
 		lRet = GetMenuState(hMenu, itemID, MF_BYCOMMAND)
-		hMenu_IsItemEnabled_ByID = ((lRet And MF_DISABLED) = 0)
+		hMenu_IsItemEnabled_ByID = ((lRet And (MF_DISABLED Or MF_GRAYED)) = 0)
 	End Function
 
 	Public Function hMenu_GetSubMenuHWND_ByPos(ByVal hMenu As Integer, ByVal itemPos As Integer) As Integer
