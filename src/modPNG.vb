@@ -5,6 +5,13 @@ Module modPNG
         imgWidth = PNG_4BytesToLONG(pngChunkBytes(8), pngChunkBytes(9), pngChunkBytes(10), pngChunkBytes(11))
         imgHeight = PNG_4BytesToLONG(pngChunkBytes(12), pngChunkBytes(13), pngChunkBytes(14), pngChunkBytes(15))
         imgBitsPerPixel = CInt(pngChunkBytes(16))
+        Dim colorType As Integer = 0
+        If pngChunkBytes.Length > 17 Then colorType = CInt(pngChunkBytes(17))
+        Select Case colorType
+            Case 2 : imgBitsPerPixel *= 3 'RGB
+            Case 4 : imgBitsPerPixel *= 2 'grayscale + alpha
+            Case 6 : imgBitsPerPixel *= 4 'RGBA
+        End Select
     End Sub
 
     Private Function PNG_4BytesToLONG(ByteHigh As Byte, ByteMidH As Byte, ByteMidL As Byte, ByteLow As Byte) As Integer
