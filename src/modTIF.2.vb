@@ -512,7 +512,7 @@ CantOpen:
         Dim fdCount As Integer
         Call TIFfile_ReadImageDir(tifFileName, imgOffset, fdCount, 0, fReverse, fNum)
         If fdCount < 1 Then
-            Call FileNum_Close(fNum)
+            If tifOpenFileNumber < 1 Then Call FileNum_Close(fNum)
             Return ""
         End If
 
@@ -590,7 +590,7 @@ CantOpen:
         headerStr = ""
         headerStr = headerStr & TIF_2CharsFromLONG(tifFieldType, tifReverseBytes)
         headerStr = headerStr & TIF_2CharsFromLONG(2, tifReverseBytes)
-        headerStr = headerStr & TIF_4CharsFromLONG(Len(tifFieldData), tifReverseBytes)
+        headerStr = headerStr & TIF_4CharsFromLONG(Len(tifFieldData) + 1, tifReverseBytes)
         headerStr = headerStr & dataPtr
 
         Call FileNum_Binary_PutString(fNum, fsizePlus1, headerStr)
@@ -735,7 +735,7 @@ CantOpen:
                     successFlag = TIFfile_ReadField(inpTIFfileName, inpCurrentOffset, fieldIDType, fieldDataFlag, fieldDataCount, fieldDataOffset, inpTIFreverseBytes, inpTIFfileNum)
                     inpCurrentOffset = inpCurrentOffset + 12
                 Next inpFieldIndx
-                successFlag = TIFwrite_EndImageDir(outTIFfileName, outCurrBytePos + 12, False, outTIFfileNum)
+                successFlag = TIFwrite_EndImageDir(outTIFfileName, If(inpImageIndx < inpTIFimageCount - 1 OrElse inpFileIndx < inpTIFfileCount - 1, FileNum_GetFileSize(outTIFfileNum) + 4, 0), False, outTIFfileNum)
             Next inpImageIndx
 
             Call FileNum_Close(inpTIFfileNum)
