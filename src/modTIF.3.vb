@@ -36,9 +36,9 @@ Partial Module modTIF
         FileNum_OpenOUTPUT(tifFileName, intFNum)
         FileNum_Close(intFNum)
         FileNum_OpenBINARY(tifFileName, intFNum)
-        ' Only the open steps are covered by the handler. From here on, a write error goes to the
-        ' caller instead of returning False.
-        On Error GoTo 0
+        ' From here on, a write error closes the file and then goes to the caller instead of
+        ' returning False.
+        On Error GoTo bailWrite_TIFwrite_AddHeader_Group3
 
         Dim imgNumFields As Integer
         ' Must equal the number of AddField calls below: 16 entries, or 17 when the
@@ -74,10 +74,10 @@ Partial Module modTIF
             ' up to a multiple of 4. For example, "Scan" gives 5, padded to 8.
             imgCommentByteCount = Len(imgCOMMENT) + 1
             If imgCommentByteCount Mod 4 <> 0 Then imgCommentByteCount = imgCommentByteCount + (4 - (imgCommentByteCount Mod 4))
-            ' The ImageDescription entry adds 12 bytes. The text only takes room outside the entry
-            ' when it is longer than 4 bytes, because shorter values are kept inside the entry.
+            ' The ImageDescription entry adds 12 bytes, and the padded text length is added because
+            ' the directory is moved by that amount.
             imgStripOffsets = imgStripOffsets + 3 * 4
-            If imgCommentByteCount > 4 Then imgStripOffsets = imgStripOffsets + imgCommentByteCount
+            imgStripOffsets = imgStripOffsets + imgCommentByteCount
             ' Keeps the strip on a 4-byte boundary. With "Scan" the offset is 222 + 12 + 8 = 242,
             ' padded to 244.
             If imgStripOffsets Mod 4 <> 0 Then imgStripOffsets = imgStripOffsets + (4 - (imgStripOffsets Mod 4))
@@ -165,6 +165,10 @@ Partial Module modTIF
 
         FileNum_Close(intFNum)
         Return True
+bailWrite_TIFwrite_AddHeader_Group3:
+        Dim exWrite As Exception = Err.GetException()
+        FileNum_Close(intFNum)
+        Throw exWrite
 ' Reached only from a failure while opening the file.
 bail_TIFwrite_AddHeader_Group3:
         'Close file if error
@@ -183,14 +187,14 @@ bail_TIFwrite_AddHeader_Group3:
         Dim intFNum As Long
         Dim imgCommentByteCount As Integer
 
-        ' Only the open steps are covered. After On Error GoTo 0, a write error reaches the caller
-        ' rather than returning False.
+        ' After the open, a write error closes the file and then reaches the caller rather than
+        ' returning False.
         On Error GoTo bail_TIFwrite_AddHeader_Group4
         ' --------------------------------
         FileNum_OpenOUTPUT(tifFileName, intFNum)
         FileNum_Close(intFNum)
         FileNum_OpenBINARY(tifFileName, intFNum)
-        On Error GoTo 0
+        On Error GoTo bailWrite_TIFwrite_AddHeader_Group4
 
         Dim imgNumFields As Integer
         ' 16 entries, or 17 with the ImageDescription entry. This must match the AddField calls
@@ -219,7 +223,7 @@ bail_TIFwrite_AddHeader_Group3:
             imgCommentByteCount = Len(imgCOMMENT) + 1
             If imgCommentByteCount Mod 4 <> 0 Then imgCommentByteCount = imgCommentByteCount + (4 - (imgCommentByteCount Mod 4))
             imgStripOffsets = imgStripOffsets + 3 * 4
-            If imgCommentByteCount > 4 Then imgStripOffsets = imgStripOffsets + imgCommentByteCount
+            imgStripOffsets = imgStripOffsets + imgCommentByteCount
             If imgStripOffsets Mod 4 <> 0 Then imgStripOffsets = imgStripOffsets + (4 - (imgStripOffsets Mod 4))
         End If
 
@@ -297,6 +301,10 @@ bail_TIFwrite_AddHeader_Group3:
 
         FileNum_Close(intFNum)
         Return True
+bailWrite_TIFwrite_AddHeader_Group4:
+        Dim exWrite As Exception = Err.GetException()
+        FileNum_Close(intFNum)
+        Throw exWrite
 bail_TIFwrite_AddHeader_Group4:
         'Close file if error
         FileNum_Close(intFNum)
@@ -319,7 +327,7 @@ bail_TIFwrite_AddHeader_Group4:
         FileNum_OpenOUTPUT(tifFileName, intFNum)
         FileNum_Close(intFNum)
         FileNum_OpenBINARY(tifFileName, intFNum)
-        On Error GoTo 0
+        On Error GoTo bailWrite_TIFwrite_AddHeader_NoCompression
 
         Dim imgNumFields As Integer
         ' 15 entries, or 16 with ImageDescription. This must match the AddField calls below.
@@ -338,7 +346,7 @@ bail_TIFwrite_AddHeader_Group4:
             imgCommentByteCount = Len(imgCOMMENT) + 1
             If imgCommentByteCount Mod 4 <> 0 Then imgCommentByteCount = imgCommentByteCount + (4 - (imgCommentByteCount Mod 4))
             imgStripOffsets = imgStripOffsets + 3 * 4
-            If imgCommentByteCount > 4 Then imgStripOffsets = imgStripOffsets + imgCommentByteCount
+            imgStripOffsets = imgStripOffsets + imgCommentByteCount
             If imgStripOffsets Mod 4 <> 0 Then imgStripOffsets = imgStripOffsets + (4 - (imgStripOffsets Mod 4))
         End If
 
@@ -408,6 +416,10 @@ bail_TIFwrite_AddHeader_Group4:
 
         FileNum_Close(intFNum)
         Return True
+bailWrite_TIFwrite_AddHeader_NoCompression:
+        Dim exWrite As Exception = Err.GetException()
+        FileNum_Close(intFNum)
+        Throw exWrite
 bail_TIFwrite_AddHeader_NoCompression:
         'Close file if error
         FileNum_Close(intFNum)
@@ -419,7 +431,7 @@ bail_TIFwrite_AddHeader_NoCompression:
     ''' size is known here, so StripByteCounts holds imgNumBytes and nothing is patched later.
     ''' </summary>
     Public Function TIF_BuildFileHeaderStr_LZW_8bitGray(ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal imgDPIx As Integer, ByVal imgDPIy As Integer, ByVal imgBitDepth As Integer, ByVal imgNumBytes As Integer) As String
-        Dim imgNumFields As Integer = 15
+        Dim imgNumFields As Integer = 14
         Dim cntFields As Integer = 0
 
         Const imgForceBigTIFF As Boolean = False
@@ -487,7 +499,6 @@ bail_TIFwrite_AddHeader_NoCompression:
         ReDim ary_x_I(1)
         ary_x_I(0) = 0 : ary_x_I(1) = 1 ' [PageNumber]  Page Number
         TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PageNumber, 3, ary_x_I, 0, 2, imgForceBigTIFF)
-        cntFields = cntFields + 1   '15
         TIF_BuildEndImageDirStr(strIMG_Header, 0&, imgForceBigTIFF)
 
         ' Both checks only show a message box; the header string is returned either way.
