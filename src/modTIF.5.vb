@@ -420,7 +420,7 @@ Partial Module modTIF
                                         ByRef imgBytesK() As Byte, numBytesK As Integer) As Boolean
         Dim bitDepth As Integer = 32
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_BMP_CMYK_4Layer(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_BMP_CMYK_4Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                                    numBytesC, numBytesM, _
                                                    numBytesY, numBytesK)
         Dim fileHdrLen As Integer = Len(fileHdrStr)
@@ -457,7 +457,7 @@ Partial Module modTIF
                                         Optional dataIsPredicted As Boolean = False) As Boolean
         Dim bitDepth As Integer = 32
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_LZW_CMYK_4Layer2(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_LZW_CMYK_4Layer2(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                                    numBytesC, numBytesM, _
                                                    numBytesY, numBytesK, _
                                                    dataIsPredicted)
@@ -489,7 +489,7 @@ Partial Module modTIF
                                         Optional ByVal blackIs1 As Boolean = True) As Boolean
         Dim bitDepth As Integer = 1
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_G42D(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_G42D(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                         numImageBytes, _
                                         T6allowUncompressed, _
                                         blackIs1)
@@ -519,7 +519,7 @@ Partial Module modTIF
                                         Optional ByVal blackIs1 As Boolean = True) As Boolean
         Dim bitDepth As Integer = 1
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_G3(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_G3(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                         numImageBytes, _
                                         T4is2D, _
                                         blackIs1)
@@ -545,7 +545,7 @@ Partial Module modTIF
                                         ByRef imgBytes() As Byte, numImageBytes As Integer) As Boolean
         Dim bitDepth As Integer = 8
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_LZW_8bitGray(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_LZW_8bitGray(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                         numImageBytes)
         Dim fileHdrLen As Integer = Len(fileHdrStr)
         retNumBytes = numImageBytes + fileHdrLen
@@ -570,7 +570,7 @@ Partial Module modTIF
                                             Optional ByVal lzwPredictor As Integer = 1) As Boolean
         Dim bitDepth As Integer = 24
         Dim fileHdrStr As String = _
-                TIF_BuildFileHeaderStr_LZW_24bitRGB_1Layer(imgWidth, imgHeight, 0, 0, bitDepth, _
+                TIF_BuildFileHeaderStr_LZW_24bitRGB_1Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                         numImageBytes, lzwPredictor)
         Dim fileHdrLen As Integer = Len(fileHdrStr)
         retNumBytes = numImageBytes + fileHdrLen
@@ -594,7 +594,7 @@ Partial Module modTIF
                                         ByRef imgBytesCMYK() As Byte, numBytesCMYK As Integer) As Boolean
         Dim bitDepth As Integer = 32
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_LZW_CMYK_1Layer(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_LZW_CMYK_1Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                         numBytesCMYK)
         Dim fileHdrLen As Integer = Len(fileHdrStr)
         retNumBytes = numBytesCMYK + fileHdrLen
@@ -622,7 +622,7 @@ Partial Module modTIF
                                         ByRef imgBytesK() As Byte, numBytesK As Integer) As Boolean
         Dim bitDepth As Integer = 32
         Dim fileHdrStr As String = _
-            TIF_BuildFileHeaderStr_JPG_CMYK_4Layer(imgWidth, imgHeight, 0, 0, bitDepth, _
+            TIF_BuildFileHeaderStr_JPG_CMYK_4Layer(imgWidth, imgHeight, imgDPIx, imgDPIy, bitDepth, _
                                                    numBytesC, numBytesM, _
                                                    numBytesY, numBytesK)
         Dim fileHdrLen As Integer = Len(fileHdrStr)
