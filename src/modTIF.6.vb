@@ -40,13 +40,13 @@ Partial Module modTIF
         FileNum_OpenOUTPUT(tifFileName, tif)
         FileNum_Close(tif)
         FileNum_OpenBINARY(tifFileName, tif)
-        ' The handler covers only the open. Errors raised while writing the fields reach the
+        ' After the open, errors raised while writing the fields close the file and reach the
         ' caller as exceptions, not as a False result.
-        On Error GoTo 0
+        On Error GoTo bailWrite_TIFwrite_AddHeader_LZW_1Layer
 
         Dim tifFieldCount As Integer
         ' A comment adds one ImageDescription entry to the directory count.
-        If imgCOMMENT <> "" Then tifFieldCount = 16 Else tifFieldCount = 15
+        If imgCOMMENT <> "" Then tifFieldCount = 14 Else tifFieldCount = 13
         Dim tifReverseBytes As Boolean = False
 
         ' 1-based position just after the 8-byte file header, where the reserved bytes begin.
@@ -71,7 +71,7 @@ Partial Module modTIF
             tifFirstImageOffset = tifFirstImageOffset + 12
             ' A padded comment of 4 bytes or less is stored inside its entry and takes no extra
             ' room. For "Scan": 198 + 12 + 8 = 218, which is rounded up to 220 below.
-            If imgCOMMENTlen > 4 Then tifFirstImageOffset = tifFirstImageOffset + imgCOMMENTlen
+            If imgCOMMENTlen > 4 Then tifFirstImageOffset = tifFirstImageOffset + imgCOMMENTlen Else imgCOMMENTlen = 0
             ' Keeps the image data on a 4-byte boundary.
             If tifFirstImageOffset Mod 4 <> 0 Then tifFirstImageOffset = tifFirstImageOffset + (4 - tifFirstImageOffset Mod 4)
         End If
@@ -136,6 +136,10 @@ Partial Module modTIF
         FileNum_Close(tif)
         Return True
 
+bailWrite_TIFwrite_AddHeader_LZW_1Layer:
+        Dim exWrite As Exception = Err.GetException()
+        FileNum_Close(tif)
+        Throw exWrite
 ErrorHandler:
         FileNum_Close(tif)
         Return False
@@ -911,8 +915,8 @@ ErrorHandler:
         tifNewFieldData = tifNewFieldData & TIF_2CharsFromLONG(tifFieldType, tifReverseBytes)
         ' Data type 2 is ASCII.
         tifNewFieldData = tifNewFieldData & TIF_2CharsFromLONG(2, tifReverseBytes)
-        ' The count stored is the text length without the null or the padding.
-        tifNewFieldData = tifNewFieldData & TIF_4CharsFromLONG(Len(tifFieldData), tifReverseBytes)
+        ' The count stored is the text length plus the terminating null, without the padding.
+        tifNewFieldData = tifNewFieldData & TIF_4CharsFromLONG(Len(tifFieldData) + 1, tifReverseBytes)
         tifNewFieldData = tifNewFieldData & tifNewFieldOffset
 
         outStr = outStr & tifNewFieldData
