@@ -764,13 +764,20 @@ Begin:
             bySig1 = 0
         End If
 
-        Dim Integer1 As Integer = TIF_4BytesToINT(CType(0, Byte), ByteMidH, ByteMidL, ByteLow, 0, False)
+        Dim Integer1 As Integer = TIF_4BytesToINT(CType(0, Byte), CByte(byExp2), ByteMidL, ByteLow, 0, False)
 
         Dim Integer2 As Integer
         Integer2 = ByteHigh * 2
         Integer2 = Integer2 + bySig1
         Integer2 = Integer2 - 127
-        Return Integer1 * (10 ^ Integer2)
+        Dim Double1 As Double
+        If Integer2 = -127 Then
+            Double1 = (Integer1 / (2 ^ 23)) * (2 ^ -126)
+        Else
+            Double1 = (1 + Integer1 / (2 ^ 23)) * (2 ^ Integer2)
+        End If
+        If bySign Then Return -Double1
+        Return Double1
     End Function
 
 End Module
