@@ -104,7 +104,7 @@ LoadBits:
                 End If
 
                 'oder lediglich padding bits bis moege row ende
-                If buffer.ToString(imgDataPosInBits, 11) = "00000000000" Then
+                If buffer.Length - imgDataPosInBits >= 11 AndAlso buffer.ToString(imgDataPosInBits, 11) = "00000000000" Then
                     imgDataPosInBits += 12
                     Continue Do
                 End If
@@ -117,12 +117,12 @@ LoadBits:
             compressedRowCounter += 1
             blackPixelsInRowCount = 0
 
-            nCols = 0
             isBlackRun = False
             If nRows >= imgHeight Then
                 'all rows decoded, complete image
                 Exit Do
             End If
+            nCols = 0
 
             'current recent line/row has been decompressed
             'next row/line
