@@ -20,13 +20,13 @@ Module modXPS
 
 		Using xpsDoc = New XpsDocument(xpsFileName, FileAccess.Read)
 			fixedDocumentSeq = xpsDoc.GetFixedDocumentSequence()
-		End Using
 
 		docPaginator = fixedDocumentSeq.DocumentPaginator
 		' Forces pagination to finish, so PageCount holds the full count and not a partial
 		' one.
 		docPaginator.ComputePageCount()
 		pgCount = docPaginator.PageCount
+		End Using
 
 		' Return the result
 		XPSfile_GetPageCount = pgCount
@@ -53,7 +53,6 @@ Module modXPS
 
 		Using xpsDoc = New XpsDocument(xpsFileName, FileAccess.Read)
 			fixedDocumentSeq = xpsDoc.GetFixedDocumentSequence()
-		End Using
 
 		Try
 
@@ -83,9 +82,13 @@ Module modXPS
 			pngEncoder.Frames.Add(BitmapFrame.Create(sourceBitmap))
 			pngEncoder.Save(pageBitmap)
 			pageBitmap.Position = 0
-			retImage = New System.Drawing.Bitmap(pageBitmap)
+			Using tmpImg As New System.Drawing.Bitmap(pageBitmap)
+				retImage = New System.Drawing.Bitmap(tmpImg)
+				retImage.SetResolution(tmpImg.HorizontalResolution, tmpImg.VerticalResolution)
+			End Using
 		Catch ex As Exception
 		End Try
+		End Using
 
 		pageBitmap.Close()
 		pageBitmap.Dispose()
@@ -116,7 +119,6 @@ Module modXPS
 
 		Using xpsDoc = New XpsDocument(xpsFileName, FileAccess.Read)
 			fixedDocumentSeq = xpsDoc.GetFixedDocumentSequence()
-		End Using
 
 		Try
 
@@ -140,9 +142,14 @@ Module modXPS
 			pngEncoder.Frames.Add(BitmapFrame.Create(sourceBitmap))
 			pngEncoder.Save(pageBitmap)
 			pageBitmap.Position = 0
-			retImage = New System.Drawing.Bitmap(pageBitmap)
+			Using tmpImg As New System.Drawing.Bitmap(pageBitmap)
+				Dim copyImg As New System.Drawing.Bitmap(tmpImg)
+				copyImg.SetResolution(tmpImg.HorizontalResolution, tmpImg.VerticalResolution)
+				retImage = copyImg
+			End Using
 		Catch ex As Exception
 		End Try
+		End Using
 
 		pageBitmap.Close()
 		pageBitmap.Dispose()
@@ -490,7 +497,7 @@ Module modXPS
 			retStr = "Resources\Fonts\" & fileName
 
 		Catch ex As Exception
-			retStr = "Resources\Fonts\" & fileName
+			retStr = ""
 		End Try
 
 		If retStr <> "" Then retStr = "\" & retStr
@@ -635,16 +642,16 @@ Module modXPS
 		' The image is drawn as a rectangular Path filled with an ImageBrush.
 		' The Viewbox is the original image size at 96 dpi, the Viewport is the drawn size,
 		' and the MatrixTransform moves the brush to the position of the rectangle.
-		pg = pg & "<Path AutomationProperties.HelpText=""" & helpText & """ Data=""M " & CStr(posXinches * 96) & "," & CStr(posYinches * 96) & " L " & CStr((posXinches + imgDrawWidthInches) * 96) & "," & CStr(posYinches * 96) & " L " & CStr((posXinches + imgDrawWidthInches) * 96) & "," & CStr((posYinches + imgDrawHeightInches) * 96) & " L " & CStr((posXinches * 96)) & "," & CStr((posYinches + imgDrawHeightInches) * 96) & " Z"">" & vbLf
+		pg = pg & "<Path AutomationProperties.HelpText=""" & System.Security.SecurityElement.Escape(helpText) & """ Data=""M " & XPSwrite_NumStr(posXinches * 96) & "," & XPSwrite_NumStr(posYinches * 96) & " L " & XPSwrite_NumStr((posXinches + imgDrawWidthInches) * 96) & "," & XPSwrite_NumStr(posYinches * 96) & " L " & XPSwrite_NumStr((posXinches + imgDrawWidthInches) * 96) & "," & XPSwrite_NumStr((posYinches + imgDrawHeightInches) * 96) & " L " & XPSwrite_NumStr((posXinches * 96)) & "," & XPSwrite_NumStr((posYinches + imgDrawHeightInches) * 96) & " Z"">" & vbLf
 		pg = pg & "<Path.Fill>" & vbLf
 		' The Viewbox is the whole image at 96 DPI and the Viewport is the drawn size, so the
 		' image is stretched to fill the drawn rectangle. The brush sits at 0,0 until the
 		' MatrixTransform below moves it.
-		pg = pg & "<ImageBrush Viewport=""" & CStr(0) & "," & CStr(0) & "," & CStr(imgDrawWidthInches * 96) & "," & CStr(imgDrawHeightInches * 96) & """ ViewportUnits=""Absolute"" ViewboxUnits=""Absolute"" TileMode=""None"" Viewbox=""0,0," & CStr(imgWidthInches * 96) & "," & CStr(imgHeightInches * 96) & """ ImageSource=""" & imageURI & """>" & vbLf
+		pg = pg & "<ImageBrush Viewport=""" & CStr(0) & "," & CStr(0) & "," & XPSwrite_NumStr(imgDrawWidthInches * 96) & "," & XPSwrite_NumStr(imgDrawHeightInches * 96) & """ ViewportUnits=""Absolute"" ViewboxUnits=""Absolute"" TileMode=""None"" Viewbox=""0,0," & XPSwrite_NumStr(imgWidthInches * 96) & "," & XPSwrite_NumStr(imgHeightInches * 96) & """ ImageSource=""" & imageURI & """>" & vbLf
 		pg = pg & "<ImageBrush.Transform>" & vbLf
 		' Only the offset part of the matrix is used: a scale of 1 and a translation to the
 		' rectangle's top-left corner in 1/96 inch.
-		pg = pg & "<MatrixTransform Matrix="" " & CStr(1) & ",0,0," & CStr(1) & "," & CStr(posXinches * 96) & "," & CStr(posYinches * 96) & """/>" & vbLf
+		pg = pg & "<MatrixTransform Matrix="" " & CStr(1) & ",0,0," & CStr(1) & "," & XPSwrite_NumStr(posXinches * 96) & "," & XPSwrite_NumStr(posYinches * 96) & """/>" & vbLf
 		pg = pg & "</ImageBrush.Transform>"
 		pg = pg & "</ImageBrush>" & vbLf
 		pg = pg & "</Path.Fill>" & vbLf
@@ -695,11 +702,12 @@ Module modXPS
 
 		pg = ""
 		' OriginX and OriginY use the lower-left points.
-		pg = pg & "<Glyphs UnicodeString=""" & outText & """ OriginX=""" & CStr(posXinches * 96) & """ OriginY=""" & CStr(posYinches * 96) & """ FontRenderingEmSize=""" & fontSize & """" & fontEmulation & " Fill=""" & colorHex & """ FontUri=""" & fontURI & """ > </Glyphs>" & vbLf
+		pg = pg & "<Glyphs UnicodeString=""" & System.Security.SecurityElement.Escape(outText) & """ OriginX=""" & XPSwrite_NumStr(posXinches * 96) & """ OriginY=""" & XPSwrite_NumStr(posYinches * 96) & """ FontRenderingEmSize=""" & XPSwrite_NumStr(fontSize) & """" & fontEmulation & " Fill=""" & colorHex & """ FontUri=""" & fontURI & """ > </Glyphs>" & vbLf
 
 		Dim pgStr(0) As Byte
 		XPSwrite_StringToByteArray(pg, pgStr, 0)
 		pgStream.Write(pgStr, 0, pgStr.Length)
+		XPSwrite_AddPageObject_Text = True
 
 	End Function
 
@@ -722,15 +730,15 @@ Module modXPS
 
 		' With a width of 0 or less no stroke is written, so the line draws nothing.
 		If (lineWidthInches > 0) Then
-			pg = pg & "<Path Stroke=""" & lineColorHex & """ StrokeThickness=""" & CStr(lineWidthInches * 96) & """ AutomationProperties.HelpText=""" & helpText & """ >" & vbLf
+			pg = pg & "<Path Stroke=""" & lineColorHex & """ StrokeThickness=""" & XPSwrite_NumStr(lineWidthInches * 96) & """ AutomationProperties.HelpText=""" & System.Security.SecurityElement.Escape(helpText) & """ >" & vbLf
 		Else
-			pg = pg & "<Path  AutomationProperties.HelpText=""" & helpText & """ >" & vbLf
+			pg = pg & "<Path  AutomationProperties.HelpText=""" & System.Security.SecurityElement.Escape(helpText) & """ >" & vbLf
 		End If
 		pg = pg & "<Path.Data>" & vbLf
 
 		pg = pg & "<PathGeometry>" & vbLf
-		pg = pg & "<PathFigure StartPoint=""" & CStr(posX1inches * 96) & "," & CStr(posY1inches * 96) & """ IsClosed=""false"">" & vbLf
-		pg = pg & "<PolyLineSegment Points=""" & CStr(posX2inches * 96) & "," & CStr(posY2inches * 96) & """ />"
+		pg = pg & "<PathFigure StartPoint=""" & XPSwrite_NumStr(posX1inches * 96) & "," & XPSwrite_NumStr(posY1inches * 96) & """ IsClosed=""false"">" & vbLf
+		pg = pg & "<PolyLineSegment Points=""" & XPSwrite_NumStr(posX2inches * 96) & "," & XPSwrite_NumStr(posY2inches * 96) & """ />"
 		pg = pg & "</PathFigure>" & vbLf
 		pg = pg & "</PathGeometry>" & vbLf
 
@@ -740,6 +748,7 @@ Module modXPS
 		Dim pgStr(0) As Byte
 		XPSwrite_StringToByteArray(pg, pgStr, 0)
 		pgStream.Write(pgStr, 0, pgStr.Length)
+		XPSwrite_AddPageObject_Line = True
 
 	End Function
 
@@ -765,7 +774,7 @@ Module modXPS
 
 		' With a width of 0 or less the rectangle is only filled, and helpText is not written.
 		If (lineWidthInches > 0) Then
-			pg = pg & "<Path Stroke=""" & lineColorHex & """ StrokeThickness=""" & CStr(lineWidthInches * 96) & """ AutomationProperties.HelpText=""" & helpText & """ >" & vbLf
+			pg = pg & "<Path Stroke=""" & lineColorHex & """ StrokeThickness=""" & XPSwrite_NumStr(lineWidthInches * 96) & """ AutomationProperties.HelpText=""" & System.Security.SecurityElement.Escape(helpText) & """ >" & vbLf
 		Else
 			pg = pg & "<Path>" & vbLf
 		End If
@@ -775,10 +784,10 @@ Module modXPS
 
 		pg = pg & "<Path.Data>" & vbLf
 		pg = pg & "<PathGeometry>" & vbLf
-		pg = pg & "<PathFigure StartPoint=""" & CStr(posX1inches * 96) & "," & CStr(posY1inches * 96) & """ IsClosed=""true"">" & vbLf
+		pg = pg & "<PathFigure StartPoint=""" & XPSwrite_NumStr(posX1inches * 96) & "," & XPSwrite_NumStr(posY1inches * 96) & """ IsClosed=""true"">" & vbLf
 		' The corners run clockwise from (X1,Y1) through (X2,Y1) and (X2,Y2) to (X1,Y2), and
 		' IsClosed joins the last corner back to the first.
-		pg = pg & "<PolyLineSegment Points=""" & CStr(posX2inches * 96) & "," & CStr(posY1inches * 96) & " " & CStr(posX2inches * 96) & "," & CStr(posY2inches * 96) & " " & CStr(posX1inches * 96) & "," & CStr(posY2inches * 96) & """ />"
+		pg = pg & "<PolyLineSegment Points=""" & XPSwrite_NumStr(posX2inches * 96) & "," & XPSwrite_NumStr(posY1inches * 96) & " " & XPSwrite_NumStr(posX2inches * 96) & "," & XPSwrite_NumStr(posY2inches * 96) & " " & XPSwrite_NumStr(posX1inches * 96) & "," & XPSwrite_NumStr(posY2inches * 96) & """ />"
 		pg = pg & "</PathFigure>" & vbLf
 		pg = pg & "</PathGeometry>" & vbLf
 		pg = pg & "</Path.Data>" & vbLf
@@ -788,7 +797,7 @@ Module modXPS
 		Dim pgStr(0) As Byte
 		XPSwrite_StringToByteArray(pg, pgStr, 0)
 		pgStream.Write(pgStr, 0, pgStr.Length)
-
+		XPSwrite_AddPageObject_Rect = True
 	End Function
 
 	Public Function XPSwrite_CloseFile(ByVal xpsRoot As String,
@@ -856,15 +865,12 @@ Module modXPS
 	End Function
 
 	Private Sub XPSwrite_StringToByteArray(ByVal theString As String, ByRef theByteArray() As Byte, ByRef theByteCount As Int32)
-		theByteCount = Len(theString)
-		ReDim theByteArray(theByteCount - 1)
-		Dim i As Int32
-		For i = 0 To theByteCount - 1
-			' One byte is written per character, so every character must have an Asc value of
-			' 0 to 255; otherwise CByte throws OverflowException. An empty string gives an
-			' empty array and a count of 0.
-			theByteArray(i) = CByte(Asc(Mid(theString, (i + 1), 1)))
-		Next
+		' A leading Chr(239) & Chr(187) & Chr(191) is written as the UTF-8 byte order mark; the
+		' rest is encoded as UTF-8. An empty string gives an empty array and a count of 0.
+		Dim bomStr As String = Chr(239) & Chr(187) & Chr(191)
+		If theString.StartsWith(bomStr, StringComparison.Ordinal) Then theString = ChrW(&HFEFF) & theString.Substring(bomStr.Length)
+		theByteArray = System.Text.Encoding.UTF8.GetBytes(theString)
+		theByteCount = theByteArray.Length
 	End Sub
 
 	Private Sub Packaging_AddFolderToZip(ByVal zipFilename As String, ByVal folderContentsToAdd As String)
@@ -971,6 +977,10 @@ Module modXPS
 	Public Sub XPSwrite_Test()
 
 	End Sub
+
+	Private Function XPSwrite_NumStr(ByVal numVal As Double) As String
+		Return numVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
+	End Function
 
 	Private Function XPSwrite_GetColorHexStr(ByVal inpColor As System.Drawing.Color) As String
 		''2019.03.05
