@@ -522,9 +522,9 @@ ErrorHandler:
 
         Dim numFields As Integer
         If imgCOMMENT <> "" Then
-            numFields = 16
-        Else
             numFields = 15
+        Else
+            numFields = 14
         End If
 
         Dim tifReverseBytes As Boolean = False 'use MM method
