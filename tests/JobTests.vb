@@ -64,6 +64,21 @@ Public Class JobTests
         Dim written = Directory.GetFiles(dir, "*.PDF").Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n, StringComparer.Ordinal)
         Assert.Equal({"a.PDF", "a_JP2.PDF", "b.PDF", "b_J2K.PDF"}, written)
         Assert.Equal({"16x12"}, MediaBoxes(Path.Combine(dir, "b_J2K.PDF")))
+
+        ' sample.jp2 with a capture resolution box in its header: 36 dpi down and 144 dpi across,
+        ' given as 14173 and 56693 pixels a metre times 10^-1
+        Dim jp2 = File.ReadAllBytes(Path.Combine(DataDir, "sample.jp2")).ToList()
+        Dim jp2h = Text.Encoding.GetEncoding(28591).GetString(jp2.ToArray()).IndexOf("jp2h", StringComparison.Ordinal) - 4
+        Dim jp2hEnd = jp2h + jp2(jp2h + 3)
+        jp2(jp2h + 3) += 26
+        jp2.InsertRange(jp2hEnd, New Byte() {0, 0, 0, 26, &H72, &H65, &H73, &H20, 0, 0, 0, 18, &H72, &H65, &H73, &H63, &H37, &H5D, 0, 1, &HDD, &H75, 0, 1, &HFF, &HFF})
+        Dim resDir = Path.Combine(dir, "res")
+        Directory.CreateDirectory(resDir)
+        File.WriteAllBytes(Path.Combine(resDir, "c.jp2"), jp2.ToArray())
+        NewForm()
+        AddDropped(Path.Combine(resDir, "c.jp2"))
+        Assert.True(modJPEGtoPDF.JPEGtoPDF_Convert_MultiPDF())
+        Assert.Equal({"8x24"}, MediaBoxes(Path.Combine(resDir, "c.PDF")))
     End Sub
 
     <Fact>
@@ -123,12 +138,25 @@ Public Class JobTests
     <Fact>
     Public Sub StartedWithPaths_WritesOnePdfAndExits()
         Dim dir = ImageFolder()
+        ' a JPEG and a JPEG 2000 file cut short before their image data: refused, and the run goes on
+        Dim latin = Text.Encoding.GetEncoding(28591)
+        Dim jpg As New MemoryStream()
+        Using bmp As New Bitmap(16, 12)
+            bmp.Save(jpg, Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim jpgBytes = jpg.ToArray()
+        File.WriteAllBytes(Path.Combine(dir, "c.jpg"), jpgBytes.Take(latin.GetString(jpgBytes).IndexOf(ChrW(&HFF) & ChrW(&HDA), StringComparison.Ordinal)).ToArray())
+        Dim j2kBytes = File.ReadAllBytes(Path.Combine(dir, "b.j2k"))
+        File.WriteAllBytes(Path.Combine(dir, "d.j2k"), j2kBytes.Take(latin.GetString(j2kBytes).IndexOf(ChrW(&HFF) & ChrW(&H90), StringComparison.Ordinal)).ToArray())
         Dim exe = GetType(frmMulti).Assembly.Location
-        Dim psi As New ProcessStartInfo("mono", """" & exe & """ """ & Path.Combine(dir, "a.jp2") & """ """ & Path.Combine(dir, "b.j2k") & """")
+        Dim args = {"a.jp2", "b.j2k", "c.jpg", "d.j2k"}.Select(Function(n) """" & Path.Combine(dir, n) & """")
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args))
         psi.UseShellExecute = False
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Using p = Process.Start(psi)
-            Assert.True(p.WaitForExit(60000), "the program did not exit by itself")
+            Dim exited = p.WaitForExit(60000)
+            If Not exited Then p.Kill()
+            Assert.True(exited, "the program did not exit by itself")
         End Using
         Assert.Equal(2, MediaBoxes(Path.Combine(dir, "output.PDF")).Length)
     End Sub
