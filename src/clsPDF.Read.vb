@@ -41,7 +41,7 @@ Partial Friend Class clsPDF
         If EncodedByteAlign Then alignStr = "/EncodedByteAlign true/EndOfBlock false"
 
         Dim trimBoxStr As String = ""
-        If bboxWidth > 0 AndAlso bboxHeight > 0 Then trimBoxStr = "/TrimBox[0 " & bboxHeight & " " & bboxWidth & " 0]"
+        If bboxWidth > 0 AndAlso bboxHeight > 0 Then trimBoxStr = "/TrimBox[0 " & PDF_FormatNumber(bboxHeight) & " " & PDF_FormatNumber(bboxWidth) & " 0]"
 
         Dim compressedData As String = ""
         Call StreamFilter_Deflate_CompressString(imgData, compressedData)
