@@ -480,7 +480,7 @@ Module modJPEGtoPDF
         sTempPath = TempFile_GetTempPath()
         If Right(sTempPath, 1) <> "\" Then sTempPath = sTempPath & "\"
 
-        Dim rAddedDPI As Integer
+        Dim xpsPageCount As Integer
 
 
         Dim fout As String
@@ -687,9 +687,9 @@ Module modJPEGtoPDF
 
                         ' Counts the pages written to the package so far, so the first page gets
                         ' 1.
-                        rAddedDPI = rAddedDPI + 1
+                        xpsPageCount = xpsPageCount + 1
 
-                        ok = XPSwrite_EndPage(XPStempPackagePath, theImgMemStream, Format(rAddedDPI, "000"), True)
+                        ok = XPSwrite_EndPage(XPStempPackagePath, theImgMemStream, Format(xpsPageCount, "000"), True)
 
                         theImgMemStream.Close()
                         theImgMemStream.Dispose()
@@ -1040,15 +1040,15 @@ Module modJPEGtoPDF
                                              ByVal is1bit As Boolean, _
                                              ByVal pdfImageID As String, _
                                              ByVal pdfFNum As Long, _
-                                             ByVal modPDF As clsPDF) As Boolean
+                                             ByVal pdfWriter As clsPDF) As Boolean
 
         Dim bmiBytes() As Byte
-        Dim btsPerPixel As Integer, bmCnew As System.Drawing.Bitmap
+        Dim strideBytes As Integer, bmCnew As System.Drawing.Bitmap
 
-        Dim jpgWidth As Integer, jpgHeight As Integer, jpgChlPerPix As Integer
+        Dim jpgWidth As Integer, jpgHeight As Integer, jpgBitsPerPixel As Integer
         Dim jpgHDPI As Integer, jpgVDPI As Integer
-        Dim jpgExifCode As Integer, jpgExifDegs As Integer
-        Dim jpgProgressive As Boolean
+        Dim jpgBitsPerComponent As Integer, jpgOrientationFlag As Integer
+        Dim jpgContainsICCprofile As Boolean
 
         Dim bmpImage As System.Drawing.Image
         If is1bit = True Then
@@ -1063,8 +1063,8 @@ Module modJPEGtoPDF
                 bmpImage = bmCnew
             End If
             ReDim bmiBytes(0)
-            Call modDC.Image_GetBytes(CType(bmpImage, Bitmap), bmiBytes, bmpImage.PixelFormat, btsPerPixel)
-            p = Math.Abs(btsPerPixel)
+            Call modDC.Image_GetBytes(CType(bmpImage, Bitmap), bmiBytes, bmpImage.PixelFormat, strideBytes)
+            p = Math.Abs(strideBytes)
             ' GDI+ pads each row to a multiple of 4 bytes. Example: 101 px at 3 bytes per pixel is
             ' 303 bytes, padded to 304.
             Call ImageBytes_RemoveRowPadding(bmiBytes, 24, bmpImage.Width, p)
@@ -1074,7 +1074,7 @@ Module modJPEGtoPDF
             Dim BcolsCount As Integer
             BcolsCount = bmiBytes.Length
 
-            JPEGtoPDF_AddSyvoRio = modPDF.PDFwrite_AddRes_RasterBytes_1bit("", bmpImage.Width, bmpImage.Height, bmiBytes, BcolsCount, pdfImageID, pdfFNum)
+            JPEGtoPDF_AddSyvoRio = pdfWriter.PDFwrite_AddRes_RasterBytes_1bit("", bmpImage.Width, bmpImage.Height, bmiBytes, BcolsCount, pdfImageID, pdfFNum)
 
             Call bmpImage.Dispose()
 
@@ -1082,11 +1082,11 @@ Module modJPEGtoPDF
             'keep jpeg format, but make sure it is resized
 
             JPEGtoPDF_AddSyvoRio = JPGread_GetImageInfo(imgFileName, jpgWidth, jpgHeight,
-                                       jpgHDPI, jpgVDPI, jpgChlPerPix, jpgExifCode, jpgExifDegs, jpgProgressive, 1, -1)
+                                       jpgHDPI, jpgVDPI, jpgBitsPerPixel, jpgBitsPerComponent, jpgOrientationFlag, jpgContainsICCprofile, 1, -1)
 
             ' A JPEG whose header can't be read is not embedded.
             If JPEGtoPDF_AddSyvoRio = True Then
-                JPEGtoPDF_AddSyvoRio = modPDF.PDFwrite_AddRes_Jpeg("", imgFileName, jpgWidth, jpgHeight, jpgExifCode, jpgChlPerPix, pdfImageID, pdfFNum, -1)
+                JPEGtoPDF_AddSyvoRio = pdfWriter.PDFwrite_AddRes_Jpeg("", imgFileName, jpgWidth, jpgHeight, jpgBitsPerComponent, jpgBitsPerPixel, pdfImageID, pdfFNum, -1)
             End If
 
         End If
