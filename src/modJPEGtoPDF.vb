@@ -60,7 +60,7 @@ Module modJPEGtoPDF
 
         Dim w As Integer, h As Integer
         Dim hdpi As Integer, vdpi As Integer
-        Dim mst As Boolean
+        Dim hasICCprofile As Boolean
         Dim blnOK As Boolean
 
         Dim f As Integer
@@ -119,7 +119,7 @@ Module modJPEGtoPDF
                     blnOK = False
                     Select Case i31
                         Case ".JPG", ".JPEG", ".JPE"
-                            blnOK = JPGread_GetImageInfo(p, w, h, hdpi, vdpi, 0, 0, i_exifCode, mst, 1, -1)
+                            blnOK = JPGread_GetImageInfo(p, w, h, hdpi, vdpi, 0, 0, i_exifCode, hasICCprofile, 1, -1)
 
                         Case ".JP2", ".JPF"
                             blnOK = JP2read_GetImageInfo(p, w, h, hdpi, vdpi, 0, 0, 1)
@@ -211,7 +211,7 @@ Module modJPEGtoPDF
         Dim r As Integer
         Dim w As Integer, h As Integer
         Dim hdpi As Integer, vdpi As Integer
-        Dim mst As Boolean
+        Dim hasICCprofile As Boolean
         Dim blnOK As Boolean
 
         Dim tmpItem As ListViewItem
@@ -233,7 +233,7 @@ Module modJPEGtoPDF
                 Select Case theFileExt
                     Case ".JPG", ".JPEG", ".JPE"
                         blnOK = JPGread_GetImageInfo(theFilePath & theFileArray(i), _
-                                                     w, h, hdpi, vdpi, 0, 0, 0, mst, 1, -1)
+                                                     w, h, hdpi, vdpi, 0, 0, 0, hasICCprofile, 1, -1)
 
                     Case ".JP2", ".JPF"
                         blnOK = JP2read_GetImageInfo(theFilePath & theFileArray(i), w, h, hdpi, vdpi, 0, 0, 1)
@@ -524,12 +524,12 @@ Module modJPEGtoPDF
         Dim imgHeight As Integer
         Dim imgPageNum As Integer
         Dim px As Integer, py As Integer
-        Dim pW As Integer, pH As Integer
-        Dim pR As Integer, pB As Integer
+        Dim dpiX As Integer, dpiY As Integer
+        Dim bitsPerPixel As Integer, bitsPerComponent As Integer
         Dim topoffset As Double, leftoffset As Double
 
 
-        Dim bit1 As Boolean
+        Dim hasICCprofile As Boolean
 
         imgPgCount = 0
         imgWidth = 0
@@ -563,7 +563,7 @@ Module modJPEGtoPDF
                     Dim imgExifCode As Integer = 0
                     If frmMulti.cbxUseEXIForient.Checked Then
                         If fext = ".JPG" Or fext = ".JPEG" Or fext = ".JPE" Then
-                            ok = JPGread_GetImageInfo(inpFPATH & fname, px, py, pW, pH, pR, pB, imgExifCode, bit1, 1, -1)
+                            ok = JPGread_GetImageInfo(inpFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, imgExifCode, hasICCprofile, 1, -1)
                             ' Flags 2 to 8 call for a rotation or flip. The flag is passed to
                             ' JPEGtoPDF_ConvertImage, which applies it.
                             If imgExifCode > 1 And imgExifCode <= 8 Then
@@ -594,7 +594,7 @@ Module modJPEGtoPDF
                         ' The temp file is read back to get the pixel size and resolution actually
                         ' written, which can differ from the source after rotation or
                         ' downsampling.
-                        ok = JPGread_GetImageInfo(theImageFileName, px, py, pW, pH, pR, pB, imgExifCode, bit1, 1, -1)
+                        ok = JPGread_GetImageInfo(theImageFileName, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, imgExifCode, hasICCprofile, 1, -1)
 
                         If ok = True Then
                             theImageRESName = XPSwrite_AddRes_ImageFile(XPStempPackagePath, theImageFileName, True)
@@ -618,13 +618,13 @@ Module modJPEGtoPDF
 
                     If ok = True Then 'begin writing page
                         ' Resolutions below 2 are treated as 96, so one pixel becomes one unit.
-                        If pW < 2 Then pW = 96
-                        If pH < 2 Then pH = 96
+                        If dpiX < 2 Then dpiX = 96
+                        If dpiY < 2 Then dpiY = 96
 
                         ' Pixel size is turned into 1/96-inch units. Example: 2400 px at 300 dpi
                         ' gives 768 units, which is 8 in.
-                        imgWidth = px * 96 / pW
-                        imgHeight = py * 96 / pH
+                        imgWidth = px * 96 / dpiX
+                        imgHeight = py * 96 / dpiY
 
                         ' A fixed size takes the page size in inches, for example 8.5 in gives 816
                         ' units. Otherwise the page wraps the image plus its margins.
@@ -805,13 +805,13 @@ Module modJPEGtoPDF
         Dim imgHeight As Integer
         Dim imgPageNum As Integer
         Dim px As Integer, py As Integer
-        Dim pW As Integer, pH As Integer
-        Dim pR As Integer, pB As Integer
+        Dim dpiX As Integer, dpiY As Integer
+        Dim bitsPerPixel As Integer, bitsPerComponent As Integer
         Dim topoffset As Double, leftoffset As Double
         Dim exifCode As Integer
 
 
-        Dim bit1 As Boolean
+        Dim hasICCprofile As Boolean
 
         imgPgCount = 0
         imgWidth = 0
@@ -889,7 +889,7 @@ Module modJPEGtoPDF
                     exifCode = 0
                     If frmMulti.cbxUseEXIForient.Checked Then
                         If fext = ".JPG" Or fext = ".JPEG" Or fext = ".JPE" Then
-                            ok = JPGread_GetImageInfo(inputImageFPATH & fname, px, py, pW, pH, pR, pB, exifCode, bit1, 1, -1)
+                            ok = JPGread_GetImageInfo(inputImageFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, exifCode, hasICCprofile, 1, -1)
                             If exifCode > 1 And exifCode <= 8 Then
                                 fext = ".EXIF_JPEG"
                             End If
@@ -923,7 +923,7 @@ Module modJPEGtoPDF
 
                         End If
                     Else
-                        ok = JPGread_GetImageInfo(sTempPath & totalInFiles & "_Temp.JPG", px, py, pW, pH, pR, pB, exifCode, bit1, 1, -1)
+                        ok = JPGread_GetImageInfo(sTempPath & totalInFiles & "_Temp.JPG", px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, exifCode, hasICCprofile, 1, -1)
                         If ok = True Then
                             theImageRESName = XPSwrite_AddRes_ImageFile(XPStempPath, sTempPath & totalInFiles & "_Temp.JPG", True)
                         Else
@@ -938,11 +938,11 @@ Module modJPEGtoPDF
 
                     End If
 
-                    If pW < 2 Then pW = 96
-                    If pH < 2 Then pH = 96
+                    If dpiX < 2 Then dpiX = 96
+                    If dpiY < 2 Then dpiY = 96
 
-                    imgWidth = px * 96 / pW
-                    imgHeight = py * 96 / pH
+                    imgWidth = px * 96 / dpiX
+                    imgHeight = py * 96 / dpiY
 
                     ' Each dimension is capped at 43200 units (450 inches at 96 per inch), and the
                     ' other dimension is scaled to keep the aspect ratio. Example: 86400 x 9600
@@ -1211,12 +1211,12 @@ Module modJPEGtoPDF
         Dim imgHeight As Integer
         Dim imgPageNum As Integer
         Dim px As Integer, py As Integer
-        Dim pW As Integer, pH As Integer
-        Dim pR As Integer, pB As Integer
+        Dim dpiX As Integer, dpiY As Integer
+        Dim bitsPerPixel As Integer, bitsPerComponent As Integer
         Dim exifCode As Integer
         Dim topoffset As Double, leftoffset As Double
 
-        Dim bit1 As Boolean
+        Dim hasICCprofile As Boolean
 
         Dim theFNum As Long
         ' The file number is opened after PDFwrite_CreateFile and used by every later write. It is
@@ -1249,7 +1249,7 @@ Module modJPEGtoPDF
                     exifCode = 0
                     If frmMulti.cbxUseEXIForient.Checked Then
                         If fext = ".JPG" Or fext = ".JPEG" Or fext = ".JPE" Then
-                            ok = JPGread_GetImageInfo(inpFPATH & fname, px, py, pW, pH, pR, pB, exifCode, bit1, 1, -1)
+                            ok = JPGread_GetImageInfo(inpFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, exifCode, hasICCprofile, 1, -1)
                             If exifCode > 1 And exifCode <= 8 Then
                                 fext = ".EXIF_JPEG"
                             End If
@@ -1260,11 +1260,11 @@ Module modJPEGtoPDF
                     ' fext may be .EXIF_JPEG by now, which still falls through to Case Else.
                     Select Case fext
                         Case ".JP2", ".JPF"
-                            ok = JP2read_GetImageInfo(inpFPATH & fname, px, py, pW, pH, pR, pB, 1)
+                            ok = JP2read_GetImageInfo(inpFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, 1)
                             If ok Then
                                 ' The ID I<item>_<page> names the image resource and must match
                                 ' the reference added for the same page below.
-                                ok = pdf.PDFwrite_AddRes_Jpeg2000(pdfFout, inpFPATH & fname, px, py, pB, pR, "I" & i & "_" & imgPageNum, theFNum)
+                                ok = pdf.PDFwrite_AddRes_Jpeg2000(pdfFout, inpFPATH & fname, px, py, bitsPerComponent, bitsPerPixel, "I" & i & "_" & imgPageNum, theFNum)
                             Else
                                 ErrRet = MsgBox("The image '" & inpFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                 If ErrRet <> MsgBoxResult.Yes Then
@@ -1273,9 +1273,9 @@ Module modJPEGtoPDF
 
                             End If
                         Case ".J2K"
-                            ok = J2Kread_GetImageInfo(inpFPATH & fname, px, py, pW, pH, pR, pB, 1)
+                            ok = J2Kread_GetImageInfo(inpFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, 1)
                             If ok Then
-                                ok = pdf.PDFwrite_AddRes_Jpeg2000(pdfFout, inpFPATH & fname, px, py, pB, pR, "I" & i & "_" & imgPageNum, theFNum)
+                                ok = pdf.PDFwrite_AddRes_Jpeg2000(pdfFout, inpFPATH & fname, px, py, bitsPerComponent, bitsPerPixel, "I" & i & "_" & imgPageNum, theFNum)
                             Else
                                 ErrRet = MsgBox("The image '" & inpFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                 If ErrRet <> MsgBoxResult.Yes Then
@@ -1301,13 +1301,13 @@ Module modJPEGtoPDF
                             Else
                                 If is1bit Then
                                     ' When is1bit is set, the temp file holds PNG data despite its
-                                    ' .JPG name, so it is read with the PNG reader. pB and pR are
-                                    ' then forced to 1 for the 1-bit image reference.
-                                    ok = PNGread_GetImageInfo(theImageFileName, px, py, pW, pH, pR, 1)
-                                    pB = 1
-                                    pR = 1
+                                    ' .JPG name, so it is read with the PNG reader. bitsPerComponent and
+                                    ' bitsPerPixel are then forced to 1 for the 1-bit image reference.
+                                    ok = PNGread_GetImageInfo(theImageFileName, px, py, dpiX, dpiY, bitsPerPixel, 1)
+                                    bitsPerComponent = 1
+                                    bitsPerPixel = 1
                                 Else
-                                    ok = JPGread_GetImageInfo(theImageFileName, px, py, pW, pH, pR, pB, exifCode, bit1, 1, -1)
+                                    ok = JPGread_GetImageInfo(theImageFileName, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, exifCode, hasICCprofile, 1, -1)
 
                                 End If
 
@@ -1334,11 +1334,11 @@ Module modJPEGtoPDF
                     If ok = True Then 'begin writing page
                         ' Resolutions below 2 are treated as 72, so one pixel becomes one point.
                         ' Example: 2400 px at 300 dpi gives 576 pt, which is 8 in.
-                        If pW < 2 Then pW = 72
-                        If pH < 2 Then pH = 72
+                        If dpiX < 2 Then dpiX = 72
+                        If dpiY < 2 Then dpiY = 72
 
-                        imgWidth = px * 72 / pW
-                        imgHeight = py * 72 / pH
+                        imgWidth = px * 72 / dpiX
+                        imgHeight = py * 72 / dpiY
 
                         If frmMulti.Option2.Checked = True Then
                             'fixed size
@@ -1386,7 +1386,7 @@ Module modJPEGtoPDF
 
                         End If
 
-                        ok = pdf.PDFwrite_AddPageObject_ImageRef(pdfFout, leftoffset, topoffset, imgWidth, imgHeight, 0, "I" & i & "_" & imgPageNum, pR, theFNum)
+                        ok = pdf.PDFwrite_AddPageObject_ImageRef(pdfFout, leftoffset, topoffset, imgWidth, imgHeight, 0, "I" & i & "_" & imgPageNum, bitsPerPixel, theFNum)
 
                         ok = pdf.PDFwrite_EndPage(pdfFout, theFNum)
 
@@ -1507,14 +1507,14 @@ Module modJPEGtoPDF
         Dim imgHeight As Integer
         Dim imgPageNum As Integer
         Dim px As Integer, py As Integer
-        Dim pW As Integer, pH As Integer
-        Dim pR As Integer, pB As Integer
+        Dim dpiX As Integer, dpiY As Integer
+        Dim bitsPerPixel As Integer, bitsPerComponent As Integer
         Dim topoffset As Double, leftoffset As Double
         Dim exifCode As Integer
 
         Dim theFNum As Long
 
-        Dim bit1 As Boolean
+        Dim hasICCprofile As Boolean
 
         imgPgCount = 0
         imgWidth = 0
@@ -1577,7 +1577,7 @@ Module modJPEGtoPDF
                     exifCode = 0
                     If frmMulti.cbxUseEXIForient.Checked Then
                         If fext = ".JPG" Or fext = ".JPEG" Or fext = ".JPE" Then
-                            ok = JPGread_GetImageInfo(inputImageFPATH & fname, px, py, pW, pH, pR, pB, exifCode, bit1, 1, -1)
+                            ok = JPGread_GetImageInfo(inputImageFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, exifCode, hasICCprofile, 1, -1)
                             If exifCode > 1 And exifCode <= 8 Then
                                 fext = ".EXIF_JPEG"
                             End If
@@ -1586,9 +1586,9 @@ Module modJPEGtoPDF
 
                     Select Case fext
                         Case ".JP2", ".JPF"
-                            ok = JP2read_GetImageInfo(inputImageFPATH & fname, px, py, pW, pH, pR, pB, 1)
+                            ok = JP2read_GetImageInfo(inputImageFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, 1)
                             If ok Then
-                                ok = PDF.PDFwrite_AddRes_Jpeg2000(pdfFout, inputImageFPATH & fname, px, py, pB, pR, "I" & i & "_" & imgPageNum, theFNum)
+                                ok = PDF.PDFwrite_AddRes_Jpeg2000(pdfFout, inputImageFPATH & fname, px, py, bitsPerComponent, bitsPerPixel, "I" & i & "_" & imgPageNum, theFNum)
                             Else
                                 ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                 If ErrRet <> MsgBoxResult.Yes Then
@@ -1597,9 +1597,9 @@ Module modJPEGtoPDF
 
                             End If
                         Case ".J2K"
-                            ok = J2Kread_GetImageInfo(inputImageFPATH & fname, px, py, pW, pH, pR, pB, 1)
+                            ok = J2Kread_GetImageInfo(inputImageFPATH & fname, px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, 1)
                             If ok Then
-                                ok = PDF.PDFwrite_AddRes_Jpeg2000(pdfFout, inputImageFPATH & fname, px, py, pB, pR, "I" & i & "_" & imgPageNum, theFNum)
+                                ok = PDF.PDFwrite_AddRes_Jpeg2000(pdfFout, inputImageFPATH & fname, px, py, bitsPerComponent, bitsPerPixel, "I" & i & "_" & imgPageNum, theFNum)
                             Else
                                 ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                 If ErrRet <> MsgBoxResult.Yes Then
@@ -1635,12 +1635,12 @@ Module modJPEGtoPDF
                                 ' As in the combined writer, a set is1bit means the temp file
                                 ' holds PNG data under a .JPG name.
                                 If is1bit Then
-                                    ok = PNGread_GetImageInfo(sTempPath & totalInFiles & "_Temp.JPG", px, py, pW, pH, pR, 1)
-                                    pB = 1
-                                    pR = 1
+                                    ok = PNGread_GetImageInfo(sTempPath & totalInFiles & "_Temp.JPG", px, py, dpiX, dpiY, bitsPerPixel, 1)
+                                    bitsPerComponent = 1
+                                    bitsPerPixel = 1
 
                                 Else
-                                    ok = JPGread_GetImageInfo(sTempPath & totalInFiles & "_Temp.JPG", px, py, pW, pH, pR, pB, exifCode, bit1, 1, -1)
+                                    ok = JPGread_GetImageInfo(sTempPath & totalInFiles & "_Temp.JPG", px, py, dpiX, dpiY, bitsPerPixel, bitsPerComponent, exifCode, hasICCprofile, 1, -1)
 
                                 End If
 
@@ -1660,11 +1660,11 @@ Module modJPEGtoPDF
 
                     End Select 'file extension
 
-                    If pW < 2 Then pW = 72
-                    If pH < 2 Then pH = 72
+                    If dpiX < 2 Then dpiX = 72
+                    If dpiY < 2 Then dpiY = 72
 
-                    imgWidth = px * 72 / pW
-                    imgHeight = py * 72 / pH
+                    imgWidth = px * 72 / dpiX
+                    imgHeight = py * 72 / dpiY
 
                     ' Each dimension is capped at 32400 points, which is also 450 inches at 72 per
                     ' inch, and the other dimension is scaled to match. Example: 64800 x 7200
@@ -1720,7 +1720,7 @@ Module modJPEGtoPDF
 
                     End If
 
-                    ok = PDF.PDFwrite_AddPageObject_ImageRef(pdfFout, leftoffset, topoffset, imgWidth, imgHeight, 0, "I" & i & "_" & imgPageNum, pR, theFNum)
+                    ok = PDF.PDFwrite_AddPageObject_ImageRef(pdfFout, leftoffset, topoffset, imgWidth, imgHeight, 0, "I" & i & "_" & imgPageNum, bitsPerPixel, theFNum)
 
                     'end page
                     ok = PDF.PDFwrite_EndPage(pdfFout, theFNum)
