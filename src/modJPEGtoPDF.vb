@@ -114,10 +114,10 @@ Module modJPEGtoPDF
                 rightBckSlash = InStrRev(p, ".", -1)
                 If rightBckSlash <> 0 Then
 
-                    Dim i31 As String
-                    i31 = UCase(Mid(p, rightBckSlash))
+                    Dim fileExt As String
+                    fileExt = UCase(Mid(p, rightBckSlash))
                     blnOK = False
-                    Select Case i31
+                    Select Case fileExt
                         Case ".JPG", ".JPEG", ".JPE"
                             blnOK = JPGread_GetImageInfo(p, w, h, hdpi, vdpi, 0, 0, i_exifCode, hasICCprofile, 1, -1)
 
@@ -206,7 +206,7 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Sub JPEGtoPDF_AddFiles(ByVal theFilePath As String, ByRef theFileArray() As String, ByVal theFileCount As Integer)
 
-        Dim i As Integer, rightBckSlash As Integer
+        Dim i As Integer, lastDotPos As Integer
         Dim blnAdded As Boolean
         Dim r As Integer
         Dim w As Integer, h As Integer
@@ -225,9 +225,9 @@ Module modJPEGtoPDF
         For i = 0 To theFileCount - 1
 
 
-            rightBckSlash = InStrRev(theFileArray(i), ".", -1)
-            If rightBckSlash <> 0 Then
-                theFileExt = UCase(Mid(theFileArray(i), rightBckSlash))
+            lastDotPos = InStrRev(theFileArray(i), ".", -1)
+            If lastDotPos <> 0 Then
+                theFileExt = UCase(Mid(theFileArray(i), lastDotPos))
                 blnOK = False
 
                 Select Case theFileExt
@@ -470,7 +470,7 @@ Module modJPEGtoPDF
         theImageFileName = ""
         theHwnd = 0
         theHwnd = frmMulti.Handle
-        Dim i As Integer, i31 As Integer
+        Dim i As Integer, dotPos As Integer
         Dim fname As String, fext As String, fbase As String
         Dim inpFPATH As String
         Dim ok As Boolean
@@ -544,11 +544,11 @@ Module modJPEGtoPDF
 
             ' fext comes from the last dot and fbase stops at the first dot. Example: scan.v2.tif
             ' gives .TIF and scan.
-            i31 = InStrRev(fname, ".", -1)
-            fext = UCase(Mid(fname, i31))
+            dotPos = InStrRev(fname, ".", -1)
+            fext = UCase(Mid(fname, dotPos))
             fbase = fname
-            i31 = InStr(fname, ".")
-            If i31 > 0 Then fbase = Left(fname, i31 - 1)
+            dotPos = InStr(fname, ".")
+            If dotPos > 0 Then fbase = Left(fname, dotPos - 1)
 
             ' A count of 0 means the file could not be opened or decoded, and it is reported as a
             ' conversion error.
@@ -1172,7 +1172,7 @@ Module modJPEGtoPDF
         theImageFileName = ""
         theHwnd = 0
         theHwnd = frmMulti.Handle
-        Dim i As Integer, i31 As Integer
+        Dim i As Integer, dotPos As Integer
         Dim fname As String, fext As String, fbase As String
         Dim inpFPATH As String
         Dim ok As Boolean
@@ -1235,11 +1235,11 @@ Module modJPEGtoPDF
             inpFPATH = frmMulti.ListView1.Items(i).Tag.ToString
             If Right(inpFPATH, 1) <> "\" And inpFPATH <> "" Then inpFPATH = inpFPATH & "\"
 
-            i31 = InStrRev(fname, ".", -1)
-            fext = UCase(Mid(fname, i31))
+            dotPos = InStrRev(fname, ".", -1)
+            fext = UCase(Mid(fname, dotPos))
             fbase = fname
-            i31 = InStr(fname, ".")
-            If i31 > 0 Then fbase = Left(fname, i31 - 1)
+            dotPos = InStr(fname, ".")
+            If dotPos > 0 Then fbase = Left(fname, dotPos - 1)
 
             imgPgCount = JPEGtoPDF_GetImageNumPages(inpFPATH & fname)
 
