@@ -202,7 +202,7 @@ Partial Module modDC
             Do
                 If (lineCount > 0 And xy > 0) Then
                     If (lineCount Mod gridLinesPerInch = 0) Then
-                        hDC_DrawRect(tmphdcMem, xy, 0, xy, copyToHeight - 1, RGB(FW_THIN, FW_THIN, 255), False)
+                        hDC_DrawRect(tmphdcMem, xy, 0, xy, copyToHeight - 1, RGB(100, 100, 255), False)
                     End If
                 End If
                 lineCount = lineCount + 1
@@ -215,7 +215,7 @@ Partial Module modDC
             Do
                 If (lineCount > 0 And xy > 0) Then
                     If (lineCount Mod gridLinesPerInch = 0) Then
-                        hDC_DrawRect(tmphdcMem, 0, xy, copyToWidth - 1, xy, RGB(FW_THIN, FW_THIN, 255), False)
+                        hDC_DrawRect(tmphdcMem, 0, xy, copyToWidth - 1, xy, RGB(100, 100, 255), False)
                     End If
                 End If
                 lineCount = lineCount + 1
@@ -385,7 +385,7 @@ Partial Module modDC
             Do
                 If (lineCount > 0 And xy > 0) Then
                     If (lineCount Mod gridLinesPerInch = 0) Then
-                        hDC_DrawRect(tmphdcMem, xy, 0, xy, copyToHeight - 1, RGB(FW_THIN, FW_THIN, 255), False)
+                        hDC_DrawRect(tmphdcMem, xy, 0, xy, copyToHeight - 1, RGB(100, 100, 255), False)
                     End If
                 End If
                 lineCount = lineCount + 1
@@ -398,7 +398,7 @@ Partial Module modDC
             Do
                 If (lineCount > 0 And xy > 0) Then
                     If (lineCount Mod gridLinesPerInch = 0) Then
-                        hDC_DrawRect(tmphdcMem, 0, xy, copyToWidth - 1, xy, RGB(FW_THIN, FW_THIN, 255), False)
+                        hDC_DrawRect(tmphdcMem, 0, xy, copyToWidth - 1, xy, RGB(100, 100, 255), False)
                     End If
                 End If
                 lineCount = lineCount + 1

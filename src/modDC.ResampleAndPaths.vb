@@ -415,7 +415,7 @@ Partial Module modDC
         'array of path types, which are byte constants like PT_CLOSEFIGURE
 
         ReDim retTypes(0 To 100)
-        retLineCount = FW_THIN
+        retLineCount = 100
 
         'get the number of points in the path
         ret = GetPath(hDC, retLinePoints, retTypes, 0)
@@ -487,7 +487,7 @@ Partial Module modDC
         Dim idx As Integer
 
         'get the number of points in the path
-        retLineCount = FW_THIN
+        retLineCount = 100
         ret = GetPath(hDC, tmpPoints, tmpTypes, 0)
         If ret = -1 Then
             retLineCount = -1

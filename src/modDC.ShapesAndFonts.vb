@@ -287,8 +287,8 @@ Partial Module modDC
             Dim dotWidth As Int32
             Dim dotHeight As Int32
 
-            dotWidth = (X2 - X1 + 1) * FW_THIN
-            dotHeight = (Y2 - Y1 + 1) * FW_THIN
+            dotWidth = (X2 - X1 + 1) * 100
+            dotHeight = (Y2 - Y1 + 1) * 100
 
             ' A small solid DC is stretched over the rectangle.
             hDIB = hDC_Create(2, 2, 24, rectColor, True)

@@ -26,7 +26,7 @@ Partial Module modDC
         Dim enParams As New System.Drawing.Imaging.EncoderParameters
         Dim i As Int32
         Dim forceCmykColorSpace As Boolean = False
-        Dim iCompressionLevel As Int32 = FW_THIN
+        Dim iCompressionLevel As Int32 = 100
         Dim iFileType As System.Drawing.Imaging.ImageFormat = System.Drawing.Imaging.ImageFormat.Png
 
         Select Case imgFileType
@@ -141,7 +141,7 @@ Partial Module modDC
         Dim enParams As New System.Drawing.Imaging.EncoderParameters
         Dim i As Int32
         Dim forceCmykColorSpace As Boolean = False
-        Dim iCompressionLevel As Int32 = FW_THIN
+        Dim iCompressionLevel As Int32 = 100
 
 
         ' Is compares references, so only the shared ImageFormat.Jpeg instance takes this branch;
