@@ -80,12 +80,12 @@ Module modJB2
             GoTo ErrHandler
         End If
 
-        Dim j2kByte(0) As Byte
+        Dim jb2Flags(0) As Byte
 
         '' ========================================
         ' Note:  FILE HEADER FLAGS ARE AT INDEX 8
         '' ========================================
-        FileNum_Binary_GetBytes(fileNum, posCurr + 8, -1, j2kByte)   ' get one byte (#8)
+        FileNum_Binary_GetBytes(fileNum, posCurr + 8, -1, jb2Flags)   ' get one byte (#8)
 
 
         Dim FileHeaderFlag_0 As Boolean         ' bit 0
@@ -93,16 +93,16 @@ Module modJB2
         ' Number of pages flag                  ' bit 1
         Dim FileNumberOfPages_1 As Boolean
 
-        FileHeaderFlag_0 = j2kByte(0) Mod 2 = 1
+        FileHeaderFlag_0 = jb2Flags(0) Mod 2 = 1
 
-        Dim j2kByte2 As Int32 = j2kByte(0) Mod 2
+        Dim flagBit0 As Int32 = jb2Flags(0) Mod 2
 
         ' Remove flag bit
-        j2kByte(0) = j2kByte(0) - j2kByte2
+        jb2Flags(0) = jb2Flags(0) - flagBit0
 
         ' Right shift bits to get Number of pages Bit.
-        j2kByte(0) = j2kByte(0) \ 2
-        FileNumberOfPages_1 = j2kByte(0) = 1
+        jb2Flags(0) = jb2Flags(0) \ 2
+        FileNumberOfPages_1 = jb2Flags(0) = 1
 
         Do
             JB2file_ReadSegment(jb2FileName, posCurr, chunkLen, chunkType, fileNum)
