@@ -303,7 +303,7 @@ Partial Module modDC
         Dim tableColor As Integer
         Dim tempColor As Integer
         Dim Rrange As Double, Grange As Double, brange As Double
-        Dim Rbase As Double, Gbase As Double, brase As Double
+        Dim Rbase As Double, Gbase As Double, Bbase As Double
         Dim Rvalue As Integer, Gvalue As Integer, Bvalue As Integer
 
         table_numColors = 2 ^ imgBitDepth
@@ -312,14 +312,14 @@ Partial Module modDC
 
         Rbase = CDbl(Rvalue)
         Gbase = CDbl(Gvalue)
-        brase = CDbl(Bvalue)
+        Bbase = CDbl(Bvalue)
         Color_Long_2_RGB(endColor, Rvalue, Gvalue, Bvalue)
         Rrange = CDbl(Rvalue) - Rbase
         Grange = CDbl(Gvalue) - Gbase
-        brange = CDbl(Bvalue) - brase
+        brange = CDbl(Bvalue) - Bbase
 
         For tempColor = 0 To table_numColors - 1
-            Rvalue = CInt(Rbase + Rrange * tempColor / Math.Max(table_numColors - 1, 1)) : Gvalue = CInt(Gbase + Grange * tempColor / Math.Max(table_numColors - 1, 1)) : Bvalue = CInt(brase + brange * tempColor / Math.Max(table_numColors - 1, 1))
+            Rvalue = CInt(Rbase + Rrange * tempColor / Math.Max(table_numColors - 1, 1)) : Gvalue = CInt(Gbase + Grange * tempColor / Math.Max(table_numColors - 1, 1)) : Bvalue = CInt(Bbase + brange * tempColor / Math.Max(table_numColors - 1, 1))
             If Rvalue > 255 Then Rvalue = 255
             If Rvalue < 0 Then Rvalue = 0
             If Gvalue > 255 Then Gvalue = 255
