@@ -12,7 +12,7 @@ Partial Module modTIF
         ' offset derived from it. The directory alone is 2 + 16 * 12 + 4 = 198 bytes from offset
         ' 16.
         Dim FieldCount As Integer = 16
-        Dim sampleCount As Integer = 0
+        Dim fieldsAdded As Integer = 0
         Dim msb As Boolean = False
         Dim DPIx_StripOffset As Integer = 9
         Dim FieldData(), OtherData(), DPIxy_Numerator() As Integer
@@ -22,7 +22,7 @@ Partial Module modTIF
         DPIxy_Numerator(0) = 1
         Dim dataLen As Integer = 222
         Dim soffMore As Integer = 128
-        Dim DPIx_Soff As Integer = dataLen + soffMore
+        Dim firstStripOffset As Integer = dataLen + soffMore
         Dim StripOffset_DPIx As Integer = dataLen
         ' Rounds the array area up to a 4-byte boundary: 222 Mod 4 = 2, so the arrays start at
         ' 224.
@@ -37,7 +37,7 @@ Partial Module modTIF
         writeStr = ""
         TIF_BuildFileHeaderStr(writeStr, msb, 16 + hdrOffsetExtra)
         ' The entry count is written before any entry, so FieldCount must equal the number of
-        ' entries added below; the sampleCount check reports a mismatch.
+        ' entries added below; the fieldsAdded check reports a mismatch.
         TIF_BuildBeginImageDirStr(writeStr, FieldCount, msb)
 
         ' Entries are added in ascending tag order, as TIFF readers expect, so a new entry goes in
@@ -45,35 +45,35 @@ Partial Module modTIF
         FieldData(0) = imgWidth
         ' Type 3 is SHORT, so a width or height above 65535 cannot be stored in this entry.
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgHeight
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 8
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 6 is old-style JPEG compression.
         FieldData(0) = 6
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 5 is the separated (CMYK) photometric interpretation.
         FieldData(0) = 5
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ReDim FieldData(3)
-        FieldData(0) = DPIx_Soff
-        FieldData(1) = DPIx_Soff + imgNumBytesC
-        FieldData(2) = DPIx_Soff + imgNumBytesC + imgNumBytesM
-        FieldData(3) = DPIx_Soff + imgNumBytesC + imgNumBytesM + imgNumBytesY
+        FieldData(0) = firstStripOffset
+        FieldData(1) = firstStripOffset + imgNumBytesC
+        FieldData(2) = firstStripOffset + imgNumBytesC + imgNumBytesM
+        FieldData(3) = firstStripOffset + imgNumBytesC + imgNumBytesM + imgNumBytesY
         ' Four LONG offsets do not fit inside a 12-byte directory entry, so the entry refers to
         ' StripOffset_DPIx and the values come back in stripOffStr to be written into the padding
         ' later. Example with C=1000, M=1200 and Y=900 bytes: the offsets are 350, 1350, 2550 and
@@ -82,16 +82,16 @@ Partial Module modTIF
         ' Each external array gets 32 bytes, so StripByteCounts lands at 256; the second
         ' WriteLargeData call must use the same stripLocPos + 32.
         StripOffset_DPIx += 32
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 4
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' RowsPerStrip equal to the height makes each plane a single strip.
         FieldData(0) = imgHeight
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ReDim FieldData(3)
         FieldData(0) = imgNumBytesC
@@ -101,43 +101,43 @@ Partial Module modTIF
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, 4, FieldData, _
                                  StripOffset_DPIx, 4, msb, stripByteStr)
         StripOffset_DPIx += 32
-        sampleCount += 1
+        fieldsAdded += 1
 
         OtherData(0) = imgDPIx
         TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, 5, OtherData, _
                                   DPIxy_Numerator, DPIx_StripOffset, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         OtherData(0) = imgDPIy
         TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, 5, OtherData, _
                                DPIxy_Numerator, DPIx_StripOffset + 8, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 2 means planar: each ink is its own strip, in C, M, Y, K order.
         FieldData(0) = 2
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PlanarConfig, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 2 means resolution in inches.
         FieldData(0) = 2
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' Page 0 of a total of 1.
         ReDim FieldData(1)
         FieldData(0) = 0
         FieldData(1) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, 3, FieldData, 0, 2, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 1 is the baseline JPEG process.
         FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_JPGProc, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         TIF_BuildEndImageDirStr(writeStr, 0, msb)
 
-        If FieldCount <> sampleCount Then
+        If FieldCount <> fieldsAdded Then
             MsgBox("Fix your programming in TIF_BuildHeader_JPG, FieldCount does not match.")
         End If
 
@@ -150,7 +150,7 @@ Partial Module modTIF
         TIF_BuildFileHeaderStr_WriteLargeData(writeStr, stripOffStr, stripLocPos)
         TIF_BuildFileHeaderStr_WriteLargeData(writeStr, stripByteStr, stripLocPos + 32)
         Dim testLen As Integer = Len(writeStr)
-        ' The total must equal DPIx_Soff, because the strip offsets assume the C plane starts
+        ' The total must equal firstStripOffset, because the strip offsets assume the C plane starts
         ' right after the header.
         If testLen <> (dataLen + soffMore) Then
             MsgBox("Fix your programming in TIF_BuildHeader_JPG, Length/StripOffset does not match.")
@@ -187,7 +187,7 @@ Partial Module modTIF
         ' With 15 entries the directory is 2 + 15 * 12 + 4 = 186 bytes from offset 16. Adding an
         ' entry requires raising dataLen by 12 as well.
         Dim FieldCount As Integer = 15
-        Dim sampleCount As Integer = 0
+        Dim fieldsAdded As Integer = 0
         Dim msb As Boolean = False
         Dim DPIx_StripOffset As Integer = 9
         Dim FieldData(), OtherData(), DPIxy_Numerator() As Integer
@@ -213,75 +213,75 @@ Partial Module modTIF
 
         FieldData(0) = imgWidth
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgHeight
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgBitDepth
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 4 is CCITT Group 4 (T.6) compression.
         FieldData(0) = 4
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 0 (WhiteIsZero) makes a 1 bit print black; 1 (BlackIsZero) reverses it.
         FieldData(0) = 0
         If blackIs1 = False Then FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = StripOffset_DPIx
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, 4, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgHeight
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgNumBytes
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, 4, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         OtherData(0) = imgDPIx
         TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, 5, OtherData, _
                                   DPIxy_Numerator, DPIx_StripOffset, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         OtherData(0) = imgDPIy
         TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, 5, OtherData, _
                                DPIxy_Numerator, DPIx_StripOffset + 8, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' Type 4 is LONG, the type TIFF uses for the option bits.
         FieldData(0) = T6Options
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_T6Options, 4, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 2
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ReDim FieldData(1)
         FieldData(0) = 0
         FieldData(1) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, 3, FieldData, 0, 2, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         TIF_BuildEndImageDirStr(writeStr, 0, msb)
 
-        If FieldCount <> sampleCount Then
+        If FieldCount <> fieldsAdded Then
             MsgBox("Fix your programming in TIF_BuildHeader_G42D, FieldCount does not match.")
         End If
 
@@ -303,7 +303,7 @@ Partial Module modTIF
                                                       Optional ByVal blackIs1 As Boolean = True _
                                                       ) As String
         Dim FieldCount As Integer = 15
-        Dim sampleCount As Integer = 0
+        Dim fieldsAdded As Integer = 0
         Dim msb As Boolean = False
         Dim DPIx_StripOffset As Integer = 9
         Dim FieldData(), OtherData(), DPIxy_Numerator() As Integer
@@ -326,74 +326,74 @@ Partial Module modTIF
 
         FieldData(0) = imgWidth
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgHeight
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgBitDepth
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 3 is CCITT Group 3 (T.4) compression.
         FieldData(0) = 3
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ' 0 (WhiteIsZero) makes a 1 bit black; 1 (BlackIsZero) reverses it.
         FieldData(0) = 0
         If blackIs1 = False Then FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = StripOffset_DPIx
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, 4, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgHeight
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = imgNumBytes
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, 4, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         OtherData(0) = imgDPIx
         TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, 5, OtherData, _
                                   DPIxy_Numerator, DPIx_StripOffset, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         OtherData(0) = imgDPIy
         TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, 5, OtherData, _
                                DPIxy_Numerator, DPIx_StripOffset + 8, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = T4Options
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_T4Options, 4, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         FieldData(0) = 2
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, 3, FieldData, 0, 1, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         ReDim FieldData(1)
         FieldData(0) = 0
         FieldData(1) = 1
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, 3, FieldData, 0, 2, msb)
-        sampleCount += 1
+        fieldsAdded += 1
 
         TIF_BuildEndImageDirStr(writeStr, 0, msb)
 
-        If FieldCount <> sampleCount Then
+        If FieldCount <> fieldsAdded Then
             MsgBox("Fix your programming in TIF_BuildHeader_G3, FieldCount does not match.")
         End If
 
