@@ -33,8 +33,7 @@ Partial Module modDC
         Dim moreOutTranslate As Double = 0
         If outMin > outMax Then
             outTranslation = percentOf * (outMax - outMin)
-            moreOutTranslate = outTranslation
-            moreOutTranslate = outMin + moreOutTranslate
+            moreOutTranslate = outMin + outTranslation
         Else
             outTranslation = percentOf * (outMax - outMin)
             moreOutTranslate = outTranslation + outMin
@@ -72,8 +71,7 @@ Partial Module modDC
         Dim moreOutTranslate As Double = 0
         If outMin > outMax Then
             outTranslation = percentOf * (outMax - outMin)
-            moreOutTranslate = outTranslation
-            moreOutTranslate = outMin + moreOutTranslate
+            moreOutTranslate = outMin + outTranslation
         Else
             outTranslation = percentOf * (outMax - outMin)
             moreOutTranslate = outTranslation + outMin
@@ -108,8 +106,7 @@ Partial Module modDC
         Dim moreOutTranslate As Double = 0
         If outMin > outMax Then
             outTranslation = percentOf * (outMax - outMin)
-            moreOutTranslate = outTranslation
-            moreOutTranslate = outMin + moreOutTranslate
+            moreOutTranslate = outMin + outTranslation
         Else
             outTranslation = percentOf * (outMax - outMin)
             moreOutTranslate = outTranslation + outMin

@@ -23,7 +23,7 @@ Partial Module modDC
                                          Optional ByVal destHeight As Single = -1,
                                          Optional ByVal pasteTransparent As Boolean = False,
                                          Optional ByVal pasteAntiAlias As Boolean = False,
-                                         Optional ByVal rasterOp As Integer = &H8800C6,
+                                         Optional ByVal rasterOp As Integer = SRCAND,
                                          Optional ByVal transparentColor As Integer = -1) As Boolean
 
         Dim retData As Boolean
@@ -107,7 +107,7 @@ Partial Module modDC
                                                 Optional ByVal destHeight As Single = -1,
                                                 Optional ByVal pasteTransparent As Boolean = False,
                                                 Optional ByVal pasteAntiAlias As Boolean = False,
-                                                Optional ByVal rasterOp As Integer = &H8800C6,
+                                                Optional ByVal rasterOp As Integer = SRCAND,
                                                 Optional ByVal transparentColor As Integer = -1) As Boolean
 
 
@@ -216,7 +216,7 @@ Partial Module modDC
                                            Optional ByVal destHeight As Single = -1,
                                            Optional ByVal pasteTransparent As Boolean = False,
                                            Optional ByVal pasteAntiAlias As Boolean = False,
-                                           Optional ByVal rasterOp As Integer = &H8800C6,
+                                           Optional ByVal rasterOp As Integer = SRCAND,
                                            Optional ByVal transparentColor As Integer = -1) As Boolean
 
         Dim retData As Boolean
@@ -307,7 +307,7 @@ Partial Module modDC
                                            Optional ByVal destHeight As Single = -1,
                                            Optional ByVal pasteTransparent As Boolean = False,
                                            Optional ByVal pasteAntiAlias As Boolean = False,
-                                           Optional ByVal rasterOp As Integer = &H8800C6,
+                                           Optional ByVal rasterOp As Integer = SRCAND,
                                            Optional ByVal transparentColor As Integer = -1) As Boolean
 
 
@@ -414,7 +414,7 @@ Partial Module modDC
                                                      Optional ByVal destHeight As Integer = -1,
                                                      Optional ByVal pasteTransparent As Boolean = False,
                                                      Optional ByVal pasteAntiAlias As Boolean = False,
-                                                     Optional ByVal rasterOp As Integer = &H8800C6,
+                                                     Optional ByVal rasterOp As Integer = SRCAND,
                                                      Optional ByVal transparentColor As Integer = -1) As Boolean
 
 
@@ -452,7 +452,7 @@ Partial Module modDC
                                             Optional ByVal destHeight As Integer = -1,
                                             Optional ByVal pasteTransparent As Boolean = False,
                                             Optional ByVal pasteAntiAlias As Boolean = False,
-                                            Optional ByVal rasterOp As Integer = &H8800C6,
+                                            Optional ByVal rasterOp As Integer = SRCAND,
                                             Optional ByVal transparentColor As Integer = -1) As Boolean
 
         Call hDC_SetStretchToGray(destDC, pasteAntiAlias)
@@ -687,7 +687,7 @@ Partial Module modDC
                                               Optional ByVal destHeight As Integer = -1,
                                               Optional ByVal pasteTransparent As Boolean = False,
                                               Optional ByVal pasteAntiAlias As Boolean = False,
-                                              Optional ByVal rasterOp As Integer = &H8800C6) As Boolean
+                                              Optional ByVal rasterOp As Integer = SRCAND) As Boolean
 
         Call hDC_SetStretchToGray(destDC, pasteAntiAlias)
 
