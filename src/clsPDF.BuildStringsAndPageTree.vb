@@ -144,7 +144,7 @@ Partial Friend Class clsPDF
         ' The scale cm is always the identity, so a form XObject draws at the size of its own
         ' bounding box. The width and height only shift the Y position.
         Return "q" & vbLf & "1 0 0 1 " & PDF_FormatNumber(pdfObjX) & " " & PDF_FormatNumber(pdfObjY) & " cm" & vbLf &
-                strImgRotation & PDF_FormatNumber(CDbl(1)) & " 0 0 " & PDF_FormatNumber(CDbl(1)) & " 0 0 cm" & vbLf & 'add scale to the CTM
+                strImgRotation & PDF_FormatNumber(1) & " 0 0 " & PDF_FormatNumber(1) & " 0 0 cm" & vbLf & 'add scale to the CTM
                 pdfBlendWithBackground & "/" & xobjectName & " Do" & vbLf & "Q" & vbLf
 
     End Function

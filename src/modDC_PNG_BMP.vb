@@ -85,7 +85,7 @@ Partial Module modDC
                 Try
                 ' SRCAND sets each target pixel to source AND target, so a pixel already black in
                 ' the monochrome target stays black whatever the source holds there.
-                hDC_CopySection_InTiles(imageDC, imageDC1, CInt(0), CInt(0), CInt(-1), CInt(-1), 0, 0, -1, -1, False, False, SRCAND, -1)
+                hDC_CopySection_InTiles(imageDC, imageDC1, 0, 0, -1, -1, 0, 0, -1, -1, False, False, SRCAND, -1)
                 Dim imageHBitMap1 As IntPtr = hDC_GetHBitMap(imageDC1)
                 Dim tImage1 As System.Drawing.Bitmap = System.Drawing.Image.FromHbitmap(imageHBitMap1)
                 If imageDPIx <> 0 And imageDPIy <> 0 Then tImage1.SetResolution(imageDPIx, imageDPIy)
@@ -185,7 +185,7 @@ Partial Module modDC
             Dim imageDC1 As IntPtr = hDC_Create_WithColorTable(tImage.Width, tImage.Height, 1, tColor, RGB(255, 255, 255))
             Try
             ' As above, SRCAND keeps every pixel that is already black in the one-bit target.
-            hDC_CopySection_InTiles(imageDC, imageDC1, CInt(0), CInt(0), CInt(-1), CInt(-1), 0, 0, -1, -1, False, False, SRCAND, -1)
+            hDC_CopySection_InTiles(imageDC, imageDC1, 0, 0, -1, -1, 0, 0, -1, -1, False, False, SRCAND, -1)
             Dim imageHBitMap1 As IntPtr = hDC_GetHBitMap(imageDC1)
             Dim tImage1 As System.Drawing.Bitmap = System.Drawing.Image.FromHbitmap(imageHBitMap1)
             If imageDPIx <> 0 And imageDPIy <> 0 Then tImage1.SetResolution(imageDPIx, imageDPIy)
@@ -250,7 +250,7 @@ Partial Module modDC
     Public Function hDC_BuildGraph_BarGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As IntPtr
 
         Dim forceCmykColorSpace As Boolean = False
-        Dim newDC As IntPtr = hDC_Create(CInt(imgWidth_Pixels), CInt(imgHeight_Pixels), CInt(24), CInt(imgBackColor), True)
+        Dim newDC As IntPtr = hDC_Create(imgWidth_Pixels, imgHeight_Pixels, 24, imgBackColor, True)
 
         'define position parameters for the graph
         Dim pX0 As Double, pY0 As Double, pX1 As Int32, pY1 As Int32

@@ -764,7 +764,7 @@ Begin:
             bySig1 = 0
         End If
 
-        Dim Integer1 As Integer = TIF_4BytesToINT(CType(0, Byte), CByte(byExp2), ByteMidL, ByteLow, 0, False)
+        Dim Integer1 As Integer = TIF_4BytesToINT(0, CByte(byExp2), ByteMidL, ByteLow, 0, False)
 
         Dim Integer2 As Integer
         Integer2 = ByteHigh * 2

@@ -647,11 +647,11 @@ Module modXPS
 		' The Viewbox is the whole image at 96 DPI and the Viewport is the drawn size, so the
 		' image is stretched to fill the drawn rectangle. The brush sits at 0,0 until the
 		' MatrixTransform below moves it.
-		pg = pg & "<ImageBrush Viewport=""" & CStr(0) & "," & CStr(0) & "," & XPSwrite_NumStr(imgDrawWidthInches * 96) & "," & XPSwrite_NumStr(imgDrawHeightInches * 96) & """ ViewportUnits=""Absolute"" ViewboxUnits=""Absolute"" TileMode=""None"" Viewbox=""0,0," & XPSwrite_NumStr(imgWidthInches * 96) & "," & XPSwrite_NumStr(imgHeightInches * 96) & """ ImageSource=""" & imageURI & """>" & vbLf
+		pg = pg & "<ImageBrush Viewport=""0,0," & XPSwrite_NumStr(imgDrawWidthInches * 96) & "," & XPSwrite_NumStr(imgDrawHeightInches * 96) & """ ViewportUnits=""Absolute"" ViewboxUnits=""Absolute"" TileMode=""None"" Viewbox=""0,0," & XPSwrite_NumStr(imgWidthInches * 96) & "," & XPSwrite_NumStr(imgHeightInches * 96) & """ ImageSource=""" & imageURI & """>" & vbLf
 		pg = pg & "<ImageBrush.Transform>" & vbLf
 		' Only the offset part of the matrix is used: a scale of 1 and a translation to the
 		' rectangle's top-left corner in 1/96 inch.
-		pg = pg & "<MatrixTransform Matrix="" " & CStr(1) & ",0,0," & CStr(1) & "," & XPSwrite_NumStr(posXinches * 96) & "," & XPSwrite_NumStr(posYinches * 96) & """/>" & vbLf
+		pg = pg & "<MatrixTransform Matrix="" 1,0,0,1," & XPSwrite_NumStr(posXinches * 96) & "," & XPSwrite_NumStr(posYinches * 96) & """/>" & vbLf
 		pg = pg & "</ImageBrush.Transform>"
 		pg = pg & "</ImageBrush>" & vbLf
 		pg = pg & "</Path.Fill>" & vbLf
