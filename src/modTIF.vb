@@ -712,7 +712,7 @@ Begin:
     '+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+
     Private Function TIF_4BytesToINT(ByRef ByteHigh As Byte, ByRef ByteMidH As Byte, ByRef ByteMidL As Byte, ByRef ByteLow As Byte, NumBitsForSIGN As Integer, reverseBytes As Boolean) As Integer
         '+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-
-        Dim Integer1 As Integer = 0
+        Dim retVal As Integer = 0
         Dim ByteArray(3) As Byte
         ' The array is laid out low byte first for BitConverter.ToUInt32. reverseBytes swaps which
         ' argument is read as the most significant byte.
@@ -727,19 +727,19 @@ Begin:
             ByteArray(1) = ByteMidH
             ByteArray(0) = ByteHigh
         End If
-        Dim UInt32_1 As UInt32 = BitConverter.ToUInt32(ByteArray, 0)
+        Dim unsignedVal As UInt32 = BitConverter.ToUInt32(ByteArray, 0)
         If NumBitsForSIGN > 0 Then
             ' Treats the lowest NumBitsForSIGN bits as two's complement. With 16 bits, 65534 is
             ' above 32767, so it becomes 65534 - 65536 = -2. A value of 0 or less means unsigned.
-            If UInt32_1 > (2 ^ (NumBitsForSIGN - 1)) - 1 Then
-                Integer1 = CInt(UInt32_1 - (2 ^ NumBitsForSIGN))
+            If unsignedVal > (2 ^ (NumBitsForSIGN - 1)) - 1 Then
+                retVal = CInt(unsignedVal - (2 ^ NumBitsForSIGN))
             Else
-                Integer1 = CInt(UInt32_1)
+                retVal = CInt(unsignedVal)
             End If
         Else
-            Integer1 = CInt(UInt32_1)
+            retVal = CInt(unsignedVal)
         End If
-        Return Integer1
+        Return retVal
     End Function
 
     '+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-+-
@@ -754,30 +754,30 @@ Begin:
             bySign = False
         End If
 
-        Dim byExp2 As Integer
-        Dim bySig1 As Integer
+        Dim mantissaHigh7 As Integer
+        Dim exponentLowBit As Integer
         If (ByteMidH And &H80) = &H80 Then
-            byExp2 = ByteMidH Xor &H80
-            bySig1 = 1
+            mantissaHigh7 = ByteMidH Xor &H80
+            exponentLowBit = 1
         Else
-            byExp2 = ByteMidH
-            bySig1 = 0
+            mantissaHigh7 = ByteMidH
+            exponentLowBit = 0
         End If
 
-        Dim Integer1 As Integer = TIF_4BytesToINT(0, CByte(byExp2), ByteMidL, ByteLow, 0, False)
+        Dim mantissa As Integer = TIF_4BytesToINT(0, CByte(mantissaHigh7), ByteMidL, ByteLow, 0, False)
 
-        Dim Integer2 As Integer
-        Integer2 = ByteHigh * 2
-        Integer2 = Integer2 + bySig1
-        Integer2 = Integer2 - 127
-        Dim Double1 As Double
-        If Integer2 = -127 Then
-            Double1 = (Integer1 / (2 ^ 23)) * (2 ^ -126)
+        Dim exponent As Integer
+        exponent = ByteHigh * 2
+        exponent = exponent + exponentLowBit
+        exponent = exponent - 127
+        Dim result As Double
+        If exponent = -127 Then
+            result = (mantissa / (2 ^ 23)) * (2 ^ -126)
         Else
-            Double1 = (1 + Integer1 / (2 ^ 23)) * (2 ^ Integer2)
+            result = (1 + mantissa / (2 ^ 23)) * (2 ^ exponent)
         End If
-        If bySign Then Return -Double1
-        Return Double1
+        If bySign Then Return -result
+        Return result
     End Function
 
 End Module
