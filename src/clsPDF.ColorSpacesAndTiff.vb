@@ -234,7 +234,7 @@ Partial Friend Class clsPDF
     ''' Writes the lookup table stream, then an Indexed colour space on DeviceCMYK that refers to
     ''' it.
     ''' </summary>
-    Public Function PDFwrite_AddRes_ColorSpace_IndexedCMYK(ByVal pdfFileName As String, ByVal colorSpaceID As String, ByRef cmkyValueArray_0to1023() As Byte, Optional ByVal pdfOpenFileNumber As Long = -1, Optional ByVal compressStream As Boolean = False) As Boolean
+    Public Function PDFwrite_AddRes_ColorSpace_IndexedCMYK(ByVal pdfFileName As String, ByVal colorSpaceID As String, ByRef cmykValueArray_0to1023() As Byte, Optional ByVal pdfOpenFileNumber As Long = -1, Optional ByVal compressStream As Boolean = False) As Boolean
         'Add an Indexed Colorspace using the DeviceCMYK ColorSpace as its base to a page resource dictionary
         'Desc: The caller must add an indexed 1024 byte array for the CMYK colorspace values
         'pdfFileName = Filename of output PDF file
@@ -264,7 +264,7 @@ Partial Friend Class clsPDF
         Dim newTblObjGen As Integer = 0
         Dim tmpStr As String
         ' 1024 bytes are 256 palette entries of 4 CMYK components each.
-        Dim tmpStr_Lookup As String = ArrayB_GetString(cmkyValueArray_0to1023, 0, 1024) 'read the entire 1024 byte array into a string
+        Dim tmpStr_Lookup As String = ArrayB_GetString(cmykValueArray_0to1023, 0, 1024) 'read the entire 1024 byte array into a string
         Dim tmpStr_Lookup_Len As Integer = tmpStr_Lookup.Length
 
         Dim tmpStr_CompressedLookup As String = ""

@@ -1157,8 +1157,8 @@ Module modJPEGtoPDF
             maxDPI = Val(frmMulti.txtMaxDPI.Text)
         End If
 
-        Dim xpsJPGquality As Integer
-        xpsJPGquality = Val(frmMulti.txtQualityPct.Text)
+        Dim pdfJPGquality As Integer
+        pdfJPGquality = Val(frmMulti.txtQualityPct.Text)
 
         Dim makeColorCMYK As Boolean
         makeColorCMYK = frmMulti.chkCMYK.Checked
@@ -1290,7 +1290,7 @@ Module modJPEGtoPDF
                             Dim is1bit As Boolean = False
                             ' Passing False lets black-and-white sources come back as a 1-bit PNG,
                             ' which is signalled through is1bit.
-                            ok = JPEGtoPDF_ConvertImage(inpFPATH & fname, theImageFileName, imgPageNum, exifCode, xpsJPGquality, maxDPI, makeColorCMYK, is1bit, False)
+                            ok = JPEGtoPDF_ConvertImage(inpFPATH & fname, theImageFileName, imgPageNum, exifCode, pdfJPGquality, maxDPI, makeColorCMYK, is1bit, False)
 
                             If ok = False Then
                                 ErrRet = MsgBox("The image '" & inpFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
