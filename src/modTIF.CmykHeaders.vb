@@ -48,74 +48,74 @@ Partial Module modTIF
         allInts(0) = imgWidth
         ' Field type 3 is a TIFF SHORT and 4 is a LONG. A single value fits inside the 12-byte
         ' entry, so the offset is 0 and no extra bytes are written.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 8
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
         ' Compression 5 is LZW in TIFF.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
         ' Photometric interpretation 5 means separated (CMYK) ink values.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 1
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = bytesPerImgLoc
         ' Only one strip, so its offset fits inline as a single LONG.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, 4, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, TIF_DataType_Long, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 4
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
         ' RowsPerStrip equal to the height makes the whole image one strip.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgNumBytes
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, 4, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, TIF_DataType_Long, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         nums(0) = imgDPIx
         ' Each rational takes 8 bytes (numerator and denominator), which is why YResolution is
         ' placed 8 bytes after XResolution.
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, 5, nums, denoms, totalValueOffset, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset, 1, bIsBigEndian)
         curStripOffset += 1
 
         nums(0) = imgDPIy
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, 5, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
         curStripOffset += 1
 
         allInts(0) = 1
         ' PlanarConfig 1 means chunky: C, M, Y and K bytes of each pixel are interleaved.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 2
         ' ResolutionUnit 2 means the DPI values are per inch.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ReDim allInts(1)
         allInts(0) = 0
         allInts(1) = 1            ' make sure the page number is set
         ' Two SHORTs (page 0 of 1) total 4 bytes, so they still fit inline.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, 3, allInts, 0, 2, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, TIF_DataType_Short, allInts, 0, 2, bIsBigEndian, "")
         curStripOffset += 1
 
         ' A next-directory offset of 0 ends the chain, so the file holds this page only.
@@ -178,27 +178,27 @@ Partial Module modTIF
         TIF_BuildFileHeaderStr(allData, bIsBigEndian, 16 + CInt(totalStripData.Length))
         TIF_BuildBeginImageDirStr(allData, fieldCount, bIsBigEndian)
         allInts(0) = imgWidth
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 8
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 1
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ' Planes sit back to back. For example, with C=1000, M=900 and Y=800 bytes, the offsets
@@ -210,7 +210,7 @@ Partial Module modTIF
         allInts(2) = bytesPerImgLoc + imgNumBytesC + imgNumBytesM
         allInts(3) = bytesPerImgLoc + imgNumBytesC + imgNumBytesM + imgNumBytesY
         ' it will take each image one by one
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, 4, allInts, valueOffset, 4, bIsBigEndian, hdrStr)
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, TIF_DataType_Long, allInts, valueOffset, 4, bIsBigEndian, hdrStr)
         ' The next array gets its own 32-byte slot, so StripByteCounts lands at 244. That must
         ' match largeDataOffset + 32 used when the arrays are written out.
         valueOffset += 32
@@ -219,11 +219,11 @@ Partial Module modTIF
         ' allInts still has four slots here. Only the first is used, because the count passed is
         ' 1.
         allInts(0) = 4			 ' total layers used. only for cmyk
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ' here also we need to put different size of each of the layers of a single page
@@ -235,32 +235,32 @@ Partial Module modTIF
 
         ' One byte count per plane, in the same C, M, Y, K order as the offsets. Each must be the
         ' exact compressed size of its plane, or every later offset is wrong.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, 4, allInts, valueOffset, 4, bIsBigEndian, hdrValueStr)
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, TIF_DataType_Long, allInts, valueOffset, 4, bIsBigEndian, hdrValueStr)
         valueOffset += 32
         curStripOffset += 1
 
         nums(0) = imgDPIx
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, 5, nums, denoms, totalValueOffset, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset, 1, bIsBigEndian)
         curStripOffset += 1
 
         nums(0) = imgDPIy
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, 5, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
         curStripOffset += 1
 
         ' PlanarConfig 2 means planar: each ink is stored as its own plane. That is why there are
         ' four offsets and four counts.
         allInts(0) = 2
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 2
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ReDim allInts(1)
         allInts(0) = 0
         allInts(1) = 1            ' make sure the page number is set
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, 3, allInts, 0, 2, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, TIF_DataType_Short, allInts, 0, 2, bIsBigEndian, "")
         curStripOffset += 1
 
         TIF_BuildEndImageDirStr(allData, 0, bIsBigEndian)
@@ -321,27 +321,27 @@ Partial Module modTIF
         TIF_BuildFileHeaderStr(allData, bIsBigEndian, 16 + CInt(totalStripData.Length))
         TIF_BuildBeginImageDirStr(allData, fieldCount, bIsBigEndian)
         allInts(0) = imgWidth
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 8
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 1
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ReDim allInts(3)	  ' This sets the StripOffset for Different Layers of a Single Page
@@ -350,16 +350,16 @@ Partial Module modTIF
         allInts(2) = bytesPerImgLoc + imgNumBytesC + imgNumBytesM
         allInts(3) = bytesPerImgLoc + imgNumBytesC + imgNumBytesM + imgNumBytesY
         ' it will take each image one by one
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, 4, allInts, valueOffset, 4, bIsBigEndian, hdrStr)
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, TIF_DataType_Long, allInts, valueOffset, 4, bIsBigEndian, hdrStr)
         valueOffset += 32
         curStripOffset += 1
 
         allInts(0) = 4			 ' total layers used. only for cmyk
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ' here also we need to put different size of each of the layers of a single page
@@ -369,30 +369,30 @@ Partial Module modTIF
         allInts(2) = imgNumBytesY
         allInts(3) = imgNumBytesK
 
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, 4, allInts, valueOffset, 4, bIsBigEndian, hdrValueStr)
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, TIF_DataType_Long, allInts, valueOffset, 4, bIsBigEndian, hdrValueStr)
         valueOffset += 32
         curStripOffset += 1
 
         nums(0) = imgDPIx
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, 5, nums, denoms, totalValueOffset, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset, 1, bIsBigEndian)
         curStripOffset += 1
 
         nums(0) = imgDPIy
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, 5, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
         curStripOffset += 1
 
         allInts(0) = 2
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 2
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ReDim allInts(1)
         allInts(0) = 0
         allInts(1) = 1            ' make sure the page number is set
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, 3, allInts, 0, 2, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, TIF_DataType_Short, allInts, 0, 2, bIsBigEndian, "")
         curStripOffset += 1
         ' Predictor 2 is horizontal differencing and 1 is none. The flag must match how the plane
         ' data was actually encoded before compression.
@@ -402,7 +402,7 @@ Partial Module modTIF
             allInts(0) = 1
         End If
         ' Predictor (317) is the highest tag number, so it must stay the last entry written.
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Predictor, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Predictor, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         TIF_BuildEndImageDirStr(allData, 0, bIsBigEndian)
@@ -460,28 +460,28 @@ Partial Module modTIF
         TIF_BuildFileHeaderStr(allData, bIsBigEndian, 16 + CInt(totalStripData.Length))
         TIF_BuildBeginImageDirStr(allData, fieldCount, bIsBigEndian)
         allInts(0) = imgWidth
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageWidth, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ImageHeight, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 8
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ' Compression 1 means the strips are stored uncompressed.
         allInts(0) = 1
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 5
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 1
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_FillOrder, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ReDim allInts(3)	  ' This sets the StripOffset for Different Layers of a Single Page
@@ -490,16 +490,16 @@ Partial Module modTIF
         allInts(2) = bytesPerImgLoc + imgNumBytesC + imgNumBytesM
         allInts(3) = bytesPerImgLoc + imgNumBytesC + imgNumBytesM + imgNumBytesY
         ' it will take each image one by one
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, 4, allInts, valueOffset, 4, bIsBigEndian, hdrStr)
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripOffsets, TIF_DataType_Long, allInts, valueOffset, 4, bIsBigEndian, hdrStr)
         valueOffset += 32
         curStripOffset += 1
 
         allInts(0) = 4			 ' total layers used. only for cmyk
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = imgHeight
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ' here also we need to put different size of each of the layers of a single page
@@ -509,30 +509,30 @@ Partial Module modTIF
         allInts(2) = imgNumBytesY
         allInts(3) = imgNumBytesK
 
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, 4, allInts, valueOffset, 4, bIsBigEndian, hdrValueStr)
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_StripByteCounts, TIF_DataType_Long, allInts, valueOffset, 4, bIsBigEndian, hdrValueStr)
         valueOffset += 32
         curStripOffset += 1
 
         nums(0) = imgDPIx
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, 5, nums, denoms, totalValueOffset, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_XResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset, 1, bIsBigEndian)
         curStripOffset += 1
 
         nums(0) = imgDPIy
-        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, 5, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
+        TIF_BuildRationalFieldStr(allData, TIF_FieldType_YResolution, TIF_DataType_Rational, nums, denoms, totalValueOffset + 8, 1, bIsBigEndian)
         curStripOffset += 1
 
         allInts(0) = 2
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PlanarConfig, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         allInts(0) = 2
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, 3, allInts, 0, 1, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
         ReDim allInts(1)
         allInts(0) = 0
         allInts(1) = 1            ' make sure the page number is set
-        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, 3, allInts, 0, 2, bIsBigEndian, "")
+        TIF_BuildIntegerFieldStr(allData, TIF_FieldType_PageNumber, TIF_DataType_Short, allInts, 0, 2, bIsBigEndian, "")
         curStripOffset += 1
 
         TIF_BuildEndImageDirStr(allData, 0, bIsBigEndian)

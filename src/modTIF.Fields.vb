@@ -84,51 +84,51 @@ Partial Module modTIF
         ' Each field call appends its 12-byte entry at the end of the file, so these calls must
         ' stay in ascending tag order (256 up to 296), as TIFF requires of directory entries.
         tifValueArray(0) = imgWidth
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         tifValueArray(0) = imgHeight
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         tifValueArray(0) = imgBitDepth
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         ' Compression 5 is LZW in the TIFF standard. Data type 3 is SHORT and 4 is LONG.
         tifValueArray(0) = 5
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         ' PhotometricInterpretation 0 is WhiteIsZero.
         tifValueArray(0) = 0
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         tifValueArray(0) = 1
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         If Len(imgCOMMENT) > 0 Then
             TIFwrite_AddField_String(tifFileName, TIF_FieldType_ImageDescription, imgCOMMENT, tifImageDirOffset + 16, tifReverseBytes, tif)
         End If
 
         tifValueArray(0) = tifFirstImageOffset
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, TIF_DataType_Long, tifValueArray, 0, 1, tifReverseBytes, tif)
         tifValueArray(0) = 1
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         ' RowsPerStrip equal to the height puts the whole image in one strip, so StripOffsets and
         ' StripByteCounts each carry a single value.
         tifValueArray(0) = imgHeight
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
         tifValueArray(0) = imgNumBytes
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, TIF_DataType_Long, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         tifValueNumeratorArray(0) = imgDPIx
         ' Rationals are 8 bytes and never inline, so their values go into the reserved header
         ' bytes at 9 and 17.
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, tifValueNumeratorArray, tifValueDenominatorArray, tifImageDirOffset, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, TIF_DataType_Rational, tifValueNumeratorArray, tifValueDenominatorArray, tifImageDirOffset, 1, tifReverseBytes, tif)
         tifValueNumeratorArray(0) = imgDPIy
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, tifValueNumeratorArray, tifValueDenominatorArray, tifImageDirOffset + 8, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, TIF_DataType_Rational, tifValueNumeratorArray, tifValueDenominatorArray, tifImageDirOffset + 8, 1, tifReverseBytes, tif)
 
         ' ResolutionUnit 2 means inches, which makes the rationals DPI.
         tifValueArray(0) = 2
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, tifValueArray, 0, 1, tifReverseBytes, tif)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         ' A next-directory offset of 0 ends the chain, so the new file has one page.
         TIFwrite_EndImageDir(tifFileName, 0, tifReverseBytes, tif)
@@ -914,7 +914,7 @@ ErrorHandler:
         tifNewFieldData = ""
         tifNewFieldData = tifNewFieldData & TIF_2CharsFromLONG(tifFieldType, tifReverseBytes)
         ' Data type 2 is ASCII.
-        tifNewFieldData = tifNewFieldData & TIF_2CharsFromLONG(2, tifReverseBytes)
+        tifNewFieldData = tifNewFieldData & TIF_2CharsFromLONG(TIF_DataType_ASCII, tifReverseBytes)
         ' The count stored is the text length plus the terminating null, without the padding.
         tifNewFieldData = tifNewFieldData & TIF_4CharsFromLONG(Len(tifFieldData) + 1, tifReverseBytes)
         tifNewFieldData = tifNewFieldData & tifNewFieldOffset

@@ -589,7 +589,7 @@ CantOpen:
         Dim headerStr As String
         headerStr = ""
         headerStr = headerStr & TIF_2CharsFromLONG(tifFieldType, tifReverseBytes)
-        headerStr = headerStr & TIF_2CharsFromLONG(2, tifReverseBytes)
+        headerStr = headerStr & TIF_2CharsFromLONG(TIF_DataType_ASCII, tifReverseBytes)
         headerStr = headerStr & TIF_4CharsFromLONG(Len(tifFieldData) + 1, tifReverseBytes)
         headerStr = headerStr & dataPtr
 

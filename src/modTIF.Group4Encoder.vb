@@ -550,17 +550,17 @@ ErrorHandler:
 
 
         intArray(0) = imgWidth
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ImageWidth, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ImageWidth, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = imgHeight
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ImageHeight, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ImageHeight, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = imgBitDepth
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_BitsPerSample, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_BitsPerSample, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = 5
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_Compression, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_Compression, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = 1
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_PhotoInterpret, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = 1
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_FillOrder, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_FillOrder, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
 
 
         If Len(imgCOMMENT) > 0 Then
@@ -568,26 +568,26 @@ ErrorHandler:
         End If
 
         intArray(0) = imgByteOffset
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_StripOffsets, 4, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_StripOffsets, TIF_DataType_Long, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = 1
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_SamplesPerPixel, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = imgHeight
         ' RowsPerStrip equals the height, so the whole image is one strip of imgNumBytes bytes.
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_RowsPerStrip, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = imgNumBytes
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_StripByteCounts, 4, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_StripByteCounts, TIF_DataType_Long, intArray, 0, 1, tifReverseBytes, "")
 
         'DPI LOCATION
         lonArray(0) = imgDPIx
-        TIF_BuildRationalFieldStr(tmpStr, TIF_FieldType_XResolution, 5, lonArray, denomArray, fieldIndex, 1, tifReverseBytes)
+        TIF_BuildRationalFieldStr(tmpStr, TIF_FieldType_XResolution, TIF_DataType_Rational, lonArray, denomArray, fieldIndex, 1, tifReverseBytes)
         lonArray(0) = imgDPIy
-        TIF_BuildRationalFieldStr(tmpStr, TIF_FieldType_YResolution, 5, lonArray, denomArray, fieldIndex + 8, 1, tifReverseBytes)
+        TIF_BuildRationalFieldStr(tmpStr, TIF_FieldType_YResolution, TIF_DataType_Rational, lonArray, denomArray, fieldIndex + 8, 1, tifReverseBytes)
         intArray(0) = 2
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ResolutionUnit, 3, intArray, 0, 1, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         Dim intArray2(1) As Integer
         intArray2(0) = 0
         intArray2(1) = 1
-        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_PageNumber, 3, intArray2, 0, 2, tifReverseBytes, "")
+        TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_PageNumber, TIF_DataType_Short, intArray2, 0, 2, tifReverseBytes, "")
         TIF_BuildEndImageDirStr(tmpStr, 0, tifReverseBytes)
 
         Return tmpStr

@@ -96,22 +96,22 @@ Partial Module modTIF
         ary_x_I(0) = 2 ' [NewSubFileSize]  New Sub File Size  /  1 Full Size, 2 Reduced Resolution, 4 Multi-page Image
         ' In the TIFF standard, value 2 sets only the bit that marks the image as one page of a
         ' multi-page file. Type 4 is LONG; type 3 below is SHORT.
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ary_x_I(0) = imgWidth ' [ImageWidth]  Image Width
         ' Written as SHORT, so a width or height above 65535 does not fit.
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgHeight ' [ImageLength]  Image Height
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 3 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 0 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero
         ' 0 is WhiteIsZero, so a 0 bit in the fax data is a white pixel.
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [FillOrder]_Fill Order  :  1 higher-order bit, 2 lower-order bit  :  Samples are added to data bytes left to right (ie. will be added to the higher-order bits)
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ' --- Write TIF Image Comment ---
         If Len(imgCOMMENT) > 0 Then
@@ -122,32 +122,32 @@ Partial Module modTIF
         ' -------------------------------
 
         ary_x_I(0) = imgStripOffsets ' [StripOffsets]  Strip Offsets
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [SamplesPerPixel]  Samples Per Pixel  :   8 means Gray, 24 means AdrRGB
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' One strip covers the whole image, so a single StripOffsets value and a single
         ' StripByteCounts value describe all of the data.
         ary_x_I(0) = imgHeight ' [RowsPerStrip]  Rows per Strip   :   of one Strip / How many rows in a stripe
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' Taken just before the StripByteCounts entry is appended. Its 4-byte value sits 8 bytes
         ' into the entry, after tag, type and count, and the +1 makes it a 1-based file position.
         ' If the file is 150 bytes long here, the count goes at position 159.
         SBCpos = FileNum_GetFileSize(intFNum) + 8 + 1
         ary_x_I(0) = 0 ' [StripByteCounts]  Strip Byte Counts /  Total number of bytes in your image
         ' 0 is a placeholder until the caller knows the compressed size and writes it at SBCpos.
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ary_x_dRes(0) = imgDPIx ' [XResolution]  X Resolution
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF, intFNum)
         ary_x_dRes(0) = imgDPIy ' [YResolution]  Y Resolution
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF, intFNum)
 
         ary_x_I(0) = imgT4Options ' []_T.4 Options  : 
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_T4Options, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_T4Options, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ' --- Write TIF ResolutionUnit ---
         ary_x_I(0) = 2 ' [ResolutionUnit]  Resolution Unit  /  1 None,  2 inches,  3 centimeters
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' --------------------------------
 
         ' --- Write TIF Page Number ---
@@ -155,7 +155,7 @@ Partial Module modTIF
         ary_x_I(0) = 0 : ary_x_I(1) = 1
         ' PageNumber holds two SHORTs: page 0 of a total of 1. The directory is then closed with a
         ' next-directory offset of 0, so the file holds one image.
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, 3, ary_x_I, 0, 2, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, TIF_DataType_Short, ary_x_I, 0, 2, imgForceBigTIFF, intFNum)
         ' -----------------------------
 
         ' --- Write TIF End Image Directory ---
@@ -238,20 +238,20 @@ bail_TIFwrite_AddHeader_Group3:
 
         ' --- Write TIF Image Directory ---
         ary_x_I(0) = 2 ' [NewSubFileSize]  New Sub File Size  /  1 Full Size, 2 Reduced Resolution, 4 Multi-page Image
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ary_x_I(0) = imgWidth ' [ImageWidth]  Image Width
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgHeight ' [ImageLength]  Image Height
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 4 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 0 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [FillOrder]_Fill Order  :  1 higher-order bit, 2 lower-order bit  :  Samples are added to data bytes left to right (ie. will be added to the higher-order bits)
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ' --- Write TIF Image Comment ---
         If Len(imgCOMMENT) > 0 Then
@@ -260,38 +260,38 @@ bail_TIFwrite_AddHeader_Group3:
         ' -------------------------------
 
         ary_x_I(0) = imgStripOffsets ' [StripOffsets]  Strip Offsets
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [SamplesPerPixel]  Samples Per Pixel  :   8 means Gray, 24 means AdrRGB
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgHeight ' [RowsPerStrip]  Rows per Strip   :   of one Strip / How many rows in a stripe
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' Same derivation as the Group 3 header: entry start + 8 bytes to reach the value, +1 for
         ' a 1-based position.
         SBCpos = FileNum_GetFileSize(intFNum) + 8 + 1
         ary_x_I(0) = 0 ' [StripByteCounts]  Strip Byte Counts /  Total number of bytes in your image
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
 
         ary_x_dRes(0) = imgDPIx ' [XResolution]  X Resolution
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF, intFNum)
         ary_x_dRes(0) = imgDPIy ' [YResolution]  Y Resolution
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF, intFNum)
 
         ' --- Write TIF T6Options ---
         ary_x_I(0) = imgT6Options ' [T6Options]  T6 Options
         ' T6Options bit 1 marks uncompressed mode as allowed in the Group 4 data.
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_T6Options, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_T6Options, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' ---------------------------
 
         ' --- Write TIF ResolutionUnit ---
         ary_x_I(0) = 2 ' [ResolutionUnit]  Resolution Unit  /  1 None,  2 inches,  3 centimeters
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' --------------------------------
 
         ' --- Write TIF Page Number ---
         ReDim ary_x_I(1)
         ary_x_I(0) = 0 : ary_x_I(1) = 1
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, 3, ary_x_I, 0, 2, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, TIF_DataType_Short, ary_x_I, 0, 2, imgForceBigTIFF, intFNum)
         ' -----------------------------
 
         ' --- Write TIF End Image Directory ---
@@ -361,20 +361,20 @@ bail_TIFwrite_AddHeader_Group4:
 
         ' --- Write TIF Image Directory ---
         ary_x_I(0) = 2 ' [NewSubFileSize]  New Sub File Size  /  1 Full Size, 2 Reduced Resolution, 4 Multi-page Image
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_NewSubFileType, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgWidth ' [ImageWidth]  Image Width
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageWidth, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgHeight ' [ImageLength]  Image Height
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' With 0 (WhiteIsZero) a zero sample is white, whatever BitsPerSample is.
         ary_x_I(0) = 0 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [FillOrder]_Fill Order  :  1 higher-order bit, 2 lower-order bit  :  Samples are added to data bytes left to right (ie. will be added to the higher-order bits)
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_FillOrder, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ' --- Write TIF Image Comment ---
         If Len(imgCOMMENT) > 0 Then
@@ -383,30 +383,30 @@ bail_TIFwrite_AddHeader_Group4:
         ' -------------------------------
 
         ary_x_I(0) = imgStripOffsets ' [StripOffsets]  Strip Offsets
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripOffsets, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 1 ' [SamplesPerPixel]  Samples Per Pixel  :   8 means Gray, 24 means AdrRGB
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgHeight ' [RowsPerStrip]  Rows per Strip   :   of one Strip / How many rows in a stripe
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' Position of the StripByteCounts value: entry start + 8, made 1-based by the +1.
         SBCpos = FileNum_GetFileSize(intFNum) + 8 + 1
         ary_x_I(0) = 0 ' [StripByteCounts]  Strip Byte Counts /  Total number of bytes in your image
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, 4, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_StripByteCounts, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
 
         ary_x_dRes(0) = imgDPIx ' [XResolution]  X Resolution
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_XResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF, intFNum)
         ary_x_dRes(0) = imgDPIy ' [YResolution]  Y Resolution
-        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Rational(tifFileName, TIF_FieldType_YResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF, intFNum)
 
         ' --- Write TIF ResolutionUnit ---
         ary_x_I(0) = 2 ' [ResolutionUnit]  Resolution Unit  /  1 None,  2 inches,  3 centimeters
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, 3, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' --------------------------------
 
         ' --- Write TIF Page Number ---
         ReDim ary_x_I(1)
         ary_x_I(0) = 0 : ary_x_I(1) = 1
-        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, 3, ary_x_I, 0, 2, imgForceBigTIFF, intFNum)
+        TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PageNumber, TIF_DataType_Short, ary_x_I, 0, 2, imgForceBigTIFF, intFNum)
         ' -----------------------------
 
         ' --- Write TIF End Image Directory ---
@@ -457,48 +457,48 @@ bail_TIFwrite_AddHeader_NoCompression:
 
         cntFields = cntFields + 1   '1
         ary_x_I(0) = imgWidth ' [ImageWidth]  Image Width
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageWidth, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageWidth, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '2
         ary_x_I(0) = imgHeight ' [ImageLength]  Image Height
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageHeight, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '3
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_BitsPerSample, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '4
         ary_x_I(0) = 5 ' [Compression]  Compression LZW  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Compression, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '5
         ' 1 is BlackIsZero, so for grayscale 0 is black and the highest value is white.
         ary_x_I(0) = 1 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero, 2 = RGB (3 values R,G,B for each pixel)
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PhotoInterpret, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '6
         ary_x_I(0) = 1 ' [FillOrder]_Fill Order  :  1 higher-order bit, 2 lower-order bit  :  Samples are added to data bytes left to right (ie. will be added to the higher-order bits)
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_FillOrder, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_FillOrder, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '7
         ary_x_I(0) = imgStripOffsets ' [StripOffsets]  Strip Offsets
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripOffsets, 4, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripOffsets, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '8
         ary_x_I(0) = 1 ' [SamplesPerPixel]  Samples Per Pixel  :   8 means Gray, 24 means AdrRGB
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_SamplesPerPixel, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '9
         ary_x_I(0) = imgHeight ' [RowsPerStrip]  Rows per Strip   :   of one Strip / How many rows in a stripe
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_RowsPerStrip, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '10
         ary_x_I(0) = imgNumBytes ' [StripByteCounts]  Strip Byte Counts, use this function to count your total bytes
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripByteCounts, 4, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripByteCounts, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '11
         ary_x_dRes(0) = imgDPIx ' [XResolution]  X Resolution
-        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_XResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF)
+        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_XResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '12
         ary_x_dRes(0) = imgDPIy ' [YResolution]  Y Resolution
-        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_YResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF)
+        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_YResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '13
         ary_x_I(0) = 2 ' [ResolutionUnit]  Resolution Unit  /  1 None,  2 inches,  3 centimeters
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ResolutionUnit, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '14
         ReDim ary_x_I(1)
         ary_x_I(0) = 0 : ary_x_I(1) = 1 ' [PageNumber]  Page Number
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PageNumber, 3, ary_x_I, 0, 2, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PageNumber, TIF_DataType_Short, ary_x_I, 0, 2, imgForceBigTIFF)
         TIF_BuildEndImageDirStr(strIMG_Header, 0&, imgForceBigTIFF)
 
         ' Both checks only show a message box; the header string is returned either way.
@@ -558,60 +558,60 @@ bail_TIFwrite_AddHeader_NoCompression:
         '  We will copy in the header and simply copy in the compressed data for LZW stream, R stream, G stream and B stream.
 
         ary_x_I(0) = imgWidth ' [ImageWidth]  Image Width
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageWidth, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageWidth, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '1
         ary_x_I(0) = imgHeight ' [ImageLength]  Image Height
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageHeight, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '2
         ' Count 1 keeps the value inside the entry. Three SHORT values would need 6 bytes outside
         ' it and would change the 222-byte layout.
         ary_x_I(0) = 8 ' [BitsPerSample]  Bits Per Sample :  The number of color channels of that vary independently will be determined by [SamplesPerPixel]
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_BitsPerSample, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '3
         ary_x_I(0) = 5 ' [Compression]  Compression LZW  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Compression, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '4
         ary_x_I(0) = 2 ' [PhotometricInterpretation]  Photometric Interpretation RGB  /  0 White Is Zero, 1 Black Is Zero, 2 = RGB (3 values R,G,B for each pixel)
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PhotoInterpret, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '5
         ary_x_I(0) = 1 ' [FillOrder]_Fill Order  :  1 higher-order bit, 2 lower-order bit  :  Samples are added to data bytes left to right (ie. will be added to the higher-order bits)
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_FillOrder, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_FillOrder, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '6
         ' Points past the padding, not at the end of the directory.
         ary_x_I(0) = imgStripOffsets ' [StripOffsets]  Strip Offsets
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripOffsets, 4, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripOffsets, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '7
         ary_x_I(0) = 3 ' [SamplesPerPixel]  Samples Per Pixel  :   8 means Gray, 24 means RGB
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_SamplesPerPixel, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '8
         ary_x_I(0) = imgHeight ' [RowsPerStrip]  Rows per Strip   :   of one Strip / How many rows in a stripe
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_RowsPerStrip, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '9
         ary_x_I(0) = imgNumBytes ' [StripByteCounts]  Strip Byte Counts, use this function to count your total bytes
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripByteCounts, 4, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_StripByteCounts, TIF_DataType_Long, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '10
         ary_x_dRes(0) = imgDPIx ' [XResolution]  X Resolution
-        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_XResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF)
+        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_XResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '11
         ary_x_dRes(0) = imgDPIy ' [YResolution]  Y Resolution
-        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_YResolution, 5, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF)
+        TIF_BuildRationalFieldStr(strIMG_Header, TIF_FieldType_YResolution, TIF_DataType_Rational, ary_x_dRes, ary_x_dResDenom, imgDataTypeSize_RESOLUTION + 8, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '12
         ' 1 stores R, G and B together for each pixel, so the single strip holds all three
         ' channels.
         ary_x_I(0) = 1 ' [PlanarConfig]  Planar Configuration  /  The 3 color values can be saved into 1 composite image, or 3 separate images
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PlanarConfig, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PlanarConfig, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '13
         ary_x_I(0) = 2 ' [ResolutionUnit]  Resolution Unit  /  1 None,  2 inches,  3 centimeters
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ResolutionUnit, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '14
         ReDim ary_x_I(1)
         ary_x_I(0) = 0 : ary_x_I(1) = 1 ' [PageNumber]  Page Number
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PageNumber, 3, ary_x_I, 0, 2, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_PageNumber, TIF_DataType_Short, ary_x_I, 0, 2, imgForceBigTIFF)
         cntFields = cntFields + 1   '15
         ' 1 means no prediction. 2 means horizontal differencing, which the data must already have
         ' had before LZW coding.
         ary_x_I(0) = lzwPredictor ' [Predictor]  Predictor
-        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Predictor, 3, ary_x_I, 0, 1, imgForceBigTIFF)
+        TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Predictor, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '16
         TIF_BuildEndImageDirStr(strIMG_Header, 0&, imgForceBigTIFF)
 

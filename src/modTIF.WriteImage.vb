@@ -44,29 +44,29 @@ Partial Module modTIF
         ' by its tag number.
         FieldData(0) = imgWidth
         ' Type 3 is SHORT, so a width or height above 65535 cannot be stored in this entry.
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgHeight
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 8
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 6 is old-style JPEG compression.
         FieldData(0) = 6
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 5 is the separated (CMYK) photometric interpretation.
         FieldData(0) = 5
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ReDim FieldData(3)
@@ -78,19 +78,19 @@ Partial Module modTIF
         ' StripOffset_DPIx and the values come back in stripOffStr to be written into the padding
         ' later. Example with C=1000, M=1200 and Y=900 bytes: the offsets are 350, 1350, 2550 and
         ' 3450.
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, 4, FieldData, StripOffset_DPIx, 4, msb, stripOffStr)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, TIF_DataType_Long, FieldData, StripOffset_DPIx, 4, msb, stripOffStr)
         ' Each external array gets 32 bytes, so StripByteCounts lands at 256; the second
         ' WriteLargeData call must use the same stripLocPos + 32.
         StripOffset_DPIx += 32
         fieldsAdded += 1
 
         FieldData(0) = 4
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' RowsPerStrip equal to the height makes each plane a single strip.
         FieldData(0) = imgHeight
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ReDim FieldData(3)
@@ -98,41 +98,41 @@ Partial Module modTIF
         FieldData(1) = imgNumBytesM
         FieldData(2) = imgNumBytesY
         FieldData(3) = imgNumBytesK
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, 4, FieldData, _
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, TIF_DataType_Long, FieldData, _
                                  StripOffset_DPIx, 4, msb, stripByteStr)
         StripOffset_DPIx += 32
         fieldsAdded += 1
 
         OtherData(0) = imgDPIx
-        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, 5, OtherData, _
+        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, TIF_DataType_Rational, OtherData, _
                                   DPIxy_Numerator, DPIx_StripOffset, 1, msb)
         fieldsAdded += 1
 
         OtherData(0) = imgDPIy
-        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, 5, OtherData, _
+        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, TIF_DataType_Rational, OtherData, _
                                DPIxy_Numerator, DPIx_StripOffset + 8, 1, msb)
         fieldsAdded += 1
 
         ' 2 means planar: each ink is its own strip, in C, M, Y, K order.
         FieldData(0) = 2
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PlanarConfig, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PlanarConfig, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 2 means resolution in inches.
         FieldData(0) = 2
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' Page 0 of a total of 1.
         ReDim FieldData(1)
         FieldData(0) = 0
         FieldData(1) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, 3, FieldData, 0, 2, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, TIF_DataType_Short, FieldData, 0, 2, msb)
         fieldsAdded += 1
 
         ' 1 is the baseline JPEG process.
         FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_JPGProc, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_JPGProc, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         TIF_BuildEndImageDirStr(writeStr, 0, msb)
@@ -212,71 +212,71 @@ Partial Module modTIF
         TIF_BuildBeginImageDirStr(writeStr, FieldCount, msb)
 
         FieldData(0) = imgWidth
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgHeight
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgBitDepth
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 4 is CCITT Group 4 (T.6) compression.
         FieldData(0) = 4
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 0 (WhiteIsZero) makes a 1 bit print black; 1 (BlackIsZero) reverses it.
         FieldData(0) = 0
         If blackIs1 = False Then FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = StripOffset_DPIx
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, 4, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, TIF_DataType_Long, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgHeight
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgNumBytes
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, 4, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, TIF_DataType_Long, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         OtherData(0) = imgDPIx
-        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, 5, OtherData, _
+        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, TIF_DataType_Rational, OtherData, _
                                   DPIxy_Numerator, DPIx_StripOffset, 1, msb)
         fieldsAdded += 1
 
         OtherData(0) = imgDPIy
-        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, 5, OtherData, _
+        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, TIF_DataType_Rational, OtherData, _
                                DPIxy_Numerator, DPIx_StripOffset + 8, 1, msb)
         fieldsAdded += 1
 
         ' Type 4 is LONG, the type TIFF uses for the option bits.
         FieldData(0) = T6Options
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_T6Options, 4, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_T6Options, TIF_DataType_Long, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 2
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ReDim FieldData(1)
         FieldData(0) = 0
         FieldData(1) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, 3, FieldData, 0, 2, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, TIF_DataType_Short, FieldData, 0, 2, msb)
         fieldsAdded += 1
 
         TIF_BuildEndImageDirStr(writeStr, 0, msb)
@@ -325,70 +325,70 @@ Partial Module modTIF
         TIF_BuildBeginImageDirStr(writeStr, FieldCount, msb)
 
         FieldData(0) = imgWidth
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageWidth, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgHeight
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ImageHeight, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgBitDepth
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_BitsPerSample, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 3 is CCITT Group 3 (T.4) compression.
         FieldData(0) = 3
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ' 0 (WhiteIsZero) makes a 1 bit black; 1 (BlackIsZero) reverses it.
         FieldData(0) = 0
         If blackIs1 = False Then FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_FillOrder, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = StripOffset_DPIx
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, 4, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripOffsets, TIF_DataType_Long, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_SamplesPerPixel, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgHeight
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_RowsPerStrip, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = imgNumBytes
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, 4, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_StripByteCounts, TIF_DataType_Long, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         OtherData(0) = imgDPIx
-        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, 5, OtherData, _
+        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_XResolution, TIF_DataType_Rational, OtherData, _
                                   DPIxy_Numerator, DPIx_StripOffset, 1, msb)
         fieldsAdded += 1
 
         OtherData(0) = imgDPIy
-        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, 5, OtherData, _
+        TIF_BuildRationalFieldStr(writeStr, TIF_FieldType_YResolution, TIF_DataType_Rational, OtherData, _
                                DPIxy_Numerator, DPIx_StripOffset + 8, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = T4Options
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_T4Options, 4, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_T4Options, TIF_DataType_Long, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         FieldData(0) = 2
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, 3, FieldData, 0, 1, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_ResolutionUnit, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
         ReDim FieldData(1)
         FieldData(0) = 0
         FieldData(1) = 1
-        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, 3, FieldData, 0, 2, msb)
+        TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_PageNumber, TIF_DataType_Short, FieldData, 0, 2, msb)
         fieldsAdded += 1
 
         TIF_BuildEndImageDirStr(writeStr, 0, msb)
