@@ -59,7 +59,7 @@ Partial Module modTIF
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
-        allInts(0) = 5
+        allInts(0) = TIF_Compression_LZW
         ' Compression 5 is LZW in TIFF.
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
@@ -189,7 +189,7 @@ Partial Module modTIF
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
-        allInts(0) = 5
+        allInts(0) = TIF_Compression_LZW
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
@@ -332,7 +332,7 @@ Partial Module modTIF
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_BitsPerSample, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
-        allInts(0) = 5
+        allInts(0) = TIF_Compression_LZW
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 
@@ -472,7 +472,7 @@ Partial Module modTIF
         curStripOffset += 1
 
         ' Compression 1 means the strips are stored uncompressed.
-        allInts(0) = 1
+        allInts(0) = TIF_Compression_None
         TIF_BuildIntegerFieldStr(allData, TIF_FieldType_Compression, TIF_DataType_Short, allInts, 0, 1, bIsBigEndian, "")
         curStripOffset += 1
 

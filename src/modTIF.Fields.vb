@@ -93,7 +93,7 @@ Partial Module modTIF
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         ' Compression 5 is LZW in the TIFF standard. Data type 3 is SHORT and 4 is LONG.
-        tifValueArray(0) = 5
+        tifValueArray(0) = TIF_Compression_LZW
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, tifValueArray, 0, 1, tifReverseBytes, tif)
 
         ' PhotometricInterpretation 0 is WhiteIsZero.

@@ -555,7 +555,7 @@ ErrorHandler:
         TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_ImageHeight, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = imgBitDepth
         TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_BitsPerSample, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
-        intArray(0) = 5
+        intArray(0) = TIF_Compression_LZW
         TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_Compression, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")
         intArray(0) = 1
         TIF_BuildIntegerFieldStr(tmpStr, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, intArray, 0, 1, tifReverseBytes, "")

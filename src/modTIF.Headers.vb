@@ -105,7 +105,7 @@ Partial Module modTIF
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
-        ary_x_I(0) = 3 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
+        ary_x_I(0) = TIF_Compression_Group3 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 0 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero
         ' 0 is WhiteIsZero, so a 0 bit in the fax data is a white pixel.
@@ -246,7 +246,7 @@ bail_TIFwrite_AddHeader_Group3:
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
-        ary_x_I(0) = 4 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
+        ary_x_I(0) = TIF_Compression_Group4 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = 0 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_PhotoInterpret, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
@@ -368,7 +368,7 @@ bail_TIFwrite_AddHeader_Group4:
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_ImageHeight, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
-        ary_x_I(0) = 1 ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
+        ary_x_I(0) = TIF_Compression_None ' [Compression]  Compression  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
         TIFwrite_AddField_Integer(tifFileName, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF, intFNum)
         ' With 0 (WhiteIsZero) a zero sample is white, whatever BitsPerSample is.
         ary_x_I(0) = 0 ' [PhotometricInterpretation]  Photometric Interpretation  /  0 White Is Zero, 1 Black Is Zero
@@ -465,7 +465,7 @@ bail_TIFwrite_AddHeader_NoCompression:
         ary_x_I(0) = imgBitDepth ' [BitsPerSample]  Bits Per Sample
         TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '4
-        ary_x_I(0) = 5 ' [Compression]  Compression LZW  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
+        ary_x_I(0) = TIF_Compression_LZW ' [Compression]  Compression LZW  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
         TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '5
         ' 1 is BlackIsZero, so for grayscale 0 is black and the highest value is white.
@@ -568,7 +568,7 @@ bail_TIFwrite_AddHeader_NoCompression:
         ary_x_I(0) = 8 ' [BitsPerSample]  Bits Per Sample :  The number of color channels of that vary independently will be determined by [SamplesPerPixel]
         TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_BitsPerSample, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '3
-        ary_x_I(0) = 5 ' [Compression]  Compression LZW  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
+        ary_x_I(0) = TIF_Compression_LZW ' [Compression]  Compression LZW  /  1 None, 2 Huffman, 3 Modified CCITT Group3 Facsimile (Fax), 4 Modified CCITT Group4 Facsimile (Fax), 5 LZW
         TIF_BuildIntegerFieldStr(strIMG_Header, TIF_FieldType_Compression, TIF_DataType_Short, ary_x_I, 0, 1, imgForceBigTIFF)
         cntFields = cntFields + 1   '4
         ary_x_I(0) = 2 ' [PhotometricInterpretation]  Photometric Interpretation RGB  /  0 White Is Zero, 1 Black Is Zero, 2 = RGB (3 values R,G,B for each pixel)

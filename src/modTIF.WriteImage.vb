@@ -56,7 +56,7 @@ Partial Module modTIF
         fieldsAdded += 1
 
         ' 6 is old-style JPEG compression.
-        FieldData(0) = 6
+        FieldData(0) = TIF_Compression_Jpeg_Old
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
@@ -224,7 +224,7 @@ Partial Module modTIF
         fieldsAdded += 1
 
         ' 4 is CCITT Group 4 (T.6) compression.
-        FieldData(0) = 4
+        FieldData(0) = TIF_Compression_Group4
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
@@ -337,7 +337,7 @@ Partial Module modTIF
         fieldsAdded += 1
 
         ' 3 is CCITT Group 3 (T.4) compression.
-        FieldData(0) = 3
+        FieldData(0) = TIF_Compression_Group3
         TIF_BuildIntegerFieldStr(writeStr, TIF_FieldType_Compression, TIF_DataType_Short, FieldData, 0, 1, msb)
         fieldsAdded += 1
 
