@@ -329,7 +329,7 @@ Module modJPEGtoPDF
     ''' </summary>
     Public Function JPEGtoPDF_UnZipFile(ByVal inpZIPfileName As String, ByVal outPath As String, ByRef retFarray() As String, ByRef retFcount As Integer) As Boolean
 
-        Dim fina As String
+        Dim entryFullPath As String
         ' With no extracted files the array keeps one empty slot while retFcount stays 0. Callers
         ' must go by the count, not the array length.
         ReDim retFarray(0)
@@ -351,20 +351,20 @@ Module modJPEGtoPDF
             Try
                 ' GetFullPath throws for entry names with characters that are not valid in a path;
                 ' such entries are skipped.
-                fina = Path.GetFullPath(Path.Combine(outPath, zEntry.FullName))
+                entryFullPath = Path.GetFullPath(Path.Combine(outPath, zEntry.FullName))
             Catch ex As Exception
                 Continue For
             End Try
             ' Entries whose resolved path leaves the extraction folder are skipped, such as names
             ' with "..\" segments or rooted names. The trailing separator on baseFull stops a
             ' sibling folder like Temp_CBZ_ab from passing as Temp_CBZ_a.
-            If Not fina.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase) Then Continue For
+            If Not entryFullPath.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase) Then Continue For
 
             Try
                 ' Existing files are removed first. A file that can't be deleted is either
                 ' overwritten by ExtractToFile, since overwrite is on, or fails there and is
                 ' skipped.
-                If File.Exists(fina) Then File.Delete(fina)
+                If File.Exists(entryFullPath) Then File.Delete(entryFullPath)
             Catch ex As Exception
             End Try
 
@@ -372,9 +372,9 @@ Module modJPEGtoPDF
                 ' Folder entries end in a separator and resolve to a folder path, so extracting
                 ' them throws and they are left out of the list. Only files that were actually
                 ' written are counted.
-                zEntry.ExtractToFile(fina, True)
+                zEntry.ExtractToFile(entryFullPath, True)
                 ReDim Preserve retFarray(retFcount)
-                retFarray(retFcount) = fina
+                retFarray(retFcount) = entryFullPath
                 retFcount = retFcount + 1
             Catch ex As Exception
 
