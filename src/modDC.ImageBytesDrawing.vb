@@ -269,9 +269,13 @@ Partial Module modDC
             Do Until bytePos < 0
                 bpVal = curByte And BitPos(bytePos)
 
-                If (curByte And (BitPos(bytePos))) = BitPos(bytePos) Then 'Bit value is 1. Fill with fillColor.
-                    ' Each set bit is repeated every inpWidth columns and inpHeight rows across
-                    ' the fill area.
+                ' A set bit is filled with pixelColorINT1. A clear bit is left as is (white) unless
+                ' drawZeroBits is set, when it is filled with pixelColorINT0.
+                Dim bitIsSet As Boolean = (curByte And (BitPos(bytePos))) = BitPos(bytePos)
+                If bitIsSet Or drawZeroBits Then
+                    Dim tileColor As Integer = If(bitIsSet, pixelColorINT1, pixelColorINT0)
+                    ' Each bit is repeated every inpWidth columns and inpHeight rows across the
+                    ' fill area.
                     For idxTileY = 0 To tileFillHeight - 1 Step inpHeight
                         For idxTileX = 0 To tileFillWidth - 1 Step inpWidth
 
@@ -280,7 +284,7 @@ Partial Module modDC
                                 If posStartY + idxTileY < posY + tileFillHeight Then
 
                                     ImageBytes_SetPixel(imageBytes, posStartX + idxTileX, posStartY + idxTileY,
-                                                        imgBPP, imgStrideABS, pixelColorINT1)
+                                                        imgBPP, imgStrideABS, tileColor)
 
 
                                 End If
@@ -289,20 +293,6 @@ Partial Module modDC
 
                         Next
                     Next
-                Else 'Bit value is 0. Leave as is (white) unless drawZeroBits is set.
-                    If drawZeroBits = True Then
-                        For idxTileY = 0 To tileFillHeight - 1 Step inpHeight
-                            For idxTileX = 0 To tileFillWidth - 1 Step inpWidth
-                                If posStartX + idxTileX < posX + tileFillWidth Then
-                                    If posStartY + idxTileY < posY + tileFillHeight Then
-                                        ImageBytes_SetPixel(imageBytes, posStartX + idxTileX, posStartY + idxTileY,
-                                                            imgBPP, imgStrideABS, pixelColorINT0)
-                                    End If
-                                End If
-                            Next
-                        Next
-                    End If
-
                 End If
 
                 posStartX += 1
