@@ -863,24 +863,6 @@ PDF_FileLen_Error:
 
                     PDFfile_RemoveEntryFromPagetree(pdfFileName, newPagetreeOffset, delPageNumber, currPageNum, openFileNumber, removedSuccess)
 
-                    If removedSuccess = True Then
-                        'fix this node's page count as well
-                        currOffset = pagetreeOffset
-                        Do
-                            currOffset = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
-                            currVal = PDFfile_ReadItem(pdfFileName, currOffset, openFileNumber)
-                        Loop Until StrComp(currVal, "/count", vbTextCompare) = 0
-
-                        currOffsetTemp = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
-                        currVal = PDFfile_ReadItem(pdfFileName, currOffsetTemp, openFileNumber)
-
-                        newVal = CStr(CInt(Val(currVal) - 1))
-                        If Len(newVal) <> Len(currVal) Then newVal = " " & newVal
-
-                        FileNum_Binary_PutString(openFileNumber, currOffsetTemp, newVal)
-
-                        Exit Do
-                    End If
                 ElseIf StrComp(objType, "/page", vbTextCompare) = 0 Then
                     'check the page num
                     If currPageNum = delPageNumber Then
@@ -891,32 +873,33 @@ PDF_FileLen_Error:
                         ' cross-reference table stays valid without being rebuilt.
                         FileNum_Binary_PutString(openFileNumber, currOffset, currVal)
                         removedSuccess = True
-
-                        'fix the pagetree page count
-                        currOffset = pagetreeOffset
-                        Do
-                            currOffset = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
-                            currVal = PDFfile_ReadItem(pdfFileName, currOffset, openFileNumber)
-                        Loop Until StrComp(currVal, "/count", vbTextCompare) = 0
-
-                        currOffsetTemp = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
-                        currVal = PDFfile_ReadItem(pdfFileName, currOffsetTemp, openFileNumber)
-
-                        ' currOffset is reused here only to hold the decremented count.
-                        currOffset = CInt(Val(currVal) - 1)
-                        newVal = CStr(currOffset)
-
-                        ' The new count is written back over the old digits. When the decrement
-                        ' loses a digit it gets one leading space so it fills the same width: 10
-                        ' becomes " 9" and 100 becomes " 99".
-                        If Len(newVal) <> Len(currVal) Then newVal = " " & newVal
-
-                        FileNum_Binary_PutString(openFileNumber, currOffsetTemp, newVal)
-
-                        Exit Do
                     Else
                         currPageNum = currPageNum + 1
                     End If
+                End If
+                If removedSuccess = True Then
+                    'fix the pagetree page count; a page removed in a child node counts here too
+                    currOffset = pagetreeOffset
+                    Do
+                        currOffset = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
+                        currVal = PDFfile_ReadItem(pdfFileName, currOffset, openFileNumber)
+                    Loop Until StrComp(currVal, "/count", vbTextCompare) = 0
+
+                    currOffsetTemp = PDFfile_FindNextStopPos(pdfFileName, currOffset, openFileNumber, -1)
+                    currVal = PDFfile_ReadItem(pdfFileName, currOffsetTemp, openFileNumber)
+
+                    ' currOffset is reused here only to hold the decremented count.
+                    currOffset = CInt(Val(currVal) - 1)
+                    newVal = CStr(currOffset)
+
+                    ' The new count is written back over the old digits. When the decrement
+                    ' loses a digit it gets one leading space so it fills the same width: 10
+                    ' becomes " 9" and 100 becomes " 99".
+                    If Len(newVal) <> Len(currVal) Then newVal = " " & newVal
+
+                    FileNum_Binary_PutString(openFileNumber, currOffsetTemp, newVal)
+
+                    Exit Do
                 End If
                 ' Scanning resumes after the R token of the reference just handled.
                 currOffset = valEndLoc + 0
