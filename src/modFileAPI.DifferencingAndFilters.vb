@@ -977,8 +977,8 @@ Partial Module modFileAPI
         For tempByteCount = byteStart To byteStart + bytesToRead - 1
             a += bytesArray(tempByteCount)
             b += a
-            If a > MOD_ADLER Then a = a Mod MOD_ADLER
-            If b > MOD_ADLER Then b = b Mod MOD_ADLER
+            If a >= MOD_ADLER Then a = a Mod MOD_ADLER
+            If b >= MOD_ADLER Then b = b Mod MOD_ADLER
         Next
         tempUInt32 = (b * 65536) + a
         Return tempUInt32

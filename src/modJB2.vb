@@ -104,9 +104,27 @@ Module modJB2
         jb2Flags(0) = jb2Flags(0) \ 2
         FileNumberOfPages_1 = jb2Flags(0) = 1
 
+        ' The first segment follows the 8 ID bytes, the flags byte and, when the page count is
+        ' known (bit 1 clear), its 4 bytes.
+        posCurr = posCurr + 9
+        If FileNumberOfPages_1 = False Then posCurr = posCurr + 4
+        Dim jb2FileSize As Long = FileNum_GetFileSize(fileNum)
         Do
+            If posCurr > jb2FileSize Then GoTo ErrHandler
             JB2file_ReadSegment(jb2FileName, posCurr, chunkLen, chunkType, fileNum)
             If chunkLen < 1 Then GoTo ErrHandler
+            If chunkType = JB2_SEGTYPE_PGINF Then
+                ' The page information data follows the 11 header bytes: width, height, then the
+                ' resolutions in pixels a metre, 4 bytes each.
+                Dim pageInfo(15) As Byte
+                FileNum_Binary_GetBytes(fileNum, posCurr + 11, -1, pageInfo)
+                jb2Width = JB2_4BytesToLONG(pageInfo(0), pageInfo(1), pageInfo(2), pageInfo(3))
+                jb2Height = JB2_4BytesToLONG(pageInfo(4), pageInfo(5), pageInfo(6), pageInfo(7))
+                jb2DPIx = CInt(JB2_4BytesToLONG(pageInfo(8), pageInfo(9), pageInfo(10), pageInfo(11)) / 39.3700787)
+                jb2DPIy = CInt(JB2_4BytesToLONG(pageInfo(12), pageInfo(13), pageInfo(14), pageInfo(15)) / 39.3700787)
+                FileNum_Close(fileNum)
+                Return True
+            End If
             posCurr = posCurr + chunkLen
         Loop
 
@@ -158,6 +176,8 @@ ErrHandler:
 
         'jb2Types(4)  ( Segment Flag )
         intSegmentFlags = jb2Types(4)
+        ' The low 6 bits of the flags are the segment type.
+        jb2SegmentType = intSegmentFlags And 63
         'jb2Types(5)  ( Segment Referance Flags)
         intSegmentReferanceFlags = jb2Types(5)
         'jb2Types(6)  ( Segment Page Association)

@@ -63,6 +63,33 @@ Public Class FileAPITests
     End Sub
 
     <Fact>
+    Public Sub JB2read_GetImageInfo_ReadsThePageInformationSegment()
+        ' a sequential JBIG2 file with its page count: ID, flags 1, 1 page, then the page
+        ' information segment (type 48, 19 data bytes): 100 x 50 at 11811 pixels a metre (300 dpi)
+        Dim jb2 As New List(Of Byte)({151, 74, 66, 50, 13, 10, 26, 10, 1, 0, 0, 0, 1})
+        jb2.AddRange({0, 0, 0, 0, 48, 0, 1, 0, 0, 0, 19})
+        jb2.AddRange({0, 0, 0, 100, 0, 0, 0, 50, 0, 0, &H2E, &H23, 0, 0, &H2E, &H23, 0, 0, 0})
+        Dim jb2Path = Path.Combine(TempDir(), "page.jb2")
+        File.WriteAllBytes(jb2Path, jb2.ToArray())
+        Dim w, h, dx, dy As Integer
+        Assert.True(modJB2.JB2read_GetImageInfo(jb2Path, w, h, dx, dy))
+        Assert.Equal({100, 50, 300, 300}, {w, h, dx, dy})
+        ' cut before the page information: refused, with no hang past the end
+        File.WriteAllBytes(jb2Path, jb2.Take(13).ToArray())
+        Assert.False(modJB2.JB2read_GetImageInfo(jb2Path, w, h, dx, dy))
+    End Sub
+
+    <Fact>
+    Public Sub DeflateCompress_Adler32Trailer_WrapsWhenASumReachesTheModulus()
+        ' 256 x 255 + 240 brings the running sum a to 65521 exactly: the trailer is 08 00 00 00,
+        ' as zlib computes it
+        Dim data = Enumerable.Repeat(CByte(255), 256).Concat({CByte(240)}).ToArray()
+        Dim packed() As Byte = Nothing, n As Integer
+        Assert.True(modFileAPI.StreamFilter_Deflate_CompressBytes(data, data.Length, packed, n))
+        Assert.Equal(New Byte() {8, 0, 0, 0}, packed.Skip(n - 4).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub FileNumWriteThenRead_SmallFromMemory_LargeFromDisk()
         Dim dir = TempDir()
         For Each size In {1000, 150000}
