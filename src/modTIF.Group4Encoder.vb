@@ -477,7 +477,7 @@ ErrorHandler:
         Dim img As System.Drawing.Image = Nothing
         Try
             If lzwBytes.GetUpperBound(0) > 0 Then
-                memStream = New MemoryStream(lzwBytes)
+                memStream = New MemoryStream(tmpTifBytes)
                 img = System.Drawing.Image.FromStream(memStream)
             Else
                 img = Nothing
