@@ -73,6 +73,9 @@ Partial Module modDC
         End If
 
         oldImgDPI = ImageDPI_Get(srcImg)
+        ' The pixels of transparentColor (ARGB) are made transparent in a copy, so srcImg stays as
+        ' it is.
+        If pasteTransparent = True Then srcImg = New Bitmap(srcImg) : CType(srcImg, Bitmap).MakeTransparent(Color.FromArgb(transparentColor))
         ' The source gets the target's DPI for the draw, so DrawImageUnscaled, which draws at
         ' physical size, covers exactly srcWidth by srcHeight target pixels. The original DPI is
         ' restored after the draw. srcImg must be a Bitmap because ImageDPI_Set casts to Bitmap.

@@ -834,6 +834,8 @@ Partial Module modDC
 
             retval0 = IntPtr.Zero
             retval1 = IntPtr.Zero
+            ' With no border the polygon is drawn with a null pen, made here and deleted below.
+            If drawBorder = False Then hPen = CreatePen(PS_NULL, 0, 0)
             If Not hPen = IntPtr.Zero Or drawBorder = False Then retval0 = SelectObject(imageDC, hPen)
             If Not hBrush = IntPtr.Zero Or fillInside = False Then retval1 = SelectObject(imageDC, hBrush)
             If fillInside = True Then
@@ -843,6 +845,7 @@ Partial Module modDC
             End If
             If Not hPen = IntPtr.Zero Then SelectObject(imageDC, retval0)
             If Not hBrush = IntPtr.Zero Then SelectObject(imageDC, retval1)
+            If drawBorder = False Then DeleteObject(hPen)
         End If
 
 

@@ -745,6 +745,8 @@ skip2:
 
         Dim srcImage As Bitmap
         srcImage = Image.FromHbitmap(srcHBMP)
+        ' As in Image_CopyDCsection_GDIplus, transparentColor is an ARGB value; the default -1 is white.
+        If pasteTransparent = True Then srcImage.MakeTransparent(Color.FromArgb(transparentColor))
 
         Dim gPaint As Graphics
         gPaint = System.Drawing.Graphics.FromHdc(destDC)
@@ -823,6 +825,8 @@ skip2:
         gPaint.InterpolationMode = Drawing2D.InterpolationMode.High
 
         Dim srcDPI As PointF = ImageDPI_Get(srcImg)
+        ' The pixels of transparentColor are made transparent in a copy, so srcImg stays as it is.
+        If pasteTransparent = True Then srcImg = New Bitmap(srcImg) : CType(srcImg, Bitmap).MakeTransparent(Color.FromArgb(transparentColor))
         ImageDPI_Set(srcImg, gPaint.DpiX, gPaint.DpiY)
         ' This uses the same unscaled-or-cropped choice as hDC_CopySection_GDIplus, but drawing
         ' into an Image instead of a DC.

@@ -78,4 +78,19 @@ Public Class DCTests
         Assert.Equal(expected, bmiBytes.Take(4).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ImageCopySection_PastesTransparent_LeavingTheTransparentColoursPixels()
+        ' a red and a white pixel pasted onto blue, white transparent: red, then blue
+        Dim src As New Bitmap(2, 1, PixelFormat.Format24bppRgb)
+        src.SetPixel(0, 0, Color.Red) : src.SetPixel(1, 0, Color.White)
+        Dim dest As New Bitmap(2, 1, PixelFormat.Format24bppRgb)
+        src.SetResolution(96, 96) : dest.SetResolution(96, 96)   ' libgdiplus leaves new bitmaps at 0 dpi
+        Using g = Graphics.FromImage(dest)
+            g.Clear(Color.Blue)
+        End Using
+        Assert.True(IxleNix.modDC.Image_CopySection(src, dest, pasteTransparent:=True, transparentColor:=Color.White.ToArgb()))
+        Assert.Equal({Color.Red.ToArgb(), Color.Blue.ToArgb()}, {dest.GetPixel(0, 0).ToArgb(), dest.GetPixel(1, 0).ToArgb()})
+        Assert.Equal(Color.White.ToArgb(), src.GetPixel(1, 0).ToArgb())
+    End Sub
+
 End Class
