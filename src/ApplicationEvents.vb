@@ -9,8 +9,6 @@ Namespace My
             JPEGtoPDF_InCMDmode = True
             JPEGtoPDF_Array_SortFileNames(paths, paths.Length)
             JPEGtoPDF_AddDroppedFiles(paths, paths.Length)
-            ' A folder walk in JPEGtoPDF_AddDroppedFiles clears the flag; the convert must not prompt.
-            JPEGtoPDF_InCMDmode = True
             JPEGtoPDF_Convert_SinglePDF()
             e.Cancel = True
         End Sub

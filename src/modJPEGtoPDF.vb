@@ -99,13 +99,15 @@ Module modJPEGtoPDF
                 'is a path.  check for image files
                 Dim subFileNames(0) As String, subFileCount As Integer = 0
                 ' Set while a folder is scanned so that files failing to load inside it are
-                ' skipped without a message box. It is cleared once the folder is done.
+                ' skipped without a message box. Its earlier value comes back once the folder is
+                ' done, so a command-line run stays unattended.
+                Dim wasInCMDmode As Boolean = JPEGtoPDF_InCMDmode
                 JPEGtoPDF_InCMDmode = True
                 subFileNames = Directory.GetFiles(p) 'get files in this base folder
                 Call JPEGtoPDF_AddDroppedFiles(subFileNames, subFileNames.Length)
                 subFileNames = Directory.GetDirectories(p) 'get subfolders
                 Call JPEGtoPDF_AddDroppedFiles(subFileNames, subFileNames.Length)
-                JPEGtoPDF_InCMDmode = False
+                JPEGtoPDF_InCMDmode = wasInCMDmode
 
             Else
 
@@ -413,6 +415,8 @@ Module modJPEGtoPDF
         ' listed image.
         If frmMulti.rdoUseImageFolder.Checked Then
             strOutpPath = frmMulti.ListView1.Items(0).Tag.ToString
+            ' A list file's line is a whole path under an empty Tag; its folder is used.
+            If strOutpPath = "" Then strOutpPath = Path.GetDirectoryName(frmMulti.ListView1.Items(0).Text)
             If Right(strOutpPath, 1) <> "\" Then strOutpPath = strOutpPath & "\"
         End If
 
@@ -907,7 +911,8 @@ Module modJPEGtoPDF
 
                     If ok = False Then
 
-                        If MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image") <> MsgBoxResult.Yes Then
+                        ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
+                        If ErrRet <> MsgBoxResult.Yes Then
 
                             'end page
                             ok = XPSwrite_EndPage(XPStempPath, theImgMemStream, 1, True)
@@ -936,6 +941,13 @@ Module modJPEGtoPDF
 
                         FileAPI_DeleteFile(sTempPath & totalInFiles & "_Temp.JPG")
 
+                    End If
+
+                    ' A page whose image was not added is not written, and its file is removed.
+                    If ok = False Then
+                        ok = XPSwrite_CloseFile(XPStempPath, fout, True)
+                        FileAPI_DeleteFile(fout)
+                        Continue For
                     End If
 
                     If dpiX < 2 Then dpiX = 96
@@ -1022,6 +1034,11 @@ Module modJPEGtoPDF
                     Exit For
                 End If
 
+            End If
+
+            ' A No answer inside the page loop left only that loop; the file loop stops here.
+            If ErrRet <> MsgBoxResult.Yes Then
+                Exit For
             End If
 
         Next
@@ -1118,6 +1135,8 @@ Module modJPEGtoPDF
         If Right(strOutpPath, 1) <> "\" Then strOutpPath = strOutpPath & "\"
         If frmMulti.rdoUseImageFolder.Checked Then
             strOutpPath = frmMulti.ListView1.Items(0).Tag.ToString
+            ' A list file's line is a whole path under an empty Tag; its folder is used.
+            If strOutpPath = "" Then strOutpPath = Path.GetDirectoryName(frmMulti.ListView1.Items(0).Text)
             If Right(strOutpPath, 1) <> "\" Then strOutpPath = strOutpPath & "\"
         End If
 
@@ -1592,6 +1611,8 @@ Module modJPEGtoPDF
                             Else
                                 ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                 If ErrRet <> MsgBoxResult.Yes Then
+                                    Call FileNum_Close(theFNum)
+                                    FileAPI_DeleteFile(pdfFout)
                                     Exit For
                                 End If
 
@@ -1603,6 +1624,8 @@ Module modJPEGtoPDF
                             Else
                                 ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                 If ErrRet <> MsgBoxResult.Yes Then
+                                    Call FileNum_Close(theFNum)
+                                    FileAPI_DeleteFile(pdfFout)
                                     Exit For
                                 End If
 
@@ -1615,12 +1638,14 @@ Module modJPEGtoPDF
 
 
                             If ok = False Then
-                                If MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image") <> MsgBoxResult.Yes Then
+                                ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
+                                If ErrRet <> MsgBoxResult.Yes Then
                                     'end page
                                     ok = PDF.PDFwrite_EndPage(pdfFout, theFNum)
 
                                     'close file
                                     ok = PDF.PDFwrite_CloseFile(pdfFout, theFNum, False)
+                                    Call FileNum_Close(theFNum)
 
                                     'remove temp image
                                     FileAPI_DeleteFile(sTempPath & totalInFiles & "_Temp.JPG")
@@ -1649,6 +1674,8 @@ Module modJPEGtoPDF
                                 If ok = False Then
                                     ErrRet = MsgBox("The image '" & inputImageFPATH & fname & "' could not be converted.  Try saving this image again in a different format, or make sure the file is not locked by another program." & vbNewLine & vbNewLine & "Continue processing?", MsgBoxStyle.Critical + MsgBoxStyle.YesNo, "Error Converting Image")
                                     If ErrRet <> MsgBoxResult.Yes Then
+                                        Call FileNum_Close(theFNum)
+                                        FileAPI_DeleteFile(pdfFout)
                                         Exit For
                                     End If
 
@@ -1659,6 +1686,13 @@ Module modJPEGtoPDF
                             End If
 
                     End Select 'file extension
+
+                    ' A page whose image was not added is not written, and its file is removed.
+                    If ok = False Then
+                        Call FileNum_Close(theFNum)
+                        FileAPI_DeleteFile(pdfFout)
+                        Continue For
+                    End If
 
                     If dpiX < 2 Then dpiX = 72
                     If dpiY < 2 Then dpiY = 72
@@ -1740,6 +1774,11 @@ Module modJPEGtoPDF
                     Exit For
                 End If
 
+            End If
+
+            ' A No answer inside the page loop left only that loop; the file loop stops here.
+            If ErrRet <> MsgBoxResult.Yes Then
+                Exit For
             End If
 
         Next
@@ -1944,6 +1983,8 @@ Module modJPEGtoPDF
         If UCase(Right(inpImageFileName, 4)) = ".XPS" Then
 
             iResults = XPSfile_GetPageAsBitmap(inpImageFileName, pageIndex, 300, newjpg)
+            ' The rendered page is the bitmap's only frame.
+            pageIndex = 0
 
         Else
 
@@ -2067,12 +2108,17 @@ Module modJPEGtoPDF
         fBytes = File.ReadAllBytes(inpImageFileName)
 
         'get the bmp source from the bytes of the source image
-        jpeg_fixedMetadata = BitmapImage_FromBytes(fBytes)
+        ' WPF decodes no XPS, EMF or WMF source; such a page is then not taken as black and white.
+        Try
+            jpeg_fixedMetadata = BitmapImage_FromBytes(fBytes)
+        Catch ex As Exception
+            jpeg_fixedMetadata = Nothing
+        End Try
         ' The black-and-white test looks at the source file as WPF decodes it, not at the rotated
         ' bitmap. For PDF output such a page is written as PNG bytes under the caller's .JPG name
         ' and is1bit is set, so callers must read it back as PNG. XPS output skips this branch and
         ' keeps JPEG.
-        If jpeg_fixedMetadata.Format = PixelFormats.BlackWhite AndAlso outFormatIsXPS = False Then
+        If jpeg_fixedMetadata IsNot Nothing AndAlso jpeg_fixedMetadata.Format = PixelFormats.BlackWhite AndAlso outFormatIsXPS = False Then
             'return a 1bpp-png
 
             Dim newBMPjpeg As BitmapImage
@@ -2110,7 +2156,8 @@ Module modJPEGtoPDF
             newjpg.SetResolution(jpgMaxDPI, jpgMaxDPI)
             Dim newjpgR As Bitmap = newjpg.Clone(New Rectangle(0, 0, newjpg.Width, newjpg.Height), System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             newjpg.Dispose()
-            newjpg = newjpgR
+            Image_Resample(newjpgR, newjpg, newWidthpx, newHeightpx, jpgMaxDPI, jpgMaxDPI)
+            newjpgR.Dispose()
         End If
 
 

@@ -133,6 +133,9 @@ Public Class JobTests
         For Each name In {"a.PDF", "b.PDF"}
             Assert.Matches("/Subtype\s*/Image", File.ReadAllText(Path.Combine(dir, name), Text.Encoding.GetEncoding(1252)))
         Next
+        ' one PDF beside the first listed image
+        Assert.True(modJPEGtoPDF.JPEGtoPDF_Convert_SinglePDF())
+        Assert.Equal(2, MediaBoxes(Path.Combine(dir, "output.PDF")).Length)
     End Sub
 
     <Fact>
@@ -148,8 +151,12 @@ Public Class JobTests
         File.WriteAllBytes(Path.Combine(dir, "c.jpg"), jpgBytes.Take(latin.GetString(jpgBytes).IndexOf(ChrW(&HFF) & ChrW(&HDA), StringComparison.Ordinal)).ToArray())
         Dim j2kBytes = File.ReadAllBytes(Path.Combine(dir, "b.j2k"))
         File.WriteAllBytes(Path.Combine(dir, "d.j2k"), j2kBytes.Take(latin.GetString(j2kBytes).IndexOf(ChrW(&HFF) & ChrW(&H90), StringComparison.Ordinal)).ToArray())
+        ' a folder among the paths, and an output.PDF left from an earlier run: replaced with no prompt
+        Directory.CreateDirectory(Path.Combine(dir, "more"))
+        File.Copy(Path.Combine(dir, "a.jp2"), Path.Combine(dir, "more", "e.jp2"))
+        File.WriteAllText(Path.Combine(dir, "output.PDF"), "old")
         Dim exe = GetType(frmMulti).Assembly.Location
-        Dim args = {"a.jp2", "b.j2k", "c.jpg", "d.j2k"}.Select(Function(n) """" & Path.Combine(dir, n) & """")
+        Dim args = {"a.jp2", "b.j2k", "c.jpg", "d.j2k", "more"}.Select(Function(n) """" & Path.Combine(dir, n) & """")
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args))
         psi.UseShellExecute = False
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -158,7 +165,7 @@ Public Class JobTests
             If Not exited Then p.Kill()
             Assert.True(exited, "the program did not exit by itself")
         End Using
-        Assert.Equal(2, MediaBoxes(Path.Combine(dir, "output.PDF")).Length)
+        Assert.Equal(3, MediaBoxes(Path.Combine(dir, "output.PDF")).Length)
     End Sub
 
 End Class
