@@ -409,96 +409,66 @@ Partial Module modDC
 
     End Function
 
+    ' Saves a graph's DC and destroys it, also when the save throws.
+    Private Function hDC_SaveToStream_ThenDestroy(ByVal newDC As IntPtr, ByVal imgIOstream As System.IO.Stream, ByVal imgFormat As System.Drawing.Imaging.ImageFormat) As Boolean
+        Try
+            Return hDC_SaveToStream(newDC, imgIOstream, imgFormat)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
+    End Function
+
+    ' As above, into a file; DPI 0, 0 leaves the bitmap at its default resolution.
+    Private Function hDC_SaveToFile_ThenDestroy(ByVal newDC As IntPtr, ByVal imgFileName As String) As Boolean
+        Try
+            Return hDC_SaveToFile(newDC, imgFileName, 0, 0)
+        Finally
+            hDC_Destroy(newDC)
+        End Try
+    End Function
+
     Public Function hDC_BuildGraphStream_BarGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         ' The DC is destroyed whether or not saving succeeded; False means no bitmap handle was
         ' found.
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToStream_ThenDestroy(newDC, imgIOstream, imgFormat)
     End Function
 
     Public Function hDC_BuildGraphStream_BarGraph_3D(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_3D(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToStream_ThenDestroy(newDC, imgIOstream, imgFormat)
     End Function
 
     Public Function hDC_BuildGraphStream_BarGraph_Gradient(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_Gradient(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToStream_ThenDestroy(newDC, imgIOstream, imgFormat)
     End Function
 
     Public Function hDC_BuildGraphStream_DotGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByRef imgIOstream As System.IO.Stream, ByRef imgFormat As System.Drawing.Imaging.ImageFormat, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_DotGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToStream(newDC, imgIOstream, imgFormat)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToStream_ThenDestroy(newDC, imgIOstream, imgFormat)
     End Function
 
     Public Function hDC_BuildGraphFile_BarGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
         ' DPI 0, 0 leaves the bitmap at its default resolution, and the file type comes from the
         ' last four characters of imgFileName.
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToFile_ThenDestroy(newDC, imgFileName)
     End Function
 
     Public Function hDC_BuildGraphFile_BarGraph_3D(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_3D(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToFile_ThenDestroy(newDC, imgFileName)
     End Function
 
     Public Function hDC_BuildGraphFile_DotGraph(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_DotGraph(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToFile_ThenDestroy(newDC, imgFileName)
     End Function
 
     Public Function hDC_BuildGraphFile_BarGraph_Gradient(ByVal numHorzElements As Int32, ByRef horzElementLabels() As String, ByVal numVertLines As Int32, ByRef vertLineLabels() As String, ByVal vertValMAX As Int32, ByVal vertValMIN As Int32, ByVal horzNumValsPerElement As Int32, ByRef valColors() As Int32, ByRef valValues() As Double, ByVal imgWidth_Pixels As Int32, ByVal imgHeight_Pixels As Int32, ByVal imgBackColor As Int32, ByRef labelFont As Font, ByVal labelFontColor As Int32, ByVal imgFileName As String, ByVal graphBorderThickness_Pixels As Int32, ByVal graphBorderColor As Int32) As Boolean
         Dim newDC As IntPtr = hDC_BuildGraph_BarGraph_Gradient(numHorzElements, horzElementLabels, numVertLines, vertLineLabels, vertValMAX, vertValMIN, horzNumValsPerElement, valColors, valValues, imgWidth_Pixels, imgHeight_Pixels, imgBackColor, labelFont, labelFontColor, graphBorderThickness_Pixels, graphBorderColor)
-        Dim retVal As Boolean = False
-        Try
-            retVal = hDC_SaveToFile(newDC, imgFileName, 0, 0)
-        Finally
-            hDC_Destroy(newDC)
-        End Try
-        Return retVal
+        Return hDC_SaveToFile_ThenDestroy(newDC, imgFileName)
     End Function
 
 End Module
